@@ -188,10 +188,10 @@ Public Class CaseFileTests
     ''' <summary>
     ''' An old .fnw case: two pipes joined by a connector, two components, two scenarios.
     ''' </summary>
-    Private Shared Sub WriteOldCase(ByVal filePath As String, ByVal compressed As Boolean)
+    Private Shared Sub WriteOldCase(ByVal filePath As String, ByVal compressed As Boolean, ByVal pfdVersion As Integer)
         Dim body As New MemoryStream
         Dim bw As New BinaryWriter(body)
-        W(bw, "i=6 4h d h i i=1 i=2 i i c20=Page1 h=15 h i")                          ' PFD, one page
+        W(bw, If(pfdVersion = 1, "i=1 d 6h 2i", "i=6 4h d h i i=1 i=2 i i c20=Page1 h=15 h i")) ' PFD, one page
         W(bw, "i=1 11h 2d c255 3c255 c255 15c255 h d")                              ' Preferences
         W(bw, "i=1 i i")                                                            ' Pipe classes
         W(bw, "i=1 c40=Müller c20=J1 c40=Old_Plant c255")                           ' Documentation
@@ -227,13 +227,14 @@ Public Class CaseFileTests
     End Sub
 
     <Theory>
-    <InlineData(False)>
-    <InlineData(True)>
-    Public Sub OldCaseOpens(ByVal compressed As Boolean)
+    <InlineData(False, 6)>
+    <InlineData(True, 6)>
+    <InlineData(False, 1)>
+    Public Sub OldCaseOpens(ByVal compressed As Boolean, ByVal pfdVersion As Integer)
         Dim app = StartWithNewCase()
         Directory.CreateDirectory(Folder)
         Dim file = Path.Combine(Folder, "old.fnw")
-        WriteOldCase(file, compressed)
+        WriteOldCase(file, compressed, pfdVersion)
         app.OpenFile(file)
         Assert.Equal(file, app.CurrentCase.CaseFileName)
         Dim p1 = CType(app.CurrentCase.UnitOpManager.GetUnitOperationByName("Pipe1"), Pipe)

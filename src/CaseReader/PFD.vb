@@ -21,7 +21,7 @@ Public Class PFD
     Private mPage As Integer
     Private mCount As Integer
     Public Pages As List(Of PfdPage)
-    Private Annotations As List(Of Annotation)
+    Private Annotations As New List(Of Annotation)
     Private mLabelTypeIndex As Integer
 
     Public Sub New()
@@ -93,7 +93,7 @@ Public Class PFD
                     Pages.Add(newPage)
                 Next
 
-                ' Annotations is created only here, for version 5 and later.
+                ' Annotations are stored from version 5; older versions keep the empty list.
                 If mVersion >= 5 Then
                     mCount = br.ReadLong()
                     Annotations = New List(Of Annotation)
