@@ -21,6 +21,7 @@ Public Class XmlCaseReader
         QuickZip.Unzip(filePath, tmpDirectory, ZippedXmlContentFileName)
         Dim fnetCase As FlarenetCase = ImportXml(tmpFilePath)
         RecallFixUp(fnetCase)
+        fnetCase.OldVersion = New FlareSystemVersion
         Directory.Delete(tmpDirectory, True)
         Return fnetCase
     End Function

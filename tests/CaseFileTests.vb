@@ -74,6 +74,7 @@ Public Class CaseFileTests
         app.SaveToFile(file)
         app.OpenFile(file)
         AssertFilledCase(app, file)
+        Assert.False(app.CurrentCase.AskRecalculateSources OrElse app.CurrentCase.AskRecalculateNetwork)
     End Sub
 
     <Fact>
