@@ -144,9 +144,8 @@ Public Class objFactory
     ''' is returned.
     ''' </summary>
     Public Shared Function CreateSolver(Optional solv As Solver = Nothing) As Solver
-        Dim solverOption As Common.en_SolverOption = FlarenetApplication.Instance.SolverOption
         If solv Is Nothing Then solv = New Solver()
-        If solverOption = Common.en_SolverOption.HYDRACALC Then
+        If solv.SolverEngine = Common.en_SolverOption.HYDRACALC Then
             solv.Engine = New HydraSolverEngine(solv)
         Else
             solv.Engine = New FnetSolverEngine(solv)

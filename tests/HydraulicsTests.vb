@@ -58,6 +58,8 @@ Public Class HydraulicsTests
         Assert.Equal(40000, r.MassFlow.Value, 3)
         Assert.InRange(r.FrictionFactor, 0.005, 0.05)
         Assert.True(r.Reynolds.Value > 100000.0 AndAlso r.dp_F.Value > 0 AndAlso r.Equivlength.Value >= 100)
+        app.CreateNewCase()
+        Assert.IsType(Of ReliefValve)(app.CreateNewUnitOperationObject(Nothing, GetType(ReliefValve)))
     End Sub
 
     ''' <summary>
