@@ -12,6 +12,8 @@ Module Program
             Return 1
         End If
         Dim app = FlarenetApplication.Instance
+        ' No UI: a plain context, taken by the new case's solver, posts its status lists.
+        Threading.SynchronizationContext.SetSynchronizationContext(New Threading.SynchronizationContext())
         app.CreateNewCase()
         app.CurrentCase.SetCurrentUnit(Common.en_Units.Metric)
         app.CreateNewComponent(New Component(1, 16.043, "Methane", "74-82-8", "HC", 0, 35.7, 0, 0, 0, 0, 111.7, 0.011, 0.011, 45.99, 1, 300, 190.56, 0.099, 0.099, -32767, -32767, 19.5, 802600))

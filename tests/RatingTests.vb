@@ -49,7 +49,15 @@ Public Class RatingTests
     Public Sub RatingGivesBackPressuresThatRiseWithFlowAndFallTowardsTheTip()
         Dim n As TestNetwork = Nothing
         Dim app = Build(n)
-        app.GetSolver().RunRating()
+        Dim seen As New Concurrent.ConcurrentQueue(Of List(Of String))
+        Dim status As ChangeStatusBar.GoEditStatusEventHandler = Sub(v) seen.Enqueue(v)
+        AddHandler ChangeStatusBar.GoEditStatus, status
+        Try
+            app.GetSolver().RunRating()
+            Assert.True(Threading.SpinWait.SpinUntil(Function() seen.Any(Function(v) v(3) = "Pipe 3 of 3"), 5000))
+        Finally
+            RemoveHandler ChangeStatusBar.GoEditStatus, status
+        End Try
         Dim p1 As Double = n.Valve1.SrcData.PresCalc.Value
         Assert.True(app.GetSolver().SimulationStatus = Common.en_EngineStatus.hasNoError AndAlso p1 > n.Pipe1.ResObj.PresProp(1).Value, Errors(app))
         Assert.Equal(30.07, n.Pipe2.ResObj.MolWt.Value, 2)

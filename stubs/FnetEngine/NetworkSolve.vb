@@ -256,7 +256,7 @@ Namespace FnetEngine
         End Sub
 
         ''' <summary>
-        ''' Status text on panel 0, 2 or 3 (panel 1 is the framework's own progress panel).
+        ''' Status text on a panel 0 to 3; panel 1 carries the per-item progress the framework passes on.
         ''' </summary>
         Friend Sub Status(ByVal panel As Short, ByVal text As String)
             If m_App.Callback IsNot Nothing Then m_App.Callback.StatusUpdate(panel, text)
@@ -406,7 +406,7 @@ Namespace FnetEngine
             For Each pipe As FntPipe In m_Topo.Pipes
                 m_Solver.CheckHalt()
                 count += 1
-                m_Solver.Status(3, String.Format("Pipe {0} of {1}", count, m_Topo.Pipes.Count))
+                m_Solver.Status(1, String.Format("Pipe {0} of {1}", count, m_Topo.Pipes.Count))
                 If Not m_PDown.ContainsKey(pipe) Then Continue For
                 SolvePipe(pipe)
                 Dim up As FntNode = m_Topo.UpNode(pipe)
