@@ -23,6 +23,7 @@ Imports System.Runtime.Serialization
             Return m_NativePropertyPackage.PcMethod
         End Get
         Set(ByVal value As Common.en_PcEstimate)
+            m_NativePropertyPackage.PcMethod = value
         End Set
     End Property
 
@@ -31,6 +32,7 @@ Imports System.Runtime.Serialization
             Return m_NativePropertyPackage.TcMethod
         End Get
         Set(ByVal value As Common.en_TcEstimate)
+            m_NativePropertyPackage.TcMethod = value
         End Set
     End Property
 
@@ -39,6 +41,7 @@ Imports System.Runtime.Serialization
             Return m_NativePropertyPackage.VcMethod
         End Get
         Set(ByVal value As Common.en_VcEstimate)
+            m_NativePropertyPackage.VcMethod = value
         End Set
     End Property
     ''' <summary>

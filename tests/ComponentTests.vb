@@ -67,6 +67,17 @@ Public Class ComponentTests
         app.CreateNewComponent(h)
         Assert.Equal(10001, h.UniqueID)
 
+        ' The API methods chosen: a second C7+ gets their Tc and Pc.
+        app.CurrentCase.CompManager.TcMethod = Common.en_TcEstimate.TceApi
+        app.CurrentCase.CompManager.PcMethod = Common.en_PcEstimate.PceApi
+        Dim api As New Component(True, "C7 API")
+        api.MolWt = 100.2
+        api.NBP.Value = 371.6
+        api.StdDensity.Value = 687.8
+        Assert.True(api.EstimateUnknown())
+        Assert.Equal(542.6, api.Tc.Value, 1)
+        Assert.NotEqual(h.Pc.Value, api.Pc.Value)
+
         Dim bad As New Component(True, "Bad")
         bad.MolWt = 1.0
         Assert.Throws(Of Exceptions.DataInvalidException)(Sub() bad.ValidateHypoData())
