@@ -531,8 +531,8 @@ Public Class Component
 
 
             'Me.Name
-            If m_Name.InternalValue.Trim = String.Empty AndAlso _
-               (FlarenetApplication.Instance.GetComponents().Find(Function(obj) obj.Name.Trim.ToUpper.Equals(m_Name.InternalValue.Trim.ToUpper)) IsNot Nothing) Then
+            If m_Name.InternalValue.Trim = String.Empty OrElse _
+               (FlarenetApplication.Instance.GetComponents().Find(Function(obj) obj IsNot Me AndAlso obj.Name.Trim.ToUpper.Equals(m_Name.InternalValue.Trim.ToUpper)) IsNot Nothing) Then
                 Throw New DataInvalidException(ResourcesMessage.Message_Invalid_Hypo_Name)
             End If
 

@@ -66,6 +66,10 @@ Public Class ComponentTests
         Assert.True(h.ViscA > 0 AndAlso h.ViscB > 0)
         app.CreateNewComponent(h)
         Assert.Equal(10001, h.UniqueID)
+        h.ValidateHypoData()                           ' its own name is no clash
+        Dim nameMessage = FnetResources.ResourcesMessage.Message_Invalid_Hypo_Name
+        Assert.Equal(nameMessage, Assert.Throws(Of Exceptions.DataInvalidException)(Sub() Call New Component(True, " ").ValidateHypoData()).Message)
+        Assert.Equal(nameMessage, Assert.Throws(Of Exceptions.DataInvalidException)(Sub() Call New Component(True, "c7+").ValidateHypoData()).Message)
 
         ' The API methods chosen: a second C7+ gets their Tc and Pc.
         app.CurrentCase.CompManager.TcMethod = Common.en_TcEstimate.TceApi
