@@ -167,7 +167,7 @@ Public Class BIP
     Public Sub ZeroHCKIJs()
         Dim nc As Integer
         nc = FlarenetApplication.Instance.GetComponents.Count
-        ReDim Me.m_KijPR(nc - 1, nc - 1), Me.m_KijSRK(nc - 1, nc - 1)
+        ReDim Preserve Me.m_KijPR(nc - 1, nc - 1), Me.m_KijSRK(nc - 1, nc - 1)
         Dim i, j As Integer
         For i = 0 To nc - 1
             For j = 0 To i - 1

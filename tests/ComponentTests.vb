@@ -115,6 +115,10 @@ Public Class ComponentTests
         b.ZeroHC(0, 2)
         Assert.Equal(0.0, b.KijPR(0, 1))
         Assert.Equal(0.1, b.KijPR(0, 2))
+        b.ReCalculateKIJs()
+        b.ZeroHCKIJs()
+        Assert.Equal(0.0, b.KijSRK(1, 0))
+        Assert.Equal(0.1, b.KijSRK(2, 0))              ' CO2 - methane is kept
     End Sub
 
     <Fact>
