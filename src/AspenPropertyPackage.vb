@@ -43,6 +43,9 @@ Public Class AspenPropertyPackage
         If strm Is Nothing Then
             strm = New BelneLia.Hydraulics.PropertyUtilities.FlowStream
         End If
+        ' The component data go in Hydraulics units whatever the caller's unit set, as in the native package.
+        Dim oldUnit As Common.en_Units = fnetCase.GetCurrentUnit()
+        fnetCase.SetCurrentUnit(Common.en_Units.Hydraulics)
         For Each flarenetComp As Component In fnetCase.CompManager.Components(fnetCase.PropertySource)
             Dim hydraComp As BelneLia.Hydraulics.PropertyUtilities.IComponent = New BelneLia.Hydraulics.PropertyUtilities.Component
             hydraComp.ID = CInt(flarenetComp.UniqueID)
@@ -70,6 +73,7 @@ Public Class AspenPropertyPackage
             hydraComp.CostaldAcentricity.Value = flarenetComp.OmegaSRK
             hydraComponents.Add(hydraComp)
         Next
+        fnetCase.SetCurrentUnit(oldUnit)
         If strm IsNot Nothing Then
             Dim ph As BelneLia.Hydraulics.PropertyUtilities.IPhase = strm.GetPhaseByID(BelneLia.Hydraulics.PropertyUtilities.en_FlowStream_Phases.vap)
             If ph.NumberOfCompounds > 0 Then
@@ -113,7 +117,8 @@ Public Class AspenPropertyPackage
     End Sub
 
     Public Function HydraSolverPropPkg(vle As FlarenetFramework.Solver.en_OptionsVLE) As BelneLia.Hydraulics.PropertyUtilities.IPhysicalPropertyPackage Implements IPPkgForHydraSolver.HydraSolverPropPkg
-        Return Nothing
+        RegeneratePropPackages()
+        Return m_HydraSolverPropPkgs([Enum].GetName(GetType(Solver.en_OptionsVLE), If(SupportedVLE(vle), vle, Solver.en_OptionsVLE.PengRobinson)))
     End Function
 
 
@@ -159,6 +164,7 @@ Public Class AspenPropertyPackage
                     Dim PDFpath As String = IO.Path.Combine(FlarenetApplication.Instance.GetPreferences().WorkDir, IO.Path.GetFileNameWithoutExtension(IO.Path.GetRandomFileName)) & ".appdf"
                     GeneratePDF(PDFpath, CType([Enum].Parse(GetType(Solver.en_OptionsVLE), s), Solver.en_OptionsVLE))
                     CreatePPkg(hydraSolverpropPkg)
+                    DirectCast(hydraSolverpropPkg, BelneLia.Hydraulics.PropertyUtilities.AHPPPWithAspenProperties).PropertyPackage = CInt([Enum].Parse(GetType(Solver.en_OptionsVLE), s))
                     SetPPkg(aCompInitStrm, hydraSolverpropPkg)
                     m_HydraSolverPropPkgs.Add(s, hydraSolverpropPkg)
                     m_CompInitStrms.Add(s, aCompInitStrm)

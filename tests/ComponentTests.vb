@@ -125,14 +125,28 @@ Public Class ComponentTests
     Public Sub PropertySystemSwitchesWithTheHydraulicsEngineOnly()
         Dim app = StartWithNewCase()
         AddLibraryComponent(app, "Methane")
+        AddLibraryComponent(app, "Propane")
         Dim s = app.GetSolver()
         Assert.False(s.SwitchPropertySystem(Common.en_PropertySource.AspenProperties))
         Assert.Equal(Common.en_PropertySource.Native, app.CurrentCase.PropertySource)
         Assert.NotEmpty(app.CurrentCase.ErrorMessageManager.ErrorMessages())
 
         app.SolverOption = Common.en_SolverOption.Hydra
+        app.GetSolver().VLE = Solver.en_OptionsVLE.PengRobinson
+        Dim native5 = NewSource(app, 0.7, 0.3)
+        native5.InletTemp.Value = 40.0
+        native5.InletPressure.Value = 5.0
+        native5.Calculate()
         Assert.True(app.GetSolver().SwitchPropertySystem(Common.en_PropertySource.AspenProperties))
         Assert.IsType(Of AspenPropertyPackage)(app.CurrentCase.CompManager.ActivePropSystem)
+        ' The same source flashed under Aspen Properties: a vapour of the same Z and density.
+        Dim aspen5 = NewSource(app, 0.7, 0.3)
+        aspen5.InletTemp.Value = 40.0
+        aspen5.InletPressure.Value = 5.0
+        aspen5.Calculate()
+        Assert.Equal(1.0, aspen5.Quality)
+        Assert.Equal(native5.Compressibility.Value, aspen5.Compressibility.Value, 3)
+        Assert.Equal(native5.InletDensity.Value, aspen5.InletDensity.Value, 2)
         Assert.True(app.GetSolver().SwitchPropertySystem(Common.en_PropertySource.Native))
         Dim native = CType(app.CurrentCase.CompManager.ActivePropSystem, NativePropertyPackage)
         ' The regenerated package holds the component data in Hydraulics units (Pa).

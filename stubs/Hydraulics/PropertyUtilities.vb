@@ -2,7 +2,9 @@
 ' PhysProp): streams, phases, components, value holders and physical-property packages.
 ' Value holders, streams, phases and components are real; the native package flashes through
 ' NativeThermo; the PVT table interpolator answers from a table the native package flashes
-' (TableInterpolator.vb); the Aspen Properties package does not flash (NotImplementedException).
+' (TableInterpolator.vb). Aspen Properties (a host program) is not here: its package hands each flash
+' on to the native thermodynamics (NativeThermo) with the stream's components and the VLE method it
+' is given (Peng-Robinson or SRK), enthalpy by the same equation of state and no kij.
 
 Imports System.Collections
 Imports System.Collections.Generic
@@ -825,10 +827,33 @@ Namespace Global.AspenTech.Hydraulics.PropertyUtilities
         End Sub
     End Class
 
-    ''' <summary>The Aspen Properties package.</summary>
+    ''' <summary>
+    ''' The Aspen Properties package. Aspen Properties itself is not here: a flash is handed on to
+    ''' NativeThermo with the components of the stream's phase 0 and the VLE method of the package;
+    ''' the enthalpy follows the same equation of state, and no kij are given (all zero).
+    ''' </summary>
     Public Class AHPPPWithAspenProperties
         Inherits AHPhysicalPropertyPackageBase
+
+        Private m_PropertyPackage As Integer = NativeThermo.VLE_PR
+
         Public Sub New()
+        End Sub
+
+        ''' <summary>VLE method code: 1 Peng-Robinson, 2 SRK.</summary>
+        Public Property PropertyPackage As Integer
+            Get
+                Return m_PropertyPackage
+            End Get
+            Set(value As Integer)
+                m_PropertyPackage = value
+            End Set
+        End Property
+
+        Public Overrides Sub FlashStream(ByVal stream As IFlowStream, ByVal type As FlashType, ByVal a As Double, ByVal b As Double)
+            ' Enthalpy method -1: NativeThermo takes the equation of state of the VLE method.
+            Dim thermo As New NativeThermo(stream.GetPhaseByID(0), m_PropertyPackage, -1, Nothing)
+            thermo.FlashStream(stream, type, a, b)
         End Sub
     End Class
 
