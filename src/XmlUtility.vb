@@ -276,14 +276,14 @@ Public Class XmlUtility
         EnsureVariableFormat()
         Dim itemNavigator As XPathNavigator = FormatNavigator.SelectSingleNode("Format/Object")
 
-        FormatDictionary = New Dictionary(Of String, Dictionary(Of String, String))
+        If FormatDictionary Is Nothing Then FormatDictionary = New Dictionary(Of String, Dictionary(Of String, String))
         PropertyLimitsDictionary = New Dictionary(Of String, Dictionary(Of String, StructVarTypes))
         Do
             Dim dic As New Dictionary(Of String, String)
             Dim limitDict As New Dictionary(Of String, StructVarTypes)
             itemNavigator.MoveToFirstChild()
             objName = itemNavigator.Value
-            FormatDictionary.Add(objName, dic)
+            If Not FormatDictionary.ContainsKey(objName) Then FormatDictionary.Add(objName, dic)
             PropertyLimitsDictionary.Add(objName, limitDict)
             While (itemNavigator.MoveToNext())
                 itemNavigator.MoveToFirstChild()

@@ -64,6 +64,12 @@ Public Class PreferenceTests
         app.UpdateFormatFile()
         Dim formats = XDocument.Load(FnetResources.ResourceHelper.VariableFormatPath)
         Assert.Contains(formats.Descendants("Variable"), Function(v) v.Element("DataKey").Value = "ThetaAsReal" AndAlso v.Element("Format").Value = "0.000")
+        ' As in a new session where nothing has read the limits yet: the edit is saved all the same.
+        GetType(XmlUtility).GetField("PropertyLimitsDictionary", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        p.FormatDictionary("Composition")("Fraction") = "0.000000"
+        app.UpdateFormatFile()
+        Assert.Equal("0.000000", XmlUtility.GetFormatInfo("Composition", "Fraction"))
+        Assert.Contains(XDocument.Load(FnetResources.ResourceHelper.VariableFormatPath).Descendants("Variable"), Function(v) v.Element("DataKey").Value = "Fraction" AndAlso v.Element("Format").Value = "0.000000")
 
         p.CustomerLabelList.Add(New CustomerLabel With {.LabelName = "Mine", .LabelUnitList = New ObjectModel.ObservableCollection(Of String)({"Pressure"})})
         app.UpdateLabelConfigFile()
@@ -78,6 +84,7 @@ Public Class PreferenceTests
         Assert.Equal(New List(Of String) From {"Header"}, app.GetPrintOptions())
         Finally
             p.FormatDictionary("Tee")("ThetaAsReal") = "0.0"
+            p.FormatDictionary("Composition")("Fraction") = "0.0000"
             For Each f In {FnetResources.ResourceHelper.VariableFormatPath, FnetResources.ResourceHelper.LabelConfigPath}
                 IO.File.Delete(f)
             Next
