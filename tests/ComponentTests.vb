@@ -66,6 +66,21 @@ Public Class ComponentTests
         Assert.True(h.ViscA > 0 AndAlso h.ViscB > 0)
         app.CreateNewComponent(h)
         Assert.Equal(10001, h.UniqueID)
+        h.ValidateHypoData()                           ' its own name is no clash
+        Dim nameMessage = FnetResources.ResourcesMessage.Message_Invalid_Hypo_Name
+        Assert.Equal(nameMessage, Assert.Throws(Of Exceptions.DataInvalidException)(Sub() Call New Component(True, " ").ValidateHypoData()).Message)
+        Assert.Equal(nameMessage, Assert.Throws(Of Exceptions.DataInvalidException)(Sub() Call New Component(True, "c7+").ValidateHypoData()).Message)
+
+        ' The API methods chosen: a second C7+ gets their Tc and Pc.
+        app.CurrentCase.CompManager.TcMethod = Common.en_TcEstimate.TceApi
+        app.CurrentCase.CompManager.PcMethod = Common.en_PcEstimate.PceApi
+        Dim api As New Component(True, "C7 API")
+        api.MolWt = 100.2
+        api.NBP.Value = 371.6
+        api.StdDensity.Value = 687.8
+        Assert.True(api.EstimateUnknown())
+        Assert.Equal(542.6, api.Tc.Value, 1)
+        Assert.NotEqual(h.Pc.Value, api.Pc.Value)
 
         Dim bad As New Component(True, "Bad")
         bad.MolWt = 1.0
@@ -100,20 +115,38 @@ Public Class ComponentTests
         b.ZeroHC(0, 2)
         Assert.Equal(0.0, b.KijPR(0, 1))
         Assert.Equal(0.1, b.KijPR(0, 2))
+        b.ReCalculateKIJs()
+        b.ZeroHCKIJs()
+        Assert.Equal(0.0, b.KijSRK(1, 0))
+        Assert.Equal(0.1, b.KijSRK(2, 0))              ' CO2 - methane is kept
     End Sub
 
     <Fact>
     Public Sub PropertySystemSwitchesWithTheHydraulicsEngineOnly()
         Dim app = StartWithNewCase()
         AddLibraryComponent(app, "Methane")
+        AddLibraryComponent(app, "Propane")
         Dim s = app.GetSolver()
         Assert.False(s.SwitchPropertySystem(Common.en_PropertySource.AspenProperties))
         Assert.Equal(Common.en_PropertySource.Native, app.CurrentCase.PropertySource)
         Assert.NotEmpty(app.CurrentCase.ErrorMessageManager.ErrorMessages())
 
         app.SolverOption = Common.en_SolverOption.Hydra
+        app.GetSolver().VLE = Solver.en_OptionsVLE.PengRobinson
+        Dim native5 = NewSource(app, 0.7, 0.3)
+        native5.InletTemp.Value = 40.0
+        native5.InletPressure.Value = 5.0
+        native5.Calculate()
         Assert.True(app.GetSolver().SwitchPropertySystem(Common.en_PropertySource.AspenProperties))
         Assert.IsType(Of AspenPropertyPackage)(app.CurrentCase.CompManager.ActivePropSystem)
+        ' The same source flashed under Aspen Properties: a vapour of the same Z and density.
+        Dim aspen5 = NewSource(app, 0.7, 0.3)
+        aspen5.InletTemp.Value = 40.0
+        aspen5.InletPressure.Value = 5.0
+        aspen5.Calculate()
+        Assert.Equal(1.0, aspen5.Quality)
+        Assert.Equal(native5.Compressibility.Value, aspen5.Compressibility.Value, 3)
+        Assert.Equal(native5.InletDensity.Value, aspen5.InletDensity.Value, 2)
         Assert.True(app.GetSolver().SwitchPropertySystem(Common.en_PropertySource.Native))
         Dim native = CType(app.CurrentCase.CompManager.ActivePropSystem, NativePropertyPackage)
         ' The regenerated package holds the component data in Hydraulics units (Pa).
