@@ -308,10 +308,10 @@ Public Class Common
       If (GetType(TEnum).IsEnum) Then
          Dim index As Object = strvalue.Trim()
          Dim intIndex As Integer
-         ' Numeric text is turned into an Integer so that IsDefined checks it as an underlying
-         ' value rather than as a name.
+         ' Numeric text is turned into the enum's underlying type so that IsDefined checks it as
+         ' an underlying value rather than as a name.
          If Integer.TryParse(index, intIndex) Then
-            index = intIndex
+            index = Convert.ChangeType(intIndex, System.Enum.GetUnderlyingType(GetType(TEnum)))
          End If
 
          ' IsDefined matches names case-sensitively, even though Parse below would ignore case.

@@ -17,6 +17,11 @@ Public Class ExportXML
         Try
             Try
                 GetDataXML(bWizard)
+                If Not Clear Then
+                    ' The blocks already in the file stay, ahead of the new ones.
+                    GetInitialiseDataXML()
+                    mDataDocument.Root.AddFirst(XElement.Parse(mDataRoot.OuterXml).Elements())
+                End If
                 mDataDocument.Save(FileName)
             Catch ex1 As UnauthorizedAccessException
                 ' The outer handler rewraps this as a plain Exception carrying only the message,

@@ -550,10 +550,10 @@ Public Class EnumSimVar(Of T)
     Public Overrides ReadOnly Property ComValue() As Object
         Get
             Select Case [Enum].GetUnderlyingType(GetType(T))
-                ' Only these underlying types are supported; Byte, Long and the others throw
+                ' Only these underlying types are supported; Long and the others throw
                 ' InvalidCastException, and a member value outside the Short range throws
                 ' OverflowException in the conversion.
-                Case GetType(Integer), GetType(Short), GetType(UInteger), GetType(UShort)
+                Case GetType(Integer), GetType(Short), GetType(UInteger), GetType(UShort), GetType(Byte)
                     Return CType(Me.InternalValueAsObject, Short)
                 Case Else
                     Throw New InvalidCastException()

@@ -148,6 +148,35 @@ Public Class ExportImportTests
     End Sub
 
     ''' <summary>
+    ''' Job 46: definitions made by GetDefXML(False) export the Preferences and Documentation blocks,
+    ''' which import back; an XML export with Clear = False adds its blocks to those in the file.
+    ''' </summary>
+    <Fact>
+    Public Sub PreferencesExportAndImportBackAndAnXMLExportAppends()
+        Dim app = NewFilledCase()
+        Dim file = Path.Combine(Folder, "prefs.xml")
+        Dim d As New ExportXML With {.FileType = ExportImportBase.en_FileType.xml, .Version = "38", .ExportOrImport = "Yes"}
+        Dim di As New ImportXML With {.FileType = ExportImportBase.en_FileType.xml, .Version = "38", .ExportOrImport = "Yes"}
+        d.GetDefXML(False)
+        di.GetDefXML(False)
+        d.DefDocument.Save(Path.Combine(Folder, "prefs.def.xml"))
+        di.DefDocument.Save(Path.Combine(Folder, "prefs.idef.xml"))
+        app.GetPreferences().DisplayLabel = Common.en_DisplayLabelType.MachNo
+        app.GetDocumentationDescriptions().JobCode = "J-19"
+        ExportCase(file, Path.Combine(Folder, "prefs.def.xml"))
+        app.GetPreferences().DisplayLabel = Common.en_DisplayLabelType.None
+        ImportCase(file, Path.Combine(Folder, "prefs.idef.xml"))
+        Assert.Equal(Common.en_DisplayLabelType.MachNo, app.GetPreferences().DisplayLabel)
+        Assert.Equal("J-19", app.GetDocumentationDescriptions().JobCode)
+        Dim e As New ExportXML With {.FileType = ExportImportBase.en_FileType.xml, .FileName = file, .Clear = False}
+        e.GetDefXML(Defs(app, ".xml")(0))
+        e.Save(False, ".xml")
+        Dim root = XDocument.Load(file).Root
+        Assert.Single(root.Elements("Preferences"))
+        Assert.Equal(2, root.Elements("Pipes").Count())
+    End Sub
+
+    ''' <summary>
     ''' An Excel export whose version is neither ".xls" nor ".xlsx" writes nothing; an import whose
     ''' definition names a sheet or table the file does not have skips that block and reads the rest.
     ''' </summary>
