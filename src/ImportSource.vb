@@ -184,9 +184,9 @@ Public Class ImportSource
             If m_SourceType = "PSV" Or m_SourceType = "PSV-PSD" Then
                 PSNode = Node.Elements("Input").Elements("PSV_THROAT")
                 m_ThroatArea = PSNode.ValueForUnit(17, 7)
-                ' PSV_THROAT is read as a diameter and turned into a circular area, pi*d^2/4,
-                ' e.g. d = 0.1 gives about 0.007854.
-                m_ThroatArea = Math.PI * (m_ThroatArea ^ 2) / 4.0
+                ' PSV_THROAT is read as a diameter in mm and turned into a circular area in cm2,
+                ' pi*d^2/4/100, e.g. d = 80 gives about 50.27.
+                m_ThroatArea = Math.PI * (m_ThroatArea ^ 2) / 4.0 / 100.0
                 PSNode = Node.Elements("Input").Elements("PSV_OUT_DIAM")
                 m_ExitDiameter = PSNode.ValueForUnit(17, 7)
                 PSNode = Node.Elements("Input").Elements("PSV_IN_DIAM")

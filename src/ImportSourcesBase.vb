@@ -300,14 +300,14 @@ Public MustInherit Class ImportSourcesBase
         xmlDoc.LoadXml(strDoc)
         Dim xmlRoot As XmlElement = xmlDoc.DocumentElement
 
-        ' The group element and each stream element share the name sourceName. AnalyzeXML only
-        ' reads the links back when this name is "Streams".
+        ' The group element and each stream element share the name sourceName, under which
+        ' AnalyzeXML reads the links back.
         eleSource = xmlDoc.CreateElement(sourceName)
         xmlRoot.AppendChild(eleSource)
 
         ' Rows without a source are not written. On reload they are cleared, because AnalyzeXML
         ' blanks every stream missing from the file.
-        For i As Integer = 0 To m_Nstrm - 1
+        For i As Integer = 0 To dicSrcName.Count - 1
             strItem = dicSrcName(i).SourceName.Trim()
             If String.IsNullOrEmpty(strItem) = False Then
                 eleStream = xmlDoc.CreateElement(sourceName)
@@ -346,10 +346,10 @@ Public MustInherit Class ImportSourcesBase
         Dim root As XmlElement = xmlDoc.DocumentElement 'root
 
         ' Only the first child of the root is read. If the root matches but that child is not
-        ' "Streams", the buffer is left as it is and True is still returned.
+        ' named sourceName, the buffer is left as it is and True is still returned.
         If String.Compare(root.Name, "Flarenet_Import_Set", True) = 0 And root.HasChildNodes Then
             Dim sourceNode As XmlElement = CType(root.ChildNodes(0), XmlElement)
-            If String.Compare(sourceNode.Name, "Streams", True) = 0 And sourceNode.HasChildNodes Then
+            If String.Compare(sourceNode.Name, sourceName, True) = 0 And sourceNode.HasChildNodes Then
 
                 Dim nEle As Integer = dicStreams.Count - 1
                 For i As Integer = 0 To nEle

@@ -239,6 +239,41 @@ Public Class SourceImportTests
         ImportTwice(Function(i) New ImportAspenPlus With {.ModelFileName = files(i), .StreamsOrPRBIndex = 1}, "Methane", "Ethane")
         Dim psv = FlarenetApplication.Instance.GetUnitOps().OfType(Of ReliefValve)().Single(Function(v) v.Name = "PSV-1")
         Assert.Equal(100, psv.InternalDiameter.Value, 6)
+        ' The 50 mm throat gives pi*5^2/4 cm2.
+        Assert.Equal(Math.PI * 25 / 4, psv.ValveArea.Value, 6)
+    End Sub
+
+    ''' <summary>
+    ''' The link sets of HYSYS depressuring utilities and of Aspen Plus relief blocks are saved and
+    ''' loaded back into their own buffers; the second row (BD-1, PRB2) is linked.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub DepressuringAndReliefBlockLinksAreSavedAndLoaded(ByVal prb As Boolean)
+        StartWithNewCase()
+        Dim bd = "<Utility type='blowdownutility' name='BD-{0}' TargetComponent='Methane;Ethane' MassFlow='2000 kg/h' Pressure='10 bar' Temperature='80 C' ExtraData='0.5 0.5'/>"
+        Dim f = If(prb, AspenPrbCase("1000", "5 bar", "50", 0.9), WriteFile(".hsc", "<HysysCase><Flowsheet name='Main'>" & HysysPackage & "</Flowsheet>" & String.Format(bd, 0) & String.Format(bd, 1) & "</HysysCase>"))
+        Dim links = WriteFile(".xml", "")
+        Dim make As Func(Of ImportSourcesBase) = Function()
+                                                     If prb Then Return New ImportAspenPlus With {.ModelFileName = f, .StreamsOrPRBIndex = 1}
+                                                     Interop.Hysys.Application.GrantLicenceForNextStart()
+                                                     Return New ImportHysysDDU With {.ModelFileName = f}
+                                                 End Function
+        Dim a = make()
+        a.ConstructTable()
+        a.ReadData()
+        a.ChangeSourceAndType("PSV-1", 1, 1)
+        a.CreateXML(links, "")
+        a.Clear()
+        Dim b = make()
+        b.ConstructTable()
+        b.ReadData()
+        Assert.True(b.AnalyzeXML(links))
+        Assert.False(b.IsUniqueSource("PSV-1"))
+        b.ExtractData()
+        b.Clear()
+        AssertValve("PSV-1", 2000, 10, 80, "Methane", 0.5, "Ethane", 0.5)
     End Sub
 
     <Fact>
