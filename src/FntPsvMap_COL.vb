@@ -772,7 +772,8 @@ Public Class PsvComposition
             Return False
         End If
 
-        Dim totCompFrac As Integer = mixedNode.Elements().Count
+        Dim comps = outNode.Elements("MOLEFLOW").Elements("MIXED").Elements()
+        Dim totCompFrac As Integer = comps.Count
         ' With no component elements the caller's array is left as it was, but True is still
         ' returned.
         If totCompFrac > 0 Then
@@ -781,7 +782,7 @@ Public Class PsvComposition
             ReDim molefractions(totCompFrac - 1)
 
             For i As Integer = 0 To totCompFrac - 1
-                molefractions(i) = outNode.ValueForUnit(enFormItemPropertyType.Rate, Common.en_Units.Metric) / totalFlow
+                molefractions(i) = comps.Item(i).ValueForUnit(enFormItemPropertyType.Rate, Common.en_Units.Metric) / totalFlow
             Next i
         End If
 

@@ -128,8 +128,9 @@ Public Class PsvImportTests
     End Sub
 
     ''' <summary>
-    ''' Aspen Plus keeps the reference stream of a scenario on its PSVScenario sheet; only Fire has one.
-    ''' The case is a plain .apw with the safety analysis beside it.
+    ''' Aspen Plus keeps the reference stream of a scenario on its PSVScenario sheet; Fire and Power
+    ''' Failure have one, and Power Failure takes its fractions from it. The case is a plain .apw with
+    ''' the safety analysis beside it.
     ''' </summary>
     <Fact>
     Public Sub AspenPlusSafetyAnalysisImportsReliefValves()
@@ -137,16 +138,21 @@ Public Class PsvImportTests
         Dim dir As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName
         File.WriteAllText(Path.Combine(dir, "case.mdb"), SafetyDb())
         File.WriteAllText(Path.Combine(dir, "case.apw"), "<Tree><Data>" & String.Format(SourceImportTests.AspenComponents, "METHANE", "74-82-8") &
-            "<Streams>" & SourceImportTests.AspenStream("S1", "1", "1 bar", "1", 0.5) & "</Streams>" &
-            "<PSVScenario><node name='Fire'><Input><OVRIDESTREAM value='0'/><STREAMID value='S1'/></Input></node></PSVScenario><Blocks/></Data></Tree>")
+            "<Streams>" & SourceImportTests.AspenStream("S1", "1", "1 bar", "1", 0.5) & SourceImportTests.AspenStream("S2", "1", "1 bar", "1", 0.6) & "</Streams>" &
+            "<PSVScenario><node name='Fire'><Input><OVRIDESTREAM value='0'/><STREAMID value='S1'/></Input></node>" &
+            "<node name='Power Failure'><Input><OVRIDESTREAM value='1'/><REFSTREAMID value='S2'/></Input></node></PSVScenario><Blocks/></Data></Tree>")
         Dim imp As New ImportAspenPlusPSV(Sub(n) Return) With {.ModelFileName = Path.Combine(dir, "case.apw")}
         imp.ConstructTable()
         Assert.True(imp.ReadData())
         Dim warning = String.Format(FnetResources.ResourcesMessage.Message_Inconsistent_SafetyData_Aplus, "V-100 A", "Blocked Outlet")
         Assert.Contains(app.CurrentCase.ErrorMessageManager.ErrorMessages, Function(m) m.Description = warning)
+        Dim power = app.CreateNewScenario()
         imp.SetPSVMap("V-100 A", "Fire", "PSV-A", app.GetCurrentScenario().Name)
+        imp.SetPSVMap("V-100 A", "Power Failure", "PSV-A", power.Name)
         Assert.True(imp.ExtractData())
         AssertLoad(app.GetCurrentScenario(), "PSV-A", 10000, 12, 150, 0.8)
+        Dim pf = power.SourceData.Single(Function(s) s.SourceName = "PSV-A")
+        Assert.Equal({0.6, 0.4}, pf.Composition.FractionArray.Select(Function(f) Math.Round(f, 6)))
         Assert.Equal(10.0, app.GetUnitOps().OfType(Of ReliefValve)().Single().MAWP.Value)
     End Sub
 
