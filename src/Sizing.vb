@@ -165,6 +165,9 @@ Namespace NetworkSolver
                 Dim kn As Double = If(p1 <= 10339, 1.0, (0.02764 * p1 - 1000) / (0.03324 * p1 - 1061))
                 Return area * p1 * kd * kb * kc * kn / 190.5
             End If
+            ' The scenario's source data is flashed at its relieving pressure first: k, Z and the
+            ' inlet temperature come from that flash, whichever scenario is current.
+            sd.Calculate(True, True, False)
             Dim t As Double = If(sd.InletTempSpec = Common.en_TemperatureSpec.Actual, sd.InletTemp.GetValue(Common.en_Units.Metric), sd.Tempincalc.GetValue(Common.en_Units.Metric))
             Dim m As Double = If(sd.VapourMolWt.Value > 0, sd.VapourMolWt.Value, sd.MolWt)
             If Common.IsEmpty(t) OrElse m <= 0 Then Return Common.Empty

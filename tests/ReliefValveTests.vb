@@ -117,6 +117,27 @@ Public Class ReliefValveTests
         Assert.Equal(99, n.Valve2.SrcData.OutletTemperature.GetValue(M), 6)
     End Sub
 
+    <Fact>
+    Public Sub ReRatingANonCurrentScenarioFlashesItsSourceData()
+        Dim app = StartWithNewCase()
+        app.CreateNewComponent(New Component(1, 16.043, "Methane", "74-82-8", "HC", 0, 35.7, 0, 0, 0, 0, 111.7, 0.011, 0.011, 45.99, 1, 300, 190.56, 0.099, 0.099, -32767, -32767, 19.5, 802600))
+        Dim scen2 = app.CreateNewScenario()
+        Dim v = ValveJ(app).Valve1
+        Dim sd2 = scen2.GetSourceData(v.UID)
+        For Each s In app.GetScenarios()
+            s.GetSourceData(v.UID).Composition(0) = 1.0
+        Next
+        sd2.Contingency = en_Contingency.Fire
+        app.CurrentCase.UpdateRatedFlowForAllSourcesAllScenarios(True)
+        ' The fire scenario is not current: its own flash at 11.89 bar gives k of methane, not
+        ' the C = 0.0239 of k unknown, so it rates as it does once it is current.
+        Assert.InRange(sd2.CpCvRatio.Value, 1.2, 1.35)
+        Dim w2 As Double = sd2.RatedFlow.GetValue(M)
+        app.CurrentCase.CurrentScenario = scen2
+        v.UpdateValues()
+        Assert.Equal(w2, sd2.RatedFlow.GetValue(M), 1)
+    End Sub
+
     ''' <summary>
     ''' A pipe into the separator with results: 360 kgmole/h, 90% vapour (mol weight 20,
     ''' 5 kg/m3, 0.01 cP), 10% liquid (100, 700 kg/m3).
