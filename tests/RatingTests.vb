@@ -63,6 +63,29 @@ Public Class RatingTests
     End Sub
 
     <Fact>
+    Public Sub AIVScreeningFlagsThePipeOfALoudValveFromTheEngineLevel()
+        Dim n As TestNetwork = Nothing
+        Dim app = Build(n)
+        app.GetSolver().DoAIVScreening = True
+        app.GetSolver().AIVScreeningSelection = Common.en_AIVScreeningSelection.FixedAPI
+        n.Pipe1.HasAIVFailurePoints = True
+        n.Valve1.SrcData.MassFlow.Value = 50000
+        n.Valve1.SrcData.InletPressure.Value = 40
+        n.Valve2.SrcData.MassFlow.Value = 5000
+        n.Valve2.SrcData.InletPressure.Value = 10
+        app.GetSolver().RunRating()
+        ' API 521: PWL = 10 log10[(dP/P1)^3.6 W^2 (T/MW)^1.2] + 126.1 at valve 1's back pressure,
+        ' over the fixed 155 dB limit; valve 2's small drop and flow stay under it.
+        Dim ratio As Double = 1 - n.Valve1.SrcData.PresCalc.Value / 40
+        Dim pwl As Double = 10 * Math.Log10(ratio ^ 3.6 * (50000 / 3600.0) ^ 2 * (313.15 / 16.043) ^ 1.2) + 126.1
+        Assert.Equal(pwl, n.Pipe1.ResObj.SPL(0).Value, 3)
+        Assert.True(pwl > 155, Errors(app))
+        Assert.InRange(n.Pipe2.ResObj.SPL(0).Value, 100, 155)
+        Assert.Equal(Common.en_ScreeningResult.ScreeningConcern, n.Pipe1.ResObj.ProbAIV)
+        Assert.Equal(Common.en_ScreeningResult.ScreeningOk, n.Pipe2.ResObj.ProbAIV)
+    End Sub
+
+    <Fact>
     Public Sub DesignEnlargesAPipeTooSmallForTheMachLimit()
         Dim n As TestNetwork = Nothing
         Dim app = Build(n)

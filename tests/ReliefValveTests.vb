@@ -100,11 +100,18 @@ Public Class ReliefValveTests
         For Each v In {n.Valve1, n.Valve2}
             v.SrcData.Composition(0) = 1.0
             v.SrcData.MassFlow.SetValue(M, 10000)
+            v.SrcData.InletTemp.SetValue(M, If(v Is n.Valve1, 40, 60))
         Next
         app.GetSolver().RunRating()
         Dim s = app.GetCurrentScenario()
         Dim t1 = s.GetResult(n.Pipe1.UID).Temperature(0).GetValue(M)
         Assert.InRange(t1, 0, 90)
+        ' Each valve's pipe starts at its valve's outlet temperature, worked out from the relieving
+        ' state (not the 25 C estimate); the header after the tee lies between the two.
+        Dim t2 = s.GetResult(n.Pipe2.UID).Temperature(0).GetValue(M), tHeader = s.GetResult(n.Header.UID).Temperature(0).GetValue(M)
+        Assert.InRange(t1, 37, 40.01)
+        Assert.InRange(t2, 57, 60.01)
+        Assert.InRange(tHeader, t1 + 1, t2 - 1)
         ' A temperature not calculated (-32767) leaves the source as it was.
         s.GetResult(n.Pipe2.UID).Temperature(0).InternalValue = Empty
         ' Stale source temperatures, set without clearing the results.

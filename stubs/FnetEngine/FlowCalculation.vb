@@ -6,6 +6,7 @@
 ' compressible-flow (Darcy-Weisbach) pipe equation. Two-phase: Wilson K-values with Rachford-Rice,
 ' liquid volumes from the standard densities (Rackett where none is given), liquid viscosity
 ' log10(mu[cP]) = ViscA (1/T - 1/ViscB), and the homogeneous (no-slip) pipe flow model.
+' A valve's isenthalpic expansion uses the residual enthalpy of the same virial equation.
 Option Strict Off
 Option Explicit On
 
@@ -105,6 +106,34 @@ Namespace FnetEngine
             Dim b0 As Double = 0.083 - 0.422 / Math.Pow(tr, 1.6)
             Dim b1 As Double = 0.139 - 0.172 / Math.Pow(tr, 4.2)
             Return Math.Max(0.3, 1.0 + m_RealFraction * (b0 + m_Omega * b1) * pr / tr)
+        End Function
+
+        ''' <summary>
+        ''' Residual molar enthalpy (real less ideal gas), J/kmol, of the same virial equation:
+        ''' R Tc Pr (B0 - Tr dB0/dTr + w (B1 - Tr dB1/dTr)).
+        ''' </summary>
+        Public Function ResidualEnthalpy(ByVal p As Double, ByVal t As Double) As Double
+            If m_RealFraction <= 0 OrElse m_Tpc <= 0 Then Return 0
+            Dim tr As Double = t / m_Tpc
+            Dim b0 As Double = 0.083 - 1.097 / Math.Pow(tr, 1.6)
+            Dim b1 As Double = 0.139 - 0.894 / Math.Pow(tr, 4.2)
+            Return m_RealFraction * R * m_Tpc * p / m_Ppc * (b0 + m_Omega * b1)
+        End Function
+
+        ''' <summary>
+        ''' Temperature (K) after an isenthalpic expansion (a valve) from p1 (Pa) and t1 (K) to p2,
+        ''' by successive substitution from the estimate tStart: the ideal-gas enthalpy change
+        ''' (heat capacity at the mean temperature) balances the change of residual enthalpy.
+        ''' </summary>
+        Public Function IsenthalpicTemperature(ByVal p1 As Double, ByVal t1 As Double, ByVal p2 As Double, ByVal tStart As Double) As Double
+            Dim h1 As Double = ResidualEnthalpy(p1, t1)
+            Dim t As Double = If(tStart > 0, tStart, t1)
+            For it As Integer = 1 To 100
+                Dim tNext As Double = t1 + (h1 - ResidualEnthalpy(p2, t)) / CpMolar((t1 + t) / 2)
+                If Math.Abs(tNext - t) < 0.0001 Then Return tNext
+                t = tNext
+            Next
+            Return t
         End Function
 
         ''' <summary>

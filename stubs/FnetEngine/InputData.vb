@@ -369,7 +369,7 @@ Namespace FnetEngine
         Public CompressibleTransition As Double
         Public MABP As Double
         Public MassFlow As Double
-        ''' <summary>-32767 = calculate.</summary>
+        ''' <summary>Starting estimate of the outlet temperature the engine works out; -32767 = none.</summary>
         Public OutTemperatureSpec As Double
         Public RatedMassFlow As Double
         ''' <summary>Pressure at the upstream end of the inlet line.</summary>

@@ -4,6 +4,9 @@
 ' as an error). A pipe whose fluid is part liquid at either end is taken as homogeneous
 ' two-phase flow, every other pressure drop as single-phase gas flow; heat transfer is not
 ' modelled. The flow calculation itself is in FlowCalculation.vb.
+' A source's outlet temperature comes from an isenthalpic expansion of its relieving state to
+' its back pressure (the march is repeated until these settle), and with AIV on each source
+' sends its sound power level (API 521) down the pipes.
 Option Strict Off
 Option Explicit On
 
@@ -75,6 +78,8 @@ Namespace FnetEngine
         Friend Rated As Double
         Friend MCp As Double
         Friend MCpT As Double
+        ''' <summary>Sound power of the sources upstream, 10^(PWL/10) with PWL in dB.</summary>
+        Friend Power As Double
 
         Friend Sub New(ByVal nComp As Integer)
             ReDim Moles(nComp - 1)
@@ -90,6 +95,8 @@ Namespace FnetEngine
             Rated += other.Rated * scale
             MCp += other.MCp * scale
             MCpT += other.MCpT * scale
+            ' Sound powers add where flows meet; a bleed's offtake takes none of it.
+            Power += other.Power
         End Sub
 
         ''' <summary>Mixed temperature, K.</summary>
@@ -293,6 +300,11 @@ Namespace FnetEngine
         Private ReadOnly m_PDown As New Dictionary(Of FntPipe, Double)
         ''' <summary>Static pressure (Pa) at the upstream end of each pipe.</summary>
         Private ReadOnly m_PUp As New Dictionary(Of FntPipe, Double)
+        ''' <summary>Outlet temperature (K) and sound power (as FntStream.Power) of each source from the latest march.</summary>
+        Private ReadOnly m_SourceT As New Dictionary(Of FntSource, Double)
+        Private ReadOnly m_SourcePower As New Dictionary(Of FntSource, Double)
+        ''' <summary>True while a march only settles the source outlet states: no messages, chokes or source results.</summary>
+        Private m_Quiet As Boolean
 
         Friend Sub New(ByVal app As Application, ByVal solver As FntSolver, ByVal topo As FntTopology)
             m_App = app
@@ -370,8 +382,8 @@ Namespace FnetEngine
         End Function
 
         ''' <summary>
-        ''' Inlet temperature (K) of a source; its outlet temperature is the specified one, else the
-        ''' same (ideal gas, isenthalpic valve).
+        ''' The first estimate (K) of a source's outlet temperature: the one sent, else its inlet
+        ''' temperature. UpdateSources then works it out.
         ''' </summary>
         Private Shared Function SourceOutletTemperature(ByVal src As FNetActXSourceInputData) As Double
             If IsSet(src.OutTemperatureSpec) Then Return KFrom(src.OutTemperatureSpec)
@@ -386,7 +398,26 @@ Namespace FnetEngine
 #End Region
 
 #Region "Run"
+        ''' <summary>
+        ''' Solves the network. A source's outlet temperature depends on the back pressure it
+        ''' discharges against: the march is repeated quietly until the source outlet states
+        ''' settle, then made once more in full.
+        ''' </summary>
         Friend Sub Run()
+            m_Quiet = True
+            For pass As Integer = 1 To 10
+                March()
+                If Not UpdateSources() Then Exit For
+            Next
+            m_Quiet = False
+            March()
+        End Sub
+
+        ''' <summary>
+        ''' One march: flows from the sources, pressures from the tips upstream, then (unless
+        ''' quiet) the source results.
+        ''' </summary>
+        Private Sub March()
             ' Flows: upstream pipes first.
             For i As Integer = m_Topo.Pipes.Count - 1 To 0 Step -1
                 m_Solver.CheckHalt()
@@ -400,7 +431,7 @@ Namespace FnetEngine
                 Dim link As FntLink = tip.Ports(0)
                 If Not m_Topo.DownEnd.ContainsKey(link.Pipe) Then Continue For
                 m_PDown(link.Pipe) = pOut + TipLoss(tip, link.Pipe, pOut)
-                m_Solver.Trace(String.Format("Tip {0}: outlet {1:G6} bar, inlet {2:G6} bar", tip.Name, ToPressure(pOut), ToPressure(m_PDown(link.Pipe))))
+                If Not m_Quiet Then m_Solver.Trace(String.Format("Tip {0}: outlet {1:G6} bar, inlet {2:G6} bar", tip.Name, ToPressure(pOut), ToPressure(m_PDown(link.Pipe))))
             Next
             Dim count As Integer = 0
             For Each pipe As FntPipe In m_Topo.Pipes
@@ -412,6 +443,7 @@ Namespace FnetEngine
                 Dim up As FntNode = m_Topo.UpNode(pipe)
                 If up IsNot Nothing Then SolveNode(up, pipe)
             Next
+            If m_Quiet Then Exit Sub
             For Each op As FntUnitOp In m_App.ReliefValves.Items
                 SourceResult(DirectCast(op, FntSource))
             Next
@@ -419,6 +451,35 @@ Namespace FnetEngine
                 SourceResult(DirectCast(op, FntSource))
             Next
         End Sub
+
+        ''' <summary>
+        ''' Each active source's outlet state at the back pressure of the latest march: its outlet
+        ''' temperature by an isenthalpic expansion from its inlet temperature (an actual one only)
+        ''' and relieving pressure and, with AIV on, its sound power level by the correlation of
+        ''' API 521 (Carucci-Mueller) PWL = 10 log10[(dP/P1)^3.6 W^2 (T/MW)^1.2] + 126.1, W the
+        ''' rated or the required flow (AIVFlowBasis) in kg/s, T the inlet temperature in K. True
+        ''' when an outlet temperature moved by more than 0.01 K.
+        ''' </summary>
+        Private Function UpdateSources() As Boolean
+            Dim moved As Boolean = False
+            For Each op As FntUnitOp In m_App.ReliefValves.Items.Concat(m_App.ControlValves.Items)
+                Dim src As FntSource = DirectCast(op, FntSource)
+                Dim d As FNetActXSourceInputData = src.SourceData
+                Dim link As FntLink = Nothing, s As FntStream = Nothing
+                If Not IsActive(src) OrElse Not IsSet(d.ReliefPressure) OrElse Not IsSet(d.TemperatureSpec) OrElse d.TemperatureSpecType <> 0 Then Continue For
+                If Not src.Ports.TryGetValue(0, link) OrElse Not m_PUp.ContainsKey(link.Pipe) OrElse m_Topo.UpNode(link.Pipe) IsNot src Then Continue For
+                If Not m_Streams.TryGetValue(link.Pipe, s) OrElse s Is Nothing Then Continue For
+                Dim p1 As Double = PaFrom(d.ReliefPressure), t1 As Double = KFrom(d.TemperatureSpec), p2 As Double = m_PUp(link.Pipe)
+                Dim fl As FntFluid = Fluid(s)
+                m_SourceT(src) = fl.IsenthalpicTemperature(p1, t1, p2, s.Temperature)
+                If Math.Abs(m_SourceT(src) - s.Temperature) > 0.01 Then moved = True
+                Dim w As Double = If(m_Data.AIVFlowBasis = 0, s.Rated, s.Mass)
+                If m_Data.EnableAIVCalculation AndAlso p1 > p2 AndAlso w > 0 Then
+                    m_SourcePower(src) = 10 ^ 12.61 * ((p1 - p2) / p1) ^ 3.6 * w * w * (t1 / fl.MolWt) ^ 1.2
+                End If
+            Next
+            Return moved
+        End Function
 
         ''' <summary>
         ''' What leaves a node through its outlet: an active source's flow, or the sum of the
@@ -430,7 +491,11 @@ Namespace FnetEngine
                 If Not IsActive(src) Then Return Nothing
                 Dim d As FNetActXSourceInputData = src.SourceData
                 Dim rated As Double = If(IsSet(d.RatedMassFlow) AndAlso d.RatedMassFlow > 0, d.RatedMassFlow, d.MassFlow)
-                Return SourceStream(d, KgsFrom(d.MassFlow), KgsFrom(rated), SourceOutletTemperature(d))
+                Dim t As Double
+                If Not m_SourceT.TryGetValue(src, t) Then t = SourceOutletTemperature(d)
+                Dim s As FntStream = SourceStream(d, KgsFrom(d.MassFlow), KgsFrom(rated), t)
+                m_SourcePower.TryGetValue(src, s.Power)
+                Return s
             End If
             Dim sum As FntStream = Nothing
             For Each link As FntLink In m_Topo.InletPipes(node)
@@ -504,7 +569,7 @@ Namespace FnetEngine
             End If
             m_PDown(pipe) = r.OutletPressure
             m_PUp(pipe) = r.InletPressure
-            If r.Choked Then
+            If r.Choked AndAlso Not m_Quiet Then
                 Dim downLink As FntLink = pipe.Ends(m_Topo.DownEnd(pipe))
                 Dim st As FntGasState = fl.State(r.OutletPressure, tOut)
                 Dim ch As ChokeResult
@@ -520,7 +585,7 @@ Namespace FnetEngine
                 If m_Data.CheckChokedFlow <> 0 Then m_Solver.Message(1, "Choke", "Flow is choked at the outlet of pipe " & pipe.Name & ".")
             End If
             FillPipeResult(pipe, s, fl, geo, r, tIn, tOut, tp)
-            m_Solver.Trace(String.Format("Pipe {0}: {1:G6} kg/h, inlet {2:G6} bar, outlet {3:G6} bar", pipe.Name, ToMassFlow(s.Mass),
+            If Not m_Quiet Then m_Solver.Trace(String.Format("Pipe {0}: {1:G6} kg/h, inlet {2:G6} bar, outlet {3:G6} bar", pipe.Name, ToMassFlow(s.Mass),
                                          ToPressure(r.InletPressure), ToPressure(r.OutletPressure)))
         End Sub
 
@@ -575,6 +640,7 @@ Namespace FnetEngine
                 er.RhoV2 = rho * v * v
                 er.RhoV2Used = rho * vUsed * vUsed
                 er.VapourFraction = If(twoPh, sp.VapourFraction, 1.0)
+                If s.Power > 0 Then er.SPL = 10 * Math.Log10(s.Power)
                 res.EndResults(e) = er
                 des.EndResults(e) = er
                 ' Phase slots: 0 overall, 1 vapour, 2 liquid, 3 aqueous, 4 all liquid.
@@ -866,6 +932,7 @@ Namespace FnetEngine
                 res.DensityOutlet = st.Density
                 res.TempOutLet = ToTemperature(s.Temperature)
                 res.VaporFraction = TwoPhase(s).Split(p, s.Temperature).VapourFraction
+                If s.Power > 0 Then res.SPL = 10 * Math.Log10(s.Power)
                 Dim inlet As FntInletLineState = RateInletLine(src)
                 res.StaticInletPipePresDrop = src.InletLine.StaticInletPipePresDrop
                 res.TotalInletPipePresDrop = src.InletLine.TotalInletPipePresDrop
@@ -891,6 +958,7 @@ Namespace FnetEngine
                 v.VelocityInlet = res.VelocityInlet
                 v.VelocityUsedInlet = res.VelocityUsedInlet
                 v.VaporFraction = res.VaporFraction
+                v.SPL = res.SPL
                 DirectCast(src, FntControlValve).Result = v
             End If
         End Sub

@@ -5,6 +5,8 @@
 ' calculation (FnetEngine.FntFlowCalculation, isothermal compressible flow, Darcy-Weisbach with
 ' Chen or Round friction); stream properties come from the solver's property package.
 ' SI units (Pa, K, kg/s, m) as the Hydraulics unit set gives them.
+' In steady state a source's outlet temperature comes from an isenthalpic expansion of its
+' relieving state to its back pressure, repeated until it settles.
 
 Imports System.Collections.Generic
 Imports AspenTech.Hydraulics.Data
@@ -111,6 +113,8 @@ Namespace Global.AspenTech.Hydraulics.Framework
         Private ReadOnly m_SepOut As Dictionary(Of Separator, HydMix)
         ''' <summary>True when the solve fills the streams (False for a pressure-only trial).</summary>
         Private m_Fill As Boolean
+        ''' <summary>Outlet temperature (K) of each source at the back pressure of the latest march (steady state).</summary>
+        Private ReadOnly m_SourceT As New Dictionary(Of SourceUnitOp, Double)
 #End Region
 
         Friend Sub New(ByVal net As Network, ByVal solver As SolverBase, ByVal sepOut As Dictionary(Of Separator, HydMix))
@@ -227,7 +231,12 @@ Namespace Global.AspenTech.Hydraulics.Framework
                     Dim m As Double = inlet.MassFlowrate.Value
                     If IsSet(m) AndAlso m > 0 Then
                         Dim src As SourceUnitOp = CType(u, SourceUnitOp)
-                        Dim t As Double = If(IsSet(src.OutletTemperature.Value) AndAlso src.OutletTemperature.Value > 0, src.OutletTemperature.Value, inlet.GetPhaseByID(0).Temperature.Value)
+                        ' A dynamic step is fed at the valve's outlet temperature. In steady state the
+                        ' outlet temperature sent is only the first estimate (SourceTemperatures).
+                        Dim t As Double = inlet.GetPhaseByID(0).Temperature.Value
+                        If m_SepOut Is Nothing AndAlso Not m_SourceT.TryGetValue(src, t) Then
+                            t = If(IsSet(src.OutletTemperature.Value) AndAlso src.OutletTemperature.Value > 0, src.OutletTemperature.Value, inlet.GetPhaseByID(0).Temperature.Value)
+                        End If
                         s = MakeMix(Fractions(inlet.GetPhaseByID(0)), m, t)
                     End If
                 ElseIf TypeOf u Is Separator AndAlso m_SepOut IsNot Nothing AndAlso m_SepOut.ContainsKey(CType(u, Separator)) Then
@@ -261,6 +270,24 @@ Namespace Global.AspenTech.Hydraulics.Framework
 
         Private Shared Function Val0(ByVal v As Double) As Double
             Return If(IsSet(v), v, 0)
+        End Function
+
+        ''' <summary>
+        ''' Steady state: each source's outlet temperature by an isenthalpic expansion from its
+        ''' relieving pressure and inlet temperature to the back pressure of the latest march.
+        ''' True when one moved by more than 0.01 K.
+        ''' </summary>
+        Private Function SourceTemperatures() As Boolean
+            Dim moved As Boolean = False
+            If m_SepOut IsNot Nothing Then Return False
+            For Each u As UnitOp In m_Order
+                Dim src As SourceUnitOp = TryCast(u, SourceUnitOp)
+                If src Is Nothing OrElse m_Flow(u) Is Nothing OrElse Not IsSet(src.ReliefPressure.Value) Then Continue For
+                Dim inlet As IPort = u.PortCollection(ValvePort.Inlet)
+                m_SourceT(src) = Fluid(m_Flow(u)).IsenthalpicTemperature(src.ReliefPressure.Value, inlet.FlowStream.GetPhaseByID(0).Temperature.Value, m_P(inlet), m_Flow(u).Temperature)
+                If Math.Abs(m_SourceT(src) - m_Flow(u).Temperature) > 0.01 Then moved = True
+            Next
+            Return moved
         End Function
 #End Region
 
@@ -554,8 +581,15 @@ Namespace Global.AspenTech.Hydraulics.Framework
 #Region "Run"
         ''' <summary>Solves the network in steady state at the pushed boundary conditions.</summary>
         Friend Sub Run()
-            m_Fill = True
             Analyse()
+            ' The source outlet temperatures depend on the back pressures: flows and pressures
+            ' are repeated without filling until they settle.
+            For pass As Integer = 1 To 10
+                Flows()
+                Pressures()
+                If Not SourceTemperatures() Then Exit For
+            Next
+            m_Fill = True
             Flows()
             Pressures()
             FillPorts()
