@@ -100,11 +100,18 @@ Public Class ReliefValveTests
         For Each v In {n.Valve1, n.Valve2}
             v.SrcData.Composition(0) = 1.0
             v.SrcData.MassFlow.SetValue(M, 10000)
+            v.SrcData.InletTemp.SetValue(M, If(v Is n.Valve1, 40, 60))
         Next
         app.GetSolver().RunRating()
         Dim s = app.GetCurrentScenario()
         Dim t1 = s.GetResult(n.Pipe1.UID).Temperature(0).GetValue(M)
         Assert.InRange(t1, 0, 90)
+        ' Each valve's pipe starts at its valve's outlet temperature, worked out from the relieving
+        ' state (not the 25 C estimate); the header after the tee lies between the two.
+        Dim t2 = s.GetResult(n.Pipe2.UID).Temperature(0).GetValue(M), tHeader = s.GetResult(n.Header.UID).Temperature(0).GetValue(M)
+        Assert.InRange(t1, 37, 40.01)
+        Assert.InRange(t2, 57, 60.01)
+        Assert.InRange(tHeader, t1 + 1, t2 - 1)
         ' A temperature not calculated (-32767) leaves the source as it was.
         s.GetResult(n.Pipe2.UID).Temperature(0).InternalValue = Empty
         ' Stale source temperatures, set without clearing the results.
@@ -115,6 +122,27 @@ Public Class ReliefValveTests
         app.CurrentCase.UpdateSrcOutTempForAllSourcesAllScenarios()
         Assert.Equal(t1, n.Valve1.SrcData.OutletTemperature.GetValue(M), 6)
         Assert.Equal(99, n.Valve2.SrcData.OutletTemperature.GetValue(M), 6)
+    End Sub
+
+    <Fact>
+    Public Sub ReRatingANonCurrentScenarioFlashesItsSourceData()
+        Dim app = StartWithNewCase()
+        app.CreateNewComponent(New Component(1, 16.043, "Methane", "74-82-8", "HC", 0, 35.7, 0, 0, 0, 0, 111.7, 0.011, 0.011, 45.99, 1, 300, 190.56, 0.099, 0.099, -32767, -32767, 19.5, 802600))
+        Dim scen2 = app.CreateNewScenario()
+        Dim v = ValveJ(app).Valve1
+        Dim sd2 = scen2.GetSourceData(v.UID)
+        For Each s In app.GetScenarios()
+            s.GetSourceData(v.UID).Composition(0) = 1.0
+        Next
+        sd2.Contingency = en_Contingency.Fire
+        app.CurrentCase.UpdateRatedFlowForAllSourcesAllScenarios(True)
+        ' The fire scenario is not current: its own flash at 11.89 bar gives k of methane, not
+        ' the C = 0.0239 of k unknown, so it rates as it does once it is current.
+        Assert.InRange(sd2.CpCvRatio.Value, 1.2, 1.35)
+        Dim w2 As Double = sd2.RatedFlow.GetValue(M)
+        app.CurrentCase.CurrentScenario = scen2
+        v.UpdateValues()
+        Assert.Equal(w2, sd2.RatedFlow.GetValue(M), 1)
     End Sub
 
     ''' <summary>
