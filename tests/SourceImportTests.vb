@@ -84,27 +84,6 @@ Public Class SourceImportTests
     End Sub
 
     <Fact>
-    Public Sub TextImportLinksAreSavedAndLoaded()
-        StartWithNewCase()
-        Dim f = TextCase("S1" & vbLf & "1000" & vbLf & "50" & vbLf & "5" & vbLf & "0.9" & vbLf & "0.1")
-        Dim links = WriteFile(".xml", "")
-        Dim a As New ImportText With {.ModelFileName = f}
-        a.ConstructTable()
-        a.ReadData()
-        a.ChangeSourceAndType("PSV-1", 1, 1)
-        a.CreateXML(links, "Text")
-        a.Clear()
-        Dim b As New ImportText With {.ModelFileName = f}
-        b.ConstructTable()
-        b.ReadData()
-        Assert.True(b.AnalyzeXML(links))
-        Assert.False(b.IsUniqueSource("PSV-1"))
-        b.ExtractData()
-        b.Clear()
-        AssertValve("PSV-1", 2000, 10, 80, "Methane", 0.5, "Ethane", 0.5)
-    End Sub
-
-    <Fact>
     Public Sub TextImportErrorPaths()
         StartWithNewCase()
         ' A truncated file is an unsupported format.
@@ -244,19 +223,22 @@ Public Class SourceImportTests
     End Sub
 
     ''' <summary>
-    ''' The link sets of HYSYS depressuring utilities and of Aspen Plus relief blocks are saved and
-    ''' loaded back into their own buffers; the second row (BD-1, PRB2) is linked.
+    ''' The link sets of text streams, HYSYS depressuring utilities and Aspen Plus relief blocks
+    ''' are saved and loaded back into their own buffers; the second row (S2, BD-1, PRB2) is linked.
     ''' </summary>
     <Theory>
-    <InlineData(False)>
-    <InlineData(True)>
-    Public Sub DepressuringAndReliefBlockLinksAreSavedAndLoaded(ByVal prb As Boolean)
+    <InlineData("Text")>
+    <InlineData("DDU")>
+    <InlineData("PRBs")>
+    Public Sub ImportLinksAreSavedAndLoaded(ByVal kind As String)
         StartWithNewCase()
         Dim bd = "<Utility type='blowdownutility' name='BD-{0}' TargetComponent='Methane;Ethane' MassFlow='2000 kg/h' Pressure='10 bar' Temperature='80 C' ExtraData='0.5 0.5'/>"
-        Dim f = If(prb, AspenPrbCase("1000", "5 bar", "50", 0.9), WriteFile(".hsc", "<HysysCase><Flowsheet name='Main'>" & HysysPackage & "</Flowsheet>" & String.Format(bd, 0) & String.Format(bd, 1) & "</HysysCase>"))
+        Dim f = If(kind = "Text", TextCase("S1" & vbLf & "1000" & vbLf & "50" & vbLf & "5" & vbLf & "0.9" & vbLf & "0.1"),
+                If(kind = "PRBs", AspenPrbCase("1000", "5 bar", "50", 0.9), WriteFile(".hsc", "<HysysCase><Flowsheet name='Main'>" & HysysPackage & "</Flowsheet>" & String.Format(bd, 0) & String.Format(bd, 1) & "</HysysCase>")))
         Dim links = WriteFile(".xml", "")
         Dim make As Func(Of ImportSourcesBase) = Function()
-                                                     If prb Then Return New ImportAspenPlus With {.ModelFileName = f, .StreamsOrPRBIndex = 1}
+                                                     If kind = "Text" Then Return New ImportText With {.ModelFileName = f}
+                                                     If kind = "PRBs" Then Return New ImportAspenPlus With {.ModelFileName = f, .StreamsOrPRBIndex = 1}
                                                      Interop.Hysys.Application.GrantLicenceForNextStart()
                                                      Return New ImportHysysDDU With {.ModelFileName = f}
                                                  End Function
@@ -264,7 +246,7 @@ Public Class SourceImportTests
         a.ConstructTable()
         a.ReadData()
         a.ChangeSourceAndType("PSV-1", 1, 1)
-        a.CreateXML(links, "")
+        a.CreateXML(links, kind)
         a.Clear()
         Dim b = make()
         b.ConstructTable()
