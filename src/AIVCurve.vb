@@ -40,6 +40,7 @@ Public Class AIVCurve
                 ' Each point is cloned so the two curves never share point objects.
                 m_Points.Add(DirectCast(AIVPts.Clone, AIVCurvePt))
             Next
+            Return True
         Else
             Return False
         End If
