@@ -46,6 +46,7 @@ Public Class AIVCurvePt
             ' stored numbers exactly.
             m_DiaOverThickness.InternalValue = srcAIVCurvePt.m_DiaOverThickness.InternalValue
             m_SoundPowerLevel.InternalValue = srcAIVCurvePt.m_SoundPowerLevel.InternalValue
+            Return True
         Else
             Return False
         End If
