@@ -345,10 +345,10 @@ Public Class APropOptionList
                 ByVal optionIndex As Integer) _
                 As String
         ' typeIndex only gates the lookup. The name comes from the full m_Options list by
-        ' position, not from that type's map entry. Only positions 1 to 74 pass, so "Amines" at 0
-        ' and "Wilson" at 75 return an empty string.
+        ' position, not from that type's map entry. Positions 0 to 75 pass, from "Amines" at 0
+        ' to "Wilson" at 75.
         If (typeIndex > 0 And typeIndex < 16) _
-                AndAlso (optionIndex > 0 And optionIndex < 75) Then
+                AndAlso (optionIndex >= 0 And optionIndex <= 75) Then
 
             Return m_Options(optionIndex).Name
         Else
@@ -360,8 +360,8 @@ Public Class APropOptionList
     Public Function GetFreeWaterOptionName( _
                 ByVal optionIndex As Integer) _
                 As String
-        ' Only positions 1 to 4 pass, so "IAPWS-95" at 0 and "SYSOP0" at 5 return an empty string.
-        If optionIndex > 0 And optionIndex < 5 Then
+        ' Positions 0 to 5 pass, from "IAPWS-95" at 0 to "SYSOP0" at 5.
+        If optionIndex >= 0 And optionIndex <= 5 Then
             Return m_FreeWaterOptions(optionIndex).Name
         Else
             Return ""
