@@ -19,9 +19,11 @@ Public Class AspenPropertyPackage
     End Function
 
     Public Function IsAspenPropertiesPresent() As Boolean
-        If Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(m_ApropDocument + m_SupportedVersion) Is Nothing Then
-            Return False
-        End If
+        Using key As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.ClassesRoot.OpenSubKey(m_ApropDocument + m_SupportedVersion)
+            If key Is Nothing Then
+                Return False
+            End If
+        End Using
         Return True
     End Function
 
