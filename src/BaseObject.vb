@@ -229,6 +229,8 @@ Partial Public MustInherit Class BaseObject : Implements INotifyPropertyChanged,
         Dim value As Object = Nothing
         pi = Nothing
         While (index < propertyList.Length)
+            pi = Nothing
+            value = Nothing
             If pobj IsNot Nothing Then
                 pi = pobj.GetType.GetProperty(propertyList(index))
 
@@ -262,7 +264,7 @@ Partial Public MustInherit Class BaseObject : Implements INotifyPropertyChanged,
             ElseIf pi.CanWrite Then
                 If pi.PropertyType.IsEnum Then
                     If System.Enum.Parse(pi.PropertyType, CType(propertyValue, String), True) IsNot Nothing Then
-                        pi.SetValue(pobj, System.Enum.Parse(pi.PropertyType, CType(propertyValue, String)), Nothing)
+                        pi.SetValue(pobj, System.Enum.Parse(pi.PropertyType, CType(propertyValue, String), True), Nothing)
                     End If
                 ElseIf pi.PropertyType.Equals(GetType(Double)) OrElse pi.PropertyType.Equals(GetType(Integer)) Then
 
