@@ -35,9 +35,14 @@ Friend Class BinaryCaseReader
         Dim headerFilePath As String = Path.Combine(tmpFolderPath, ZippedBinaryHeaderFileName)
         If (File.Exists(headerFilePath)) Then
             caseSoftwareVersion = New FlareSystemVersion
-            Using hdrStream As New FileStream(headerFilePath, FileMode.Open, FileAccess.Read)
-                caseSoftwareVersion.ReadFromFile(hdrStream)
-            End Using
+            Try
+                Using hdrStream As New FileStream(headerFilePath, FileMode.Open, FileAccess.Read)
+                    caseSoftwareVersion.ReadFromFile(hdrStream)
+                End Using
+            Catch
+                IO.Directory.Delete(tmpFolderPath, True)
+                Throw
+            End Try
         End If
         'Case Version checking
         If (CaseFileUtility.CaseInNewerVersion(caseSoftwareVersion, New FlareSystemVersion())) Then
@@ -64,10 +69,6 @@ Friend Class BinaryCaseReader
             Return Nothing
         End Try
 
-
-        If currentCase Is Nothing Then
-            Return Nothing
-        End If
 
         If currentCase Is Nothing Then
             IO.Directory.Delete(tmpFolderPath, True)
