@@ -19,8 +19,10 @@ Public Class BinaryCaseWriter
         case_directory = IO.Path.GetDirectoryName(filePath)
         backup_file_name = "bkup_" & IO.Path.GetFileName(filePath)
         backup_file_path = IO.Path.Combine(case_directory, backup_file_name)
+        Dim backupMade As Boolean = False
         If File.Exists(filePath) Then
             File.Move(filePath, backup_file_path)
+            backupMade = True
         End If
 
         ' Create temporary files
@@ -46,6 +48,13 @@ Public Class BinaryCaseWriter
 
         Catch ex As Exception
             MessageBox.Show(Resources.Failure_Save)
+            ' Restore the previous case file from the backup
+            If backupMade AndAlso File.Exists(backup_file_path) Then
+                If File.Exists(filePath) Then
+                    File.Delete(filePath)
+                End If
+                File.Move(backup_file_path, filePath)
+            End If
         End Try
 
         ' Clean-up temporary files
