@@ -85,6 +85,7 @@ Namespace CaseReader
                             mFractions(i) = mFractions(i) / dNormTot
                         Next
                     End If
+                    Return True
             End Select
 
         End Function
