@@ -154,7 +154,8 @@ Namespace CaseReader
             Connector.Add(XMLExportUtility.GetElementWithAttribute("Ignored", "Value", mIgnore))
             Connector.Add(XMLExportUtility.GetElementWithAttribute("Length", "Value", mLength))
             ' Degrees are converted back to radians for the old format, e.g. 90 becomes 1.5708.
-            Connector.Add(XMLExportUtility.GetElementWithAttribute("Angle", "Value", mAngle * Math.PI / 180))
+            ' -32767 is written as it is.
+            Connector.Add(XMLExportUtility.GetElementWithAttribute("Angle", "Value", If(mAngle = -32767, -32767.0, mAngle * Math.PI / 180)))
             Connector.Add(XMLExportUtility.GetElementWithAttribute("FittingLossMethod", "Value", mLossMethod))
             Connector.Add(XMLExportUtility.GetElementWithAttribute("TwoPhaseCorrection", "Value", mTwoPhase))
             Connector.Add(XMLExportUtility.GetElementWithAttribute("SwageMethod", "Value", mIncomp))
