@@ -603,7 +603,7 @@ Public Class InletPipe
                     Next
                 End If
             Else
-                val = propVal.Trim.ToString
+                val = CStr(propVal).Trim
             End If
         End If
         ' The -32767 default set in InitializeSimVars is exported as an empty cell.

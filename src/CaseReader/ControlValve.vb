@@ -64,7 +64,7 @@ Public Class ControlValve
                         .Idx = br.ReadLong
                     End With
                 Next
-                mName = New String(br.ReadChars(30)).TrimStart(CChar("#")).Trim
+                mName = New String(br.ReadChars(30)).Trim(CChar("#")).Trim
                 mLocation = New String(br.ReadChars(30)).TrimEnd()
                 mDiameter = br.ReadDouble
                 ' Version 3 records carry one extra integer here. It is read and discarded to keep
