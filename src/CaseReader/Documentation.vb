@@ -242,7 +242,8 @@ Public Class Preferences
                     mExportDefAccess = mTempDir.Trim
                     mTempDir = br.ReadChars(255)
                 End If
-				mPfdFontName = br.ReadChars(255)
+				mTempDir = br.ReadChars(255)
+				mPfdFontName = mTempDir.Trim
 
 				mPfdFontSize = br.ReadSingle()
 				If mSaveXml = 1 Then
