@@ -470,7 +470,7 @@ Namespace CaseReader
             retElem.Add(XMLExportUtility.GetElementWithAttribute("HorizontalPipeMethod", "Value", mHorizontal))
             retElem.Add(XMLExportUtility.GetElementWithAttribute("InclinedPipeMethod", "Value", mInclined))
             retElem.Add(XMLExportUtility.GetElementWithAttribute("VerticalPipeMethod", "Value", mVertical))
-            retElem.Add(XMLExportUtility.GetElementWithAttribute("IgnoreHeadRecovery", "Value", "0"))
+            retElem.Add(XMLExportUtility.GetElementWithAttribute("IgnoreHeadRecovery", "Value", mIgnoreHeadRecovery))
             retElem.Add(XMLExportUtility.GetElementWithAttribute("FrictionFactorMethod", "Value", mFrictionFactor))
             retElem.Add(XMLExportUtility.GetElementWithAttribute("TwoPhaseElements", "Value", mElements))
             retElem.Add(XMLExportUtility.GetElementWithAttribute("DampingFactor", "Value", mDamperProperties))
