@@ -71,13 +71,18 @@ Namespace CaseReader
 
                         zipStream.Close()
 
-                        ' The archive must hold an entry named fnxyy.tmp, and this reader is not
+                        ' The archive must hold an entry named fnxyy.tmp, and this reader is
                         ' given the codepage used for br.
-                        Dim reader As Stream = New ZippedFile(zipFile, "fnxyy.tmp").OpenRead()
-                        Dim inzip As New VB6BinaryReader(reader)
-
-                        ReadDataBlock(inzip, newCase)
-                        zipFile.Delete()
+                        Dim reader As Stream = Nothing
+                        Try
+                            reader = New ZippedFile(zipFile, "fnxyy.tmp").OpenRead()
+                            Using inzip As New VB6BinaryReader(reader, codepage)
+                                ReadDataBlock(inzip, newCase)
+                            End Using
+                        Finally
+                            If reader IsNot Nothing Then reader.Close()
+                            zipFile.Delete()
+                        End Try
                     Else
                         ReadDataBlock(br, newCase)
                     End If
