@@ -204,6 +204,9 @@ Namespace CaseReader
                     mVelSupVap(1) = br.ReadDouble
                     mVapourFraction(0) = br.ReadDouble
                     mVapourFraction(1) = br.ReadDouble
+                    ' The file holds no sonic velocity, so it is marked as not given.
+                    mSpeedOfSound(0) = -32767
+                    mSpeedOfSound(1) = -32767
                     mProbChoked(0) = br.ReadBoolean
                     mProbChoked(1) = br.ReadBoolean
                     mProbMachNo(0) = br.ReadBoolean
