@@ -195,9 +195,9 @@ Namespace CaseReader
                 Dim fnr = New FlarenetFramework.Result(mName, tip.Name)
                 Dim pip = CType(tip.GetConnectionObjectByPosition(ConnectionPosition.AtStartPoint), FlarenetFramework.Pipe)
                 If pip IsNot Nothing AndAlso pip.HasResult Then
-                    ' Pipe names match exactly here, not case-insensitively as in the results loop
+                    ' Pipe names match case-insensitively after trimming, as in the results loop
                     ' above.
-                    Dim r = mResults.Find(Function(res) res.Name = pip.Name)
+                    Dim r = mResults.Find(Function(res) res.Name IsNot Nothing AndAlso res.Name.Trim.ToUpper.Equals(pip.Name.Trim.ToUpper))
 
                     fnr.MolWt.Value = r.mMolwt
                     fnr.RatedFlow.Value = r.mRatedFlow
