@@ -69,6 +69,7 @@ Namespace CaseReader
                             ColumnWidth(i) = br.ReadSingle()
                         Next
                     End If
+                    ReadObject = True
             End Select
 
         End Function
