@@ -79,7 +79,7 @@ Namespace CaseReader
                 Dim p As PropertyInfo = nt.GetProperty(mMappingArray(idx, 1))
                 ' Exclusions match the framework property name, trimmed and case-sensitive. A name
                 ' with no non-public instance field gives f Nothing, which SetObject ignores.
-                If exculdedprops Is Nothing OrElse Not exculdedprops.ToList.Exists(Function(s) s.Trim.Equals(p.Name.Trim)) Then
+                If Not p Is Nothing AndAlso (exculdedprops Is Nothing OrElse Not exculdedprops.ToList.Exists(Function(s) s.Trim.Equals(p.Name.Trim))) Then
                     If Not p Is Nothing Then SetObject(oldcaseobj, p.GetValue(frameworkobj, Nothing), f)
                 End If
             Next
