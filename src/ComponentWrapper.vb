@@ -23,7 +23,7 @@ Public Class ComponentWrapper
                              "CharacteristicVolume", "EnthalpyCoefficients", _
                              "EntropyCoefficient", "AcentricFactor", _
                              "AcentricFactorsrk", "WatsonK", _
-                             "ViscosityCoefficients"}
+                             "ViscosityCoefficients", "HeatOfCombustion"}
     End Function
 #End Region
 
