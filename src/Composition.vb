@@ -242,7 +242,7 @@ Public Class Composition
             'Makes sure that the entered value is positive.
             Message = "Specified value is out of range."
           Else
-            Message = "Please specify a numeric value."
+            Message = String.Empty
           End If
         Else
           'In the case when value is not numeric
@@ -449,7 +449,7 @@ Public Class Composition
         ' This is the light component's mass fraction. In the example above it is 0.5 * 16 / 30 =
         ' 0.267.
         Fraction(idxSmallest) = fractSmallest * FlarenetApplication.Instance.CurrentCase.GetComponents(idxSmallest).MolWt / molwt
-        Fraction(idxLargest) = (1.0 - fractLargest)
+        Fraction(idxLargest) = (1.0 - Fraction(idxSmallest))
       End If
     End If
 
@@ -789,6 +789,7 @@ Public Class Composition
     For ix As Integer = 0 To m_Fractions.Length - 1
       Fraction(ix) = comp.Fraction(ix)
     Next
+    Return True
   End Function
 
   Public Overrides Function Clone() As Object
@@ -1038,7 +1039,7 @@ Public Class Composition
           Dim compIndex As Integer = Integer.Parse(iEl.Name.ToString.Substring(8, iEl.Name.ToString.Length - 8)) - 1
           Dim fi As Integer = currentCase.CompManager.IndexOfImportComp(compIndex)
           If fi <> -32767 Then
-            Dim value As Double = Double.Parse(iEl.Attribute("Value").Value)
+            Dim value As Double = If(String.IsNullOrEmpty(iEl.Attribute("Value").Value), -32767, Double.Parse(iEl.Attribute("Value").Value))
             m_Fractions(fi) = value
           Else
             Throw New Exception(ResourcesMessage.Message_Composition_Mismatch)
