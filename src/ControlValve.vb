@@ -334,7 +334,7 @@ Public Class ControlValve
 
             Next
         Catch ex As System.Exception
-
+            Throw
         End Try
 
         Return xn
