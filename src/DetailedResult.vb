@@ -72,6 +72,7 @@ Public Class DetailedResult
             pr2.CopyFrom(pr)
             m_PointResults.Add(pr2)
         Next
+        Return True
     End Function
 #End Region
 
