@@ -100,6 +100,7 @@ Imports FLARENET.FnetUtilities
       For Each cpt As DpCurvePt In CO.Points
          Points.Add(CType(cpt.Clone(), DpCurvePt))
       Next
+      Return True
    End Function
    Public Overrides Function Clone() As Object
       Dim C As New DpCurve(m_FlareTip)
