@@ -70,6 +70,7 @@ Imports FlarenetFramework.Common
 
         MassFlow.InternalValue = p.MassFlow.InternalValue
         PresDrop.InternalValue = p.PresDrop.InternalValue
+        Return True
 
     End Function
 
