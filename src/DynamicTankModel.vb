@@ -422,7 +422,7 @@ Public Class DynamicTankModel : Inherits BaseObject
         ' The -32767 default marks the initial liquid height as not given.
         Me.m_InitLiqHeight = Me.CreateSimVar(Of Double)(New FlagPackage(True, True, True, True, False, "InitLighHeight"), "InitLighHeight", -32767.0, Common.en_UnitEnum.Length)
         Me.m_IsInitLiqHeightSpecified = Me.CreateSimVar(Of Boolean)(New FlagPackage(True, True, True, True, False, "IsLiqHeightSpecified"), "IsLiqHeightSpecified", False)
-        Me.m_OverallU = Me.CreateSimVar(Of Double)(New FlagPackage(True, True, True, True, False, "OverallU"), "OverallU", 0, Common.en_UnitEnum.HTC)
+        Me.m_OverallU = Me.CreateSimVar(Of Double)(New FlagPackage(True, True, True, True, False, "OverallU"), "OverallU", -32767.0, Common.en_UnitEnum.HTC)
         Me.m_AmbTemp = Me.CreateSimVar(Of Double)(New FlagPackage(True, True, True, True, False, "AmbTemp"), "AmbTemp", 25, Common.en_UnitEnum.Temperature)
         Me.m_MetalThk = Me.CreateSimVar(Of Double)(New FlagPackage(True, True, True, True, False, "MetalThk"), "MetalThk", -32767.0, Common.en_UnitEnum.SmallLength)
         Me.m_InsulationThk = Me.CreateSimVar(Of Double)(New FlagPackage(True, True, True, True, False, "InsulationThk"), "InsulationThk", 0.03, Common.en_UnitEnum.SmallLength)
