@@ -276,7 +276,7 @@ Public Class ExportAccess
 						newTable.Columns.Append(name, ADOX.DataTypeEnum.adVarWChar, length)
 						newTable.Columns(name).Attributes = ADOX.ColumnAttributesEnum.adColNullable
 					Case "Long"
-						newTable.Columns.Append(name, ADOX.DataTypeEnum.adSmallInt, length)
+						newTable.Columns.Append(name, ADOX.DataTypeEnum.adInteger, length)
 						newTable.Columns(name).Attributes = ADOX.ColumnAttributesEnum.adColNullable
 					Case "Integer"
 						newTable.Columns.Append(name, ADOX.DataTypeEnum.adInteger, length)
@@ -286,6 +286,9 @@ Public Class ExportAccess
 			Next
 			cat.Tables.Append(newTable)
 		Next
+		If cat.ActiveConnection IsNot Nothing Then
+			CType(cat.ActiveConnection, ADODB.Connection).Close()
+		End If
 
 	End Sub
 
@@ -369,7 +372,7 @@ Public Class ExportAccess
 							' Empty values are skipped only for Double, Long and Integer columns,
 							' which then stay DBNull because an empty string cannot be converted
 							' to them; text columns still receive the empty string.
-							If Not String.IsNullOrEmpty(val) OrElse Not (column.DataType.Equals(GetType(System.Double)) OrElse column.DataType.Equals(GetType(System.Int64)) OrElse column.DataType.Equals(GetType(System.Int32))) Then
+							If column IsNot Nothing AndAlso (Not String.IsNullOrEmpty(val) OrElse Not (column.DataType.Equals(GetType(System.Double)) OrElse column.DataType.Equals(GetType(System.Int64)) OrElse column.DataType.Equals(GetType(System.Int32)))) Then
 								If column.DataType.Equals(GetType(System.Boolean)) Then
 									newRow.Item(valTagName) = VB6IntToBool(CShort(val))
 								Else
