@@ -126,7 +126,7 @@ Public Class ExportExcel
         ' value.
         For i = 0 To FlarenetApplication.Instance.GetComponents.Count - 1
 
-            Dim strLastNode = mDataDoc.CreateElement((intStart + i).ToString)
+            Dim strLastNode = mDataDoc.CreateElement("Cell" & (intStart + i).ToString)
             SetValueAttribute(strLastNode, GetCorrectString(comp(i).ToString))
             SetObjectNameAttribute(strLastNode, "Fraction" & FlarenetApplication.Instance.GetComponents(i).Name.Trim)
             MyBase.AppendChildToFather(strLastNode, node, defFourthLevelNode)
