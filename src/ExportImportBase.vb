@@ -784,11 +784,10 @@ Public MustInherit Class ExportImportBase
                     Case Asc("/")
                         hival = loval / hival
                 End Select
-                nstr = Format(hival, "")
+                nstr = hival.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ostr = Mid(inpstr, hi, lo - hi + 1)
-                ' Replace swaps every occurrence of the operation text, not only the one found at
-                ' hi.
-                inpstr = Replace(inpstr, ostr, nstr)
+                ' Only the operation text found at hi is swapped for its result.
+                inpstr = Left(inpstr, hi - 1) + nstr + Mid(inpstr, hi + Len(ostr))
                 sym = XMLGetSymbol(inpstr, symChar)
             Loop
             XMLDoMaths = inpstr
