@@ -109,6 +109,7 @@ Public Class Fitting
             m_ItemName.Value = fitt.ItemName
             Me.KMultipler = fitt.KMultipler
             Me.KOffset = fitt.KOffset
+            Return True
         End If
     End Function
 
