@@ -256,6 +256,7 @@ Public Class FlareTip
                     Return scene.GetResult(UID)
                 End If
             End If
+            If scene Is Nothing Then Return Nothing
             Return FlarenetApplication.Instance.CurrentCase(scene.Name, Name)
         End Get
     End Property
@@ -349,8 +350,8 @@ Public Class FlareTip
             End If
         Next
         ' The bounds are the first and last curves in list order, so curves must be sorted by
-        ' molecular weight. First throws when there are no curves.
-        If mWts.First > mWt Or mWts.Last < mWt Then
+        ' molecular weight. The check is skipped when there are no curves.
+        If mWts.Count > 0 AndAlso (mWts.First > mWt Or mWts.Last < mWt) Then
             mWtsExtrapolationMsg = String.Format("Flare Tip '{0}' fluid molecular weight is outside the bounds of the supplied curves, 'Mol.Wt. Extrapolation' is not checked, the pressure drop is calculated using the corresponding bounding molecular weight.", Name)
         End If
         ' Both messages are always built, but each is posted only when its extrapolation option is
@@ -487,6 +488,7 @@ Public Class FlareTip
                 TransferValuesFromOldToNew(m, pi)
             End If
         Next
+        Return True
     End Function
 
     ''' <summary>
