@@ -136,6 +136,8 @@ Public NotInheritable Class FlarenetApplication
 	Public Sub CloseBackupTimer()
 		If Not m_BackupTimer Is Nothing Then
             RemoveHandler m_BackupTimer.Elapsed, AddressOf BackupNow
+            m_BackupTimer.Stop()
+            m_BackupTimer.Dispose()
             m_BackupTimer = Nothing
         End If
 	End Sub
@@ -659,7 +661,7 @@ Public NotInheritable Class FlarenetApplication
 
 		m_Instance = Nothing
 
-		Return Nothing
+		Return True
 	End Function
 
 	''' <summary>
