@@ -137,9 +137,15 @@ Public Class DataLoggerObject
 
     Public Sub New(name As String, sampleInterval As Date, loggerSize As Integer, variablesList As ObservableCollection(Of Variable))
         m_name = name
-        m_sampleInterval = sampleInterval
+        m_sampleInterval = sampleInterval.ToString("HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture)
         m_loggerSize = loggerSize
-        m_variablesList = variablesList
+        m_variablesList = TryCast(variablesList, myObservableCollectionOfVariable)
+        If m_variablesList Is Nothing AndAlso variablesList IsNot Nothing Then
+            m_variablesList = New myObservableCollectionOfVariable()
+            For Each v In variablesList
+                m_variablesList.Add(v)
+            Next
+        End If
         m_selectedScreen = "S"
     End Sub
 
