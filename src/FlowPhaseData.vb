@@ -117,6 +117,7 @@ Public Class FlowPhaseData
             ' reference to it sees the new values.
             Me.PhaseProperties.CopyFrom(fpBo.PhaseProperties)
         End If
+        Return True
     End Function
 
 #Region "Serialization"
