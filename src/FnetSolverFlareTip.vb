@@ -109,11 +109,13 @@ Public Class FnetSolverFlareTip
 
                 If Not pipeSolver.EngineUnitOp.hasResult() Then
                     currentScenario.DeleteResultWithoutEstimates(pipe.UID)
+                    pipeSolver.EngineUnitOp.PostGetResultCleanUp()
                     Exit Sub
                 Else
                     pres_result = pipeSolver.EngineUnitOp.PipeResult
                     If pres_result.MassFlow = -32767 Then
                         currentScenario.DeleteResultWithoutEstimates(pipe.UID)
+                        pipeSolver.EngineUnitOp.PostGetResultCleanUp()
                         Exit Sub
                     End If
                 End If
