@@ -264,7 +264,6 @@ Public Class FnetSolverPipe
         Else
           .FlowRegime(i) = String.Empty
         End If
-        .FlowRegime(i) = engResult.EndResults(i).FlowRegime
         .Temperature(i).Value = engResult.EndResults(i).Temperature
         .PresProp(i).Value = engResult.EndResults(i).PresStatic
         .Density(i).Value = engResult.EndResults(i).DensityOverAll
@@ -413,7 +412,6 @@ Public Class FnetSolverPipe
         Else
           .FlowRegime(i) = String.Empty
         End If
-        .FlowRegime(i) = engResult.EndResults(i).FlowRegime
         .Temperature(i).Value = engResult.EndResults(i).Temperature
         .PresProp(i).Value = engResult.EndResults(i).PresStatic
         .Density(i).Value = engResult.EndResults(i).DensityOverAll
