@@ -604,6 +604,7 @@ Public Class HorizontalSeparator
         ' The composition is cloned, so the two separators never share one composition
         ' instance.
         m_NoVaporComposition = DirectCast(hs.NoVaporComposition.Clone(), Composition)
+        AddHandler m_NoVaporComposition.PropertyChanged, AddressOf CompositionPropertyChanged
         Return True
     End Function
 
