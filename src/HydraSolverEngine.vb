@@ -473,10 +473,9 @@ Partial Public Class HydraSolverEngine
             Dim rV_Rated As Double = currentReliefValve.SrcData.RatedFlow.Value
             Dim rV_Mass As Double = currentReliefValve.SrcData.MassFlow.Value
             Dim ratio As Double = 1
-            ' e.g. RatedFlow 120 and MassFlow 100 give 1.2. If either equals -32767 the ratio
-            ' stays 1. Because this is Double division, a MassFlow of 0 gives Infinity (NaN when
-            ' both are 0) rather than an exception.
-            If ((Not rV_Rated = -32767) And (Not rV_Mass = -32767)) Then ratio = rV_Rated / rV_Mass
+            ' e.g. RatedFlow 120 and MassFlow 100 give 1.2. If either equals -32767, or MassFlow
+            ' is 0, the ratio stays 1.
+            If ((Not rV_Rated = -32767) And (Not rV_Mass = -32767) And (Not rV_Mass = 0)) Then ratio = rV_Rated / rV_Mass
 
 
             'default value = 1
@@ -554,14 +553,16 @@ Partial Public Class HydraSolverEngine
 
         CType(m_Solver, AspenTech.Hydraulics.SSNetworkSolver.SSNetworkSolver).Initialise(GetScenarioEstimates)
 
-        ' Solve runs only when both checks pass. Otherwise nothing is solved, no exception is
-        ' raised here, and the callers still go on to pull results.
+        ' Solve runs only when both checks pass. Otherwise an exception carrying the error text
+        ' is raised here, so the callers do not go on to pull results.
         If m_Solver.IsValid(strXMLError) Then
             If m_Solver.IsSolvable(strXMLError) Then
                 m_Network.Solve()
-
+            Else
+                Throw New Exception(strXMLError)
             End If
-
+        Else
+            Throw New Exception(strXMLError)
         End If
 
 
