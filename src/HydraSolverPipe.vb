@@ -225,6 +225,7 @@ Public Class HydraSolverPipe
 							CType(pipe.SolverUnitOp, AspenTech.Hydraulics.SSNetworkSolver.PipeSegmentSS).AccelerationMethod = AspenTech.Hydraulics.SSNetworkSolver.AccelerationMethod.Ignore
 						Case Common.en_InclinedPressureMethod.VariablevelocityAGA
 							solverData.Value = AspenTech.Hydraulics.SSNetworkSolver.PressureDropMethods.Homogeneous_Assumption
+							CType(pipe.SolverUnitOp, AspenTech.Hydraulics.SSNetworkSolver.PipeSegmentSS).AccelerationMethod = AspenTech.Hydraulics.SSNetworkSolver.AccelerationMethod.Include
 						Case Common.en_InclinedPressureMethod.APICrane
 							solverData.Value = AspenTech.Hydraulics.SSNetworkSolver.PressureDropMethods.Single_Phase
 						Case Common.en_InclinedPressureMethod.GregoryFrictionandStaticHead
@@ -660,13 +661,13 @@ Public Class HydraSolverPipe
 
 			If pipeActiveResult.MassFlow.Value <> -32767 And area <> -32767 Then
 
-				If pipeActiveResult.Phase(counter, 1).Fraction <> -32767 And
-						pipeActiveResult.Phase(counter, 1).Density.Value <> -32767 Then
+				If pipeActiveResult.Phase(counter, 0).Fraction <> -32767 And
+						pipeActiveResult.Phase(counter, 0).Density.Value <> -32767 Then
 
 					' Phase velocity uses the phase mass fraction. For example, 10 kg/s × 0.5 / 5
 					' kg/m3 / 0.2 m2 gives 5 m/s.
-					pipeActiveResult.VelVapNonRated(counter).Value = pipeActiveResult.MassFlow.Value * pipeActiveResult.Phase(counter, 1).Fraction / pipeActiveResult.Phase(counter, 1).Density.Value / area
-					pipeActiveResult.VelVapRated(counter).Value = thisPipe.RatedFlowRatio * pipeActiveResult.MassFlow.Value * pipeActiveResult.Phase(counter, 1).Fraction / pipeActiveResult.Phase(counter, 1).Density.Value / area
+					pipeActiveResult.VelVapNonRated(counter).Value = pipeActiveResult.MassFlow.Value * pipeActiveResult.Phase(counter, 0).Fraction / pipeActiveResult.Phase(counter, 0).Density.Value / area
+					pipeActiveResult.VelVapRated(counter).Value = thisPipe.RatedFlowRatio * pipeActiveResult.MassFlow.Value * pipeActiveResult.Phase(counter, 0).Fraction / pipeActiveResult.Phase(counter, 0).Density.Value / area
 
 				End If
 
@@ -798,7 +799,7 @@ Public Class HydraSolverPipe
 		' Overall resistance per unit length, each term scaled to a diameter, so that 1/(U·D) = t1
 		' + t2 + t3 + t4 with U referred to the internal diameter. For example, D = 0.2 and a wall
 		' of 0.01 give dext = 0.22, so t3 = ln(1.1)/k of the wall.
-		t1 = 1 / (res.HtcConvExternal.Value * (pipe.InternalDiameter.Value + 2 * pipe.Thickness.Value))
+		t1 = 1 / (res.HtcConvExternal.Value * (pipe.InternalDiameter.Value + 2 * pipe.WallThickness.Value + 2 * pipe.Thickness.Value))
 		t2 = 1 / (res.HtcInternal.Value * pipe.InternalDiameter.Value)
 		Dim dext As Double = pipe.InternalDiameter.Value + 2 * pipe.WallThickness.Value
 		t3 = Math.Log(dext / pipe.InternalDiameter.Value) / pipe.ThermalConductivity.Value
