@@ -163,7 +163,7 @@ Public Class HydraSolverReliefValve
             ' Static source pressure comes from the inlet port. Velocity, density, sonic speed and
             ' temperature below come from the outlet stream.
             srcData.PresCalc.Value = hydStreams(0).GetPhaseByID(PhaseID.LV).Pressure.Value
-            If hydStreams(0).MassFlowrate.Value <> -32767 Or srcData.InletDensity.Value <> -32767 Then
+            If hydStreams(0).MassFlowrate.Value <> -32767 And srcData.InletDensity.Value <> -32767 Then
                 srcData.InletVelocity.Value = hydStreams(0).MassFlowrate.Value / srcData.InletDensity.Value / Common.Area(valve.InternalDiameter.Value)
             Else
                 srcData.InletVelocity.Value = -32767
