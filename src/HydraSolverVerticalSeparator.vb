@@ -42,9 +42,9 @@ Public Class HydraSolverVerticalSeparator
         CType(VSepUO, Separator).MissingVapourPhase.RemoveAllComponents()
         For i As Integer = 0 To PhaseCount - 1
             CType(VSepUO, Separator).MissingVapourPhase.AddComponent(CaseStream.GetPhaseByID(0).GetComponent(i))
-            ' The first compound gets mole fraction 1 and all others 0, so the missing vapour is
-            ' pure first compound.
-            If (i = 0) Then
+            ' The lightest compound gets mole fraction 1 and all others 0, so the missing vapour is
+            ' pure lightest compound.
+            If CasePhase.GetComponent(i).ID = RefComp.UniqueID Then
                 VSepUO.SetMissingVapMoleFraction(CasePhase.GetComponent(i), 1.0#)
             Else
                 VSepUO.SetMissingVapMoleFraction(CasePhase.GetComponent(i), 0.0#)
