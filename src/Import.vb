@@ -276,6 +276,7 @@ Public MustInherit Class Import
     Protected Sub LoadXMLDataToFramework(ByVal bWizard As Boolean, Optional ByVal defType As String = "xml")
 
 
+        Try
         ' Open the binary file if logging is turned on
         If Me.LogImport AndAlso Not String.IsNullOrEmpty(LogFileName) Then
             CreateBinaryFile()
@@ -306,8 +307,10 @@ Public MustInherit Class Import
         ' The case is marked dirty after every import, whether or not any item was read.
         FlarenetApplication.Instance.CurrentCase.ScenManager.SetDirtyStatus(True)
 
+        Finally
         'log end of import
         CloseBinaryFileObject()
+        End Try
 
 
     End Sub
@@ -349,6 +352,8 @@ Public MustInherit Class Import
             ' stream closes.
             mWriter.Close()
             mStream.Close()
+            mWriter = Nothing
+            mStream = Nothing
         End If
     End Sub
 
@@ -508,7 +513,7 @@ Public MustInherit Class Import
                     mSkippedInCompleteData = True
                 Else
                     ' Check to see if this component has already been added.
-                    hypoComp = .GetComponents.SingleOrDefault(Function(c) (String.Compare(c.Name.Trim, strItem, True) = 0))
+                    hypoComp = .GetComponents.SingleOrDefault(Function(c) (String.Compare(c.Name.Trim, strItem.Trim, True) = 0))
 
                     If hypoComp Is Nothing Then
                         ' Create a new component and add it to the component container.
