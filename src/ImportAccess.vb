@@ -21,8 +21,8 @@ Public Class ImportAccess
         ' ------------------------------------------------------------------
         GetDataAsXMLDocument()
         LoadXMLDataToFramework(bWizard, "acess")
-        ' The connection exists only if the 64-bit schema path ran. It is closed once the data has
-        ' been loaded into the model.
+        ' The connection exists only if the 64-bit schema path ran. Any connection still held is
+        ' closed once the data has been loaded into the model.
         If Me.m_Conn IsNot Nothing Then
             m_Conn.Close()
             m_Conn = Nothing
@@ -68,7 +68,13 @@ Public Class ImportAccess
         m_DBSchemaElement = XElement.Parse(strXML)
     End Sub
     Private Sub LoadDBSchema64(ByVal strDatabaseFile As String)
-        m_DBSchemaElement = XElement.Parse(GetDBSchema(strDatabaseFile))
+        Try
+            m_DBSchemaElement = XElement.Parse(GetDBSchema(strDatabaseFile))
+        Finally
+            If m_Conn IsNot Nothing Then m_Conn.Close()
+            m_Conn = Nothing
+            m_Cat = Nothing
+        End Try
     End Sub
     Public Function GetDBSchema(strDataBaseFile) As String
         Dim lstItems As New List(Of String)
@@ -546,11 +552,17 @@ Public Class ImportAccess
 
     Public Function GetItemList(ByVal strFileName As String, ByVal strTableName As String) As List(Of String)
         Dim lstItems As New List(Of String)
-        If m_DBSchemaElement Is Nothing Then
-            LoadDBSchema(FileName)
+        Dim bOtherFile As Boolean = Not String.Equals(strFileName, FileName, StringComparison.OrdinalIgnoreCase)
+        Dim cachedSchema As XElement = m_DBSchemaElement
+        If m_DBSchemaElement Is Nothing OrElse bOtherFile Then
+            LoadDBSchema(strFileName)
+        End If
+        Dim schemaElement As XElement = m_DBSchemaElement
+        If bOtherFile Then
+            m_DBSchemaElement = cachedSchema
         End If
 
-        For Each dbElement As XElement In m_DBSchemaElement.Elements
+        For Each dbElement As XElement In schemaElement.Elements
             If String.Compare(dbElement.Attribute("Name").Value, strTableName, True) = 0 Then
                 For Each colElement As XElement In dbElement.Elements
                     lstItems.Add(colElement.Attribute("Name").Value)
