@@ -78,6 +78,13 @@ Public Class ImportAspenDynamics
 
             ' A COM failure leaves aspenApp as Nothing, which then raises strUnload below.
             aspenApp = Nothing
+            If aspenHapp IsNot Nothing Then
+                Try
+                    aspenHapp.Close()
+                Catch closeEx As COMException
+                End Try
+                Marshal.ReleaseComObject(aspenHapp)
+            End If
 
         End Try
         If aspenApp Is Nothing Then
