@@ -106,6 +106,8 @@ Inherits ImportAspenPlusBase
                 Dim compName As String
                 For idx = 0 To src.NumComp - 1
                     compName = src.CompNames(CInt(idx))
+                    density = 0.0
+                    molWt = 0.0
 
                     'determine component density
                     For iName = 0 To m_Ncomp - 1
@@ -131,6 +133,8 @@ Inherits ImportAspenPlusBase
                         End If
 
                         numericTot += dictIndexNum(CInt(idx))
+                    Else
+                        dictIndexNum.Add(CInt(idx), 0.0)
                     End If
                 Next
 
