@@ -38,6 +38,14 @@ Public Class ImportAspenPlusBase
                 aspenApp = aspenArchive.Application
             End If
         Catch ex As COMException
+            If Not aspenArchive Is Nothing Then
+                Try
+                    aspenArchive.Close()
+                Catch closeEx As COMException
+                End Try
+                Marshal.ReleaseComObject(aspenArchive)
+                aspenArchive = Nothing
+            End If
             aspenApp = Nothing
         End Try
 
@@ -258,6 +266,7 @@ Public Class ImportAspenPlusBase
         Dim wComp As Component
         Dim Added As Boolean
         Dim ok As Boolean
+        Dim hypoAdded As Boolean = False
         Dim rows() As DataRow
 
         Dim aPropertiesDataTable As DataTable = DataServices.ComponentDataService.GetPropertyValueTableForImport()
@@ -287,7 +296,7 @@ Public Class ImportAspenPlusBase
                         strName = m_CompDictionary.Item(CInt(i)).IdName
                     End If
                     If Not (strName Is Nothing) Then
-                        rows = aPropertiesDataTable.Select(String.Format(CultureInfo.InvariantCulture, "aspen_name='{0}'", strName.Trim()))
+                        rows = aPropertiesDataTable.Select(String.Format(CultureInfo.InvariantCulture, "aspen_name='{0}'", strName.Trim().Replace("'", "''")))
                     End If
 
                     If rows Is Nothing OrElse rows.Count <= 0 Then
@@ -368,6 +377,7 @@ Public Class ImportAspenPlusBase
                                 ' True; otherwise it stays unresolved and is reported.
                                 If wComp.EstimateUnknown Then
                                     Added = True
+                                    hypoAdded = True
                                     FlarenetApplication.Instance.CreateNewComponent(wComp)
                                 End If
 
@@ -383,6 +393,7 @@ Public Class ImportAspenPlusBase
                                 ok = False
                                 If wComp.EstimateUnknown Then
                                     Added = True
+                                    hypoAdded = True
                                     FlarenetApplication.Instance.CreateNewComponent(wComp)
                                 End If
 
@@ -402,9 +413,9 @@ Public Class ImportAspenPlusBase
                                 ' Every property read in this branch must have at least one
                                 ' row for the component. An empty result makes rows(0) throw,
                                 ' and this function has no error handler, so the whole merge
-                                ' stops. CASN must also be set here because it is trimmed.
+                                ' stops. CASN is set here only when the model gives one.
                                 wComp.UniqueID = CType(rows(0).Item("id"), Long)
-                                wComp.CASN = m_CompDictionary.Item(CInt(i)).CASN.Trim()
+                                If Not m_CompDictionary.Item(CInt(i)).CASN Is Nothing Then wComp.CASN = m_CompDictionary.Item(CInt(i)).CASN.Trim()
 
                                 wComp.Name = m_CompDictionary.Item(CInt(i)).FnetName.Trim()
 
@@ -513,9 +524,8 @@ Public Class ImportAspenPlusBase
 
             End If
 
-            ' ok holds whatever the last component that needed creating left in it. Every case
-            ' except 5 sets it False, and it is False when nothing needed creating.
-            If allFound And Not ok Then
+            ' hypoAdded is set only when a case 2 or case 3 component was created.
+            If allFound And hypoAdded Then
                 Dim Hygerror_ As New ErrorMessage(en_ErrorType.Message, ResourcesMessage.Message_Import_SourceHypoComp_Message, Nothing, "")
                 FlarenetApplication.Instance.CurrentCase.ErrorMessageManager.AddErrorMessage(Hygerror_)
             End If
