@@ -94,6 +94,7 @@ Public Class ImportAspenPlusPSV
       ' extracted. The previous unit is put back after extraction.
       Dim currentUnit = FlarenetApplication.Instance.CurrentCase.GetCurrentUnit()
       FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(Common.en_Units.Metric)
+      Try
       If MergeAspenCompList() Then
          Dim csn As List(Of String)
          Dim nxCsn As Dictionary(Of Integer, Integer)
@@ -106,9 +107,11 @@ Public Class ImportAspenPlusPSV
          Next
 
          m_PSVDataProvider.ExtractDataFromPSVDatabase()
-         FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(currentUnit)
          success = True
       End If
+      Finally
+         FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(currentUnit)
+      End Try
 
       Return success
    End Function
@@ -261,7 +264,7 @@ Public Class ImportAspenPlusPSV
 
             streams = sheet.Elements("Blocks").Elements()
             For Each obj In streams
-               If obj.AttributeValue(1) = "Hierarchy" Then
+               If obj.AttributeValue(CType(6, Aspentech.AspenPlus.Happ.HAPAttributeNumber)).Trim() = "Hierarchy" Then
                   ' Nested flowsheets get dotted names, such as Main.H1 for block H1 inside
                   ' Main.
                   fntSheetName = sheetName & "." & obj.Name
