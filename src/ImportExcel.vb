@@ -316,8 +316,9 @@ Public Class ImportExcel
     ''' FileShare.ReadWrite lets a workbook that is still open elsewhere be read.
     ''' </summary>
     Private Function GetDataExcelFromFileName(ByVal strDataFileName As String) As Workbook
-        Dim s As Stream = File.Open(strDataFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
-        mDataExcel = Workbook.Load(s)
+        Using s As Stream = File.Open(strDataFileName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
+            mDataExcel = Workbook.Load(s)
+        End Using
         Return mDataExcel
     End Function
     Private Sub LoadExcelDataToFramework(ByVal bWizard As Boolean)
@@ -380,7 +381,7 @@ Public Class ImportExcel
                 If String.Compare(strDataBy, "row", True) = 0 Then
                     CreateCurveDocumentNodes(fatherNode, strIndexB, indexA, strDataBy, defChildNode)
                 Else
-                    CreateCurveDocumentNodes(fatherNode, strIndexB, indexB, strDataBy, defChildNode)
+                    CreateCurveDocumentNodes(fatherNode, strIndexB, indexA, strDataBy, defChildNode)
                 End If
 
             ElseIf IsContained(defChildNode) Then
@@ -490,7 +491,7 @@ Public Class ImportExcel
                         For Each grandChildNode As XmlNode In childNode
                             If Not grandChildNode.HasChildNodes Then
                                 strIndexB = GetOffsetAttribute(grandChildNode)
-                                CreateDocumentNodes(fatherNode, strIndexB, indexA, strDataBy)
+                                CreateDocumentNodes(fatherNode, strIndexB, indexA, strDataBy, grandChildNode)
                             End If
                         Next
                     End If
