@@ -16,6 +16,7 @@ Public MustInherit Class ImportHysysBase
     Protected hysApp As Object = Nothing
     Protected simCase As Object = Nothing
     Private m_ComponentDataIndex As Integer
+    Private m_CaseOpenedHere As Boolean = False
 
     Protected Sub New()
     End Sub
@@ -382,6 +383,7 @@ Public MustInherit Class ImportHysysBase
                         Exit For
                     End If
                 Next
+                m_CaseOpenedHere = Not fileAlreadyOpen
                 If (fileAlreadyOpen = False) Then
                     simCase = simCases.Open(Me.ModelFileName)
                 End If
@@ -419,9 +421,12 @@ Public MustInherit Class ImportHysysBase
         ' This is False when hysApp is Nothing.
         If TypeOf Me.hysApp Is Object Then
             If (Me.simCase IsNot Nothing) Then
-                ' The case is closed even when LaunchHysys found it already open.
-                Me.simCase.Close(False)
+                ' The case is only closed when LaunchHysys opened it.
+                If m_CaseOpenedHere Then
+                    Me.simCase.Close(False)
+                End If
                 Me.simCase = Nothing
+                m_CaseOpenedHere = False
             End If
             ' The simulator is only quit when no other cases remain open in it. Otherwise
             ' hysApp stays attached.
