@@ -68,6 +68,8 @@ Public Class ImportHysysDDU
                 objTmp.sType = 0
                 m_DUNameDictionary.Add(n, objTmp)
             Next
+        Else
+            m_DUNameDictionary = Nothing
         End If
     End Sub
     Private Sub ReadFlowsheet(ByVal sheet As Object, ByVal sheetName As String)
