@@ -170,15 +170,18 @@ Public Class ImportHysysPSV
         Dim compList As New List(Of String)
         Dim compIndxList As New Dictionary(Of Integer, Integer)
         ' The case's unit set is saved and switched to Metric so extraction reads metric
-        ' values. It is put back only after the database extraction finishes.
+        ' values. It is put back when extraction ends, whether or not it succeeds.
         Dim getCurrentUnits As Common.en_Units = FlarenetApplication.Instance.CurrentCase.GetCurrentUnit()
         FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(Common.en_Units.Metric)
 
-        '' Extract Compound data
-        ExtractCompData(compList, compIndxList)
+        Try
+            '' Extract Compound data
+            ExtractCompData(compList, compIndxList)
 
-        m_PSVDataProvider.ExtractDataFromPSVDatabase()
-        FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(getCurrentUnits)
+            m_PSVDataProvider.ExtractDataFromPSVDatabase()
+        Finally
+            FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(getCurrentUnits)
+        End Try
         Return True
     End Function
 
