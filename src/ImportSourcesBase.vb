@@ -183,9 +183,9 @@ Public MustInherit Class ImportSourcesBase
         Dim newRow As DataRow
         For i As Integer = 0 To dicStreams.Count - 1
             newRow = m_BindingTable.NewRow
-            Dim massFlow As Double
-            Dim pressure As Double
-            Dim temperature As Double
+            Dim massFlow As Double = dicStreams(i).MassFlow
+            Dim pressure As Double = dicStreams(i).Pressure
+            Dim temperature As Double = dicStreams(i).Temperature
             ' Buffered values are metric and are converted to the case unit set for display only.
             Dim currenttUnit As Common.en_Units = FlarenetApplication.Instance.CurrentCase.GetCurrentUnit
             If Not Common.IsEmpty(dicStreams(i).MassFlow) Then
@@ -528,8 +528,8 @@ Public MustInherit Class ImportSourcesBase
             ' exception occurred.
             FlarenetApplication.Instance.CurrentCase.ScenManager.SetDirtyStatus(True)
 
-            ' The summary message is added only when no source reported success.
-            If selectedImported = False Then
+            ' The summary message is added only when at least one source reported success.
+            If selectedImported = True Then
                 Dim msg As New ErrorMessage(en_ErrorType.Message, importedSourceCount.ToString & " sources imported from " & ModelFileName, Nothing, "")
                 FlarenetApplication.Instance.CurrentCase.ErrorMessageManager.AddErrorMessage(msg)
             End If
