@@ -235,6 +235,10 @@ Public Class ImportText
         Dim strValues As String = String.Empty
 
         ' Launch input file
+        If inReader IsNot Nothing Then
+            inReader.Close()
+            inReader = Nothing
+        End If
         inReader = Me.LaunchInputFile()
 
         ' The version line must be an integer or CInt throws; reading it also moves the reader to
