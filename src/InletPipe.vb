@@ -420,9 +420,9 @@ Public Class InletPipe
             sv.CopyValue(ip.Item(sv.PropertyName).InternalValueAsObject, en_Units.SI)
         Next
 
-        ' The list is assigned, not copied, so both pipes then hold the same fittings list and
-        ' an edit through one shows in the other.
-        Me.Fittings = ip.Fittings
+        ' The list is copied, so adding or removing a fitting on one pipe does not change the
+        ' other; the fitting items themselves are shared.
+        Me.Fittings = New List(Of Fitting)(ip.Fittings)
 
         If withName Then
             Me.Name = ip.Name
@@ -566,10 +566,10 @@ Public Class InletPipe
             If IIf(String.Compare(XmlUtility.GetAttributeValue(elem, "Import").Trim(), en_YesNo.Yes.ToString().Trim(),
                                   True) = 0, True, False) Then
                 If defType.StartsWith("e") Then
-                    ' In grid mode data is matched by property name, and every imported
-                    ' property needs a data element with that Name.
-                    Dim val = (From d In dataNode.Elements Where d.Attribute("Name").Value.ToString() = elem.Name.ToString() Select d).FirstOrDefault.Attribute("Value").Value.ToString()
-                    ImportProperty(elem.Name.ToString(), val)
+                    ' In grid mode data is matched by property name, and a property with no
+                    ' data element of that Name is skipped.
+                    Dim valNode = (From d In dataNode.Elements Where d.Attribute("Name").Value.ToString() = elem.Name.ToString() Select d).FirstOrDefault
+                    If valNode IsNot Nothing Then ImportProperty(elem.Name.ToString(), valNode.Attribute("Value").Value.ToString())
                 Else
                     Dim offset = elem.Attribute("Offset").Value
                     Dim val = (From d In dataNode.Elements Where d.Attribute("Name").Value.ToString() = offset.Substring(0, offset.IndexOf("+")) Select d).FirstOrDefault
@@ -634,13 +634,13 @@ Public Class InletPipe
             fl = New List(Of Fitting)
             Dim sp As Char() = "|"
             ' Empty entries are dropped, so "|A|B|" gives A and B. Each name is looked up by
-            ' ItemName in the database table, and a name with no match adds Nothing to the
-            ' list.
+            ' ItemName in the database table, and a name with no match is skipped.
             Dim valList = propertyValue.Split(sp, StringSplitOptions.RemoveEmptyEntries)
             Dim fCol = GetFittingTableFromDB()
 
             For Each v In valList
-                fl.Add((From f In fCol Where f.ItemName = v Select f).ToList.FirstOrDefault)
+                Dim match = (From f In fCol Where f.ItemName = v Select f).ToList.FirstOrDefault
+                If match IsNot Nothing Then fl.Add(match)
             Next
         End If
         If Me.Item(propertyName) IsNot Nothing Then
