@@ -94,6 +94,7 @@ Public Class Integrator
             simVar.CopyValue(inData(simVar.PropertyName).InternalValueAsObject, Common.en_Units.SI)
         Next
 
+        Return True
     End Function
 
 #Region "CloneMethod"
