@@ -128,13 +128,11 @@ Imports FnetResources
     Public Sub RemoveComponent(ByVal comp As Component)
         If comp IsNot Nothing Then
             Dim IndexDeletedComp As Integer = 0
-            ' The index is found by trimmed, case-sensitive name in the application component
-            ' list, not by reference in m_Components.
-            For IndexDeletedComp = 0 To FlarenetApplication.Instance.GetComponents.Count - 1
-                If String.Compare(FlarenetApplication.Instance.GetComponents(IndexDeletedComp).Name.Trim, comp.Name.Trim) = 0 Then
-                    Exit For
-                End If
-            Next
+            ' The index is found by reference in m_Components.
+            IndexDeletedComp = m_Components.IndexOf(comp)
+            If IndexDeletedComp < 0 Then
+                Exit Sub
+            End If
             Me.BIP.DeleteKIJs(IndexDeletedComp)
 
             'Remove composition
@@ -151,9 +149,9 @@ Imports FnetResources
             m_Components.RemoveAt(IndexDeletedComp)
 
             Dim iData As Integer
+            iData = 0
             For Each Scen In FlarenetApplication.Instance.GetScenarios
 
-                iData = 0
                 For Each Data As SourceData In Scen.SourceData
 
                     'Store mol wt of data before deleting component
