@@ -754,16 +754,16 @@ Namespace NetworkSolver
                                 Else
 
                                     ' Just skip over all items that arent pipes '
-                                    For i As Integer = 1 To TPN
+                                    For i As Integer = 0 To TPN - 1
                                         If balanceseq(i).GetType.Equals(GetType(Pipe)) Then
                                             Pipe1 = DirectCast(balanceseq(i), Pipe)
                                             If IsConnected(tPipe, Pipe1) Then
-                                                ' run from 1 to TPN because of pipe flow direction it is possible for a pipe to be attached
+                                                ' run from 0 to TPN - 1 because of pipe flow direction it is possible for a pipe to be attached
                                                 ' to a higher balnace sequence without the 2 pipes actually being connected
                                                 ' The first connected one will provide the minimum diameter from its sources,
                                                 ' although there can be a situation when one pipe is connected to 2 pipes
                                                 ' if that sidewise connected pipe has a larger diameter than the current just need to
-                                                ' find it, so keep searching from 1 to TPN
+                                                ' find it, so keep searching from 0 to TPN - 1
                                                 If Pipe1.MinIntDiam.Value > tPipe.MinIntDiam.Value Then tPipe.MinIntDiam.Value = Pipe1.MinIntDiam.Value
                                             End If
                                         End If
