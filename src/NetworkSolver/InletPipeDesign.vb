@@ -126,6 +126,7 @@ Public Class InletPipeDesign
 
             ' All valves are rated once so that ProbInletLinePressureDrop reflects the starting
             ' sizes.
+            FlarenetApplication.Instance.CurrentCase.ErrorMessageManager.Clear()
             currentsolver.RunInletLineRating(psvs.Cast(Of SourceBase).ToList())
 
             For Each psv As ReliefValve In psvs
@@ -134,7 +135,6 @@ Public Class InletPipeDesign
                 Dim size As InletPipe = psv.GetSizeableInletPipe()
                 'While we have a pressure drop problem but we have not exhausted the sizes
                 While psv.ProbInletLinePressureDrop() = True And size.LimitReached = False
-                    FlarenetApplication.Instance.CurrentCase.ErrorMessageManager.Clear()
 
                     'Increase the size of the inlet pipe
                     SetNextSize(size)
