@@ -94,7 +94,7 @@ Imports FlarenetFramework.Common
         ' are the lookup keys.
         m_ScenarioName = CreateSimVar(Of String)(New FlagPackage(True, True, False, True, True), "ScenarioName", String.Empty)
         m_SegmentName = CreateSimVar(Of String)(New FlagPackage(True, True, False, True, True), "SegmentName", String.Empty)
-        m_Density = CreateSimVar(Of Double)(New FlagPackage(True, True, True, True), "Density", -32767, en_UnitEnum.ActualLiquidFlow)
+        m_Density = CreateSimVar(Of Double)(New FlagPackage(True, True, True, True), "Density", -32767, en_UnitEnum.Density)
         m_Enthalpy = CreateSimVar(Of Double)(New FlagPackage(True, True, True, True), "Enthalpy", -32767, en_UnitEnum.MoleEnthalpy)
         m_Entropy = CreateSimVar(Of Double)(New FlagPackage(True, True, True, True), "Entropy", -32767, en_UnitEnum.Entropy)
         m_Fraction = CreateSimVar(Of Double)(New FlagPackage(True, True, True, True), "Fraction ", -32767)
@@ -274,7 +274,7 @@ Imports FlarenetFramework.Common
         Else
             Composition.CopyFrom(p.Composition)
         End If
-
+        Return True
 
     End Function
 
