@@ -478,7 +478,7 @@ Partial Public Class Pipe
                   AndAlso currentScenario.ScenarioInputIDs.Contains(Me.UID)) Then
         Return currentScenario.GetScenarioInputs(Me.UID)
       Else
-        Return New ScenarioInputData(currentScenario.Name, Me.Name)
+        Return New ScenarioInputData(If(currentScenario Is Nothing, String.Empty, currentScenario.Name), Me.Name)
       End If
     End Get
   End Property
@@ -1458,8 +1458,6 @@ Partial Public Class Pipe
     Dim dataNode As XElement = dataContainer.FirstNode
     Do
 
-      dataNode = dataNode.NextNode
-
       If (defType.StartsWith("e")) Then
         Dim pName As String = dataNode.Attribute(XName.Get("Name")).Value.ToString()
         If (dataNode.Attribute(XName.Get("Name")).Value.ToString().Contains("PipeName")) Then
@@ -1473,7 +1471,7 @@ Partial Public Class Pipe
 
         If (Not containerNode Is Nothing) Then
           ' XElement.Add copies a node that already has a parent, so the source tree keeps its
-          ' nodes and the LastNode check still ends the loop.
+          ' nodes and NextNode still walks the original siblings.
           containerNode.Add(dataNode)
         End If
 
@@ -1498,7 +1496,8 @@ Partial Public Class Pipe
       End If
 
 
-    Loop While ((Not dataNode.Equals(dataContainer.LastNode)))
+      dataNode = dataNode.NextNode
+    Loop While (Not dataNode Is Nothing)
 
 
     Return pipeFittingNodes
