@@ -46,7 +46,7 @@ Partial Public Class PipeSizeList
                     Where p.Nominal = Nominal AndAlso
                           p.Material = material
 
-        If Not sizes Is Nothing AndAlso sizes.Count >= 0 Then
+        If Not sizes Is Nothing AndAlso sizes.Count > 0 Then
             Dim size As PipeSizeInfo
             ' When no row has this schedule, FirstOrDefault returns Nothing, and Nothing is
             ' what gets stored for the pair.
@@ -62,7 +62,8 @@ Partial Public Class PipeSizeList
     Public Function IsValidSize(ByVal Nominal As String, ByVal material As Common.en_Material, ByVal Schedule As String) As Boolean
         If (From p In Me.AllPipeSizes
             Where p.Nominal = Nominal AndAlso
-            p.Material = material).Count >= 0 Then
+            p.Material = material AndAlso
+            p.Schedule = Schedule).Count > 0 Then
             Return True
         End If
         Return False
