@@ -185,7 +185,8 @@ Public Class PipeWrapper
                 Return GetResultValue(PropertyName, Content.ResObj, index)
             Case "molefractions"
                 ' This returns the whole composition array of the chosen end and phase, not a
-                ' single value, and there is no null check on the phase.
+                ' single value. A missing result or phase gives -32767.0.
+                If Content.ResObj Is Nothing OrElse Content.ResObj.Phase(index, index2) Is Nothing Then Return -32767.0
                 Return Content.ResObj.Phase(index, index2).Composition.FractionArray
             Case "density", "enthalpy", "entropy", "heatcapacity", "molecularweight", "phasefraction", "surfacetension", "viscosity", "zfactor"
                 Return GetPhaseValue(PropertyName, Content.ResObj, index, index2)
@@ -248,7 +249,10 @@ Public Class PipeWrapper
                 Select Case propertyName.ToLower
                     Case "accelerationpressuredrop", "duty", "elevationpressuredrop", "energy", "equivalentlength", "externalheattransfercoefficient", "externalradiativeheattransfercoefficient", "externaltemperature", "fittingspressuredrop", "flowregime", "frictionfactor", "machnumber", "massflow", "molarflow", "noise", "overallheattransfercoefficient", "pressuredrop", "ratedmassflow", "reynoldsnumber", "rhov2", "staticpressure", "temperature", "totalpressure", "velocity", "vapourfraction", "walltemperature"
                         Return GetResultValue(PropertyName, res, index)
-                    Case "molefractions", "density", "enthalpy", "entropy", "heatcapacity", "molecularweight", "phasefraction", "surfacetension", "viscosity", "zfactor"
+                    Case "molefractions"
+                        If res.Phase(index, index2) Is Nothing Then Return -32767.0
+                        Return res.Phase(index, index2).Composition.FractionArray
+                    Case "density", "enthalpy", "entropy", "heatcapacity", "molecularweight", "phasefraction", "surfacetension", "viscosity", "zfactor"
                         Return GetPhaseValue(PropertyName, res, index, index2)
                     Case Else
                         Return -32767.0
