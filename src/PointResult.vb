@@ -123,6 +123,7 @@ Public Class PointResult
             fp.CopyFrom(fpd)
             m_FlowPhases(index) = fp
         Next
+        Return True
     End Function
 
     Public Sub CopyHydraulicFlowStreamToPoint(ByVal hyFlowStream As IHydraulicFlowStream, ByVal strScenarioName As String, ByVal strSegmentName As String)
