@@ -234,10 +234,10 @@ Public Class PVTTable
             ' numbers: 1, 10, 22, 25, 27, 39, 39. If NUMPTS changes, CInt rounding can shift the
             ' segment borders.
             Dim PPoints() As Integer = {1, 9, 12, 3, 2, 12, 0}
-            ' Each factor weights the steps in its segment. The total weight is 1 + 18 + 60 + 60 +
-            ' 60 = 199, so the grid reaches MaxPress by the 27th step. The last 12 steps are
-            ' scaled by 1e-24 and add almost nothing.
-            Dim IncrFact() As Double = {1.0#, 2.0#, 5.0#, 20.0#, 30.0#, DEFAULT_MINP, 0.0}
+            ' Each factor weights the steps in its segment, in the same ratios as the steps of the
+            ' fixed grid. The total weight is 1 + 18 + 60 + 60 + 60 + 600 = 799, so the last
+            ' point lands on MaxPress.
+            Dim IncrFact() As Double = {1.0#, 2.0#, 5.0#, 20.0#, 30.0#, 50.0#, 0.0}
 
             ' The bounds are scaled by 1000 to give the same Pa values as the fixed grid.
             Dim MinPress As Double = m_MinPressure.InternalValue * 1000.0
@@ -258,9 +258,9 @@ Public Class PVTTable
 
             Me.Pressures(0) = MinPress
             For loop1 As Integer = 1 To PVTTable.NUMPTS - 1
-                ' The unit step works out to (MaxPress - MinPress) / 199. For bounds of 100 and
-                ' 10100 it is 1e7 / 199, about 50251 Pa, so the first step adds about 50251 and
-                ' the next nine add about 100503 each.
+                ' The unit step works out to (MaxPress - MinPress) / 799. For bounds of 100 and
+                ' 10100 it is 1e7 / 799, about 12516 Pa, so the first step adds about 12516 and
+                ' the next nine add about 25031 each.
                 Dim AveragedP As Double = (MaxPress - MinPress) / SumDeltaP / (PVTTable.NUMPTS - 1)
                 If loop1 <= NcumPoints(0) Then
                     AveragedP = IncrFact(0) * AveragedP
@@ -419,12 +419,12 @@ Public Class PVTTable
         Next
 
         If CompositionSource = Common.en_PVTTableCompositionSource.CopyFromTank Then
-            ' Names match case-insensitively. A source with AssociatedSourceName must exist,
-            ' because a missing match leaves armSource as Nothing and the next line throws.
+            ' Names match case-insensitively. A missing match leaves armSource as Nothing, and
+            ' the composition is then used as entered.
             Dim armSource As SourceBase = (From p In FlarenetApplication.Instance.GetUnitOps().OfType(Of SourceBase)()
                 Where String.Compare(p.Name, Me.AssociatedSourceName, True) = 0).FirstOrDefault
 
-            If armSource.DynamicBoundary.BoundaryType = Common.en_DynamicBoundaryType.Tank Then
+            If armSource IsNot Nothing AndAlso armSource.DynamicBoundary.BoundaryType = Common.en_DynamicBoundaryType.Tank Then
                 Dim pressure As Double = armSource.DynamicBoundary.DynTank.VesselPressure.Value
                 Dim temperature As Double = armSource.DynamicBoundary.DynTank.VesselTemperature.Value
                 ' The stream is flashed at the vessel pressure and temperature to find out whether
