@@ -83,11 +83,11 @@ Public Class ReliefValve
             Msg &= " : " & "Orifice Area Per Valve = " & m_ValveArea.ToStringWithUnit
             Msg &= vbNewLine
             Msg &= "Valve Type = " & m_ValveType.ToString
-            Msg &= " : Fittings Loss Method = "
+            Dim scenarioData As SourceData = FlarenetApplication.Instance.CurrentCase.CurrentScenario.GetSourceData(UID)
+            Msg &= " : Fittings Loss Method = " & EnumToString(scenarioData.FittingLossMethod)
 
             ''Add Two phase correction,wague method,Compressible Transition,Isothermal pressure drop
 
-            Dim scenarioData As SourceData = FlarenetApplication.Instance.CurrentCase.CurrentScenario.GetSourceData(UID)
             ' The extra settings are listed only when a fitting loss method other than zero is
             ' selected.
             If scenarioData.FittingLossMethod > 0 Then
@@ -591,7 +591,7 @@ Public Class ReliefValve
             End If
 
         Catch ex As Exception
-
+            Throw
         End Try
 
         Return dataNode
