@@ -1988,6 +1988,7 @@ Imports DefType = AspenTech.CompositeDoc.Utils.DXMLDef.DefType
 			Next
 		Next
 
+		Return True
 	End Function
 
 #End Region
