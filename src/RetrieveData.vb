@@ -1279,7 +1279,7 @@ Public Class RetrieveData
             For j As Integer = 0 To scens.Count - 1 Step 1
                 ' Rows read from SelectedUnitOp show the same value in every scenario column.
                 ' Only rows read from SourceDataList differ between scenarios.
-                row(j + 1) = ProcessCellValue(SelectedUnitOp.GetPropertyValue("VolFlowincalc"))
+                row(j + 1) = ProcessCellValue(SourceDataList(j).GetPropertyValue("VolFlowincalc"))
             Next
             ScenarioTabInITS1Excel.Rows.Add(row)
 
@@ -1445,10 +1445,10 @@ Public Class RetrieveData
             row(0) = FullRows(index)
             index = index + 1 'mechPress
             For j As Integer = 0 To scens.Count - 1 Step 1
-                If (SelectedUnitOp.GetType.Equals(GetType(SinglePhaseSource.ControlValve))) Then
-                    row(j + 1) = String.Empty
+                If FlarenetApplication.Instance.GetPreferences().ShowTotalPressure = PressureDropMode.Static Then
+                    row(j + 1) = ProcessCellValue(SourceDataList(j).StaticPresDrop)
                 Else
-                    row(j + 1) = ProcessCellValue(DirectCast(SelectedUnitOp, SinglePhaseSource.ReliefValve).MechPres.Value)
+                    row(j + 1) = ProcessCellValue(SourceDataList(j).TotalPresDrop)
                 End If
 
             Next
@@ -2227,9 +2227,8 @@ Public Class RetrieveData
 
     Public Function GetResultDataForAllScenarios() As DataSet
         Dim ds As New DataSet
-        ' One dictionary and one Id counter serve every scenario table. Each table's "UOs" is
-        ' therefore the same object, and the keys keep counting across scenarios: with three
-        ' pipes per scenario, the second table's rows map to keys 3–5.
+        ' Each scenario table gets its own "UOs" dictionary, and its keys start again at 0 so
+        ' they match that table's row indexes.
         Dim tabCaseDictionary As Dictionary(Of Integer, UnitOperationBase) = New Dictionary(Of Integer, UnitOperationBase)
         Dim table = ReadFormat("Result")
         Dim Id As Integer = 0
@@ -2250,6 +2249,8 @@ Public Class RetrieveData
 
             Dim table2 = table.Clone
             table2.TableName = scen.Name & "_" & table.TableName
+            tabCaseDictionary = New Dictionary(Of Integer, UnitOperationBase)
+            Id = 0
             For Each res As Result In scen.Results
                 If FlarenetApplication.Instance.CurrentCase.UnitOpManager.GetUnitOperationByName(res.SegmentName).GetType.Equals(GetType(Pipe)) Then
                     Dim pipe As Pipe = FlarenetApplication.Instance.CurrentCase.UnitOpManager.GetUnitOperationByName(res.SegmentName)
