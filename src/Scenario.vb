@@ -1351,7 +1351,7 @@ Imports FlarenetConstants
                 Case "SeparatorData"
                     m_SeparatorData = CType(info.GetValue("SeparatorData", GetType(Dictionary(Of System.Guid, SeparatorData))), Dictionary(Of System.Guid, SeparatorData))
                 Case "InternalChokeResultData"
-                    m_InternalChokeResultData = CType(info.GetValue("InternalChokeResultData", GetType(Dictionary(Of System.Guid, ChokeResultData))), List(Of ChokeResultData))
+                    m_InternalChokeResultData = CType(info.GetValue("InternalChokeResultData", GetType(List(Of ChokeResultData))), List(Of ChokeResultData))
 
                 Case "CountSourceData"
                     Dim counter As Integer = CInt(info.GetValue("CountSourceData", GetType(Integer)))
@@ -1634,6 +1634,9 @@ Imports FlarenetConstants
                 findSource = uo.UID
             End If
 
+            If Not m_SourceData.ContainsKey(findSource) Then
+                Continue For
+            End If
             Dim sd = m_SourceData(findSource)
             ' Nodes built by the GetContained functions have no document. They are attached to
             ' dataNode for the call and detached afterwards, so the import sees the same document
