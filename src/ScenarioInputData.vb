@@ -133,6 +133,7 @@ Public Class ScenarioInputData
         For Each simVar As SimVarBase In SimVars
             simVar.CopyValue(bo(simVar.PropertyName).InternalValueAsObject, Common.en_Units.SI)
         Next
+        Return True
 
     End Function
     ''' <summary>
