@@ -151,6 +151,7 @@ Imports FLARENET.FnetUtilities
          ' vars.
          bs.CopyValue(CO(bs.PropertyName).InternalValueAsObject, Common.en_Units.SI)
       Next
+      Return True
    End Function
 
    Public Overrides Function Clone() As Object
