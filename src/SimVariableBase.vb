@@ -660,8 +660,8 @@ Public Class IntegerSimVar
         Set(ByVal value As Object)
             'inform external model
             If InternalValue <> value Then
+                InternalValueAsObject = CType(value, Integer)
                 OnPropertyChanged("Value")
-                InternalValue = CType(value, Integer)
             End If
         End Set
     End Property
@@ -680,6 +680,7 @@ Public Class IntegerSimVar
         ' Neither AllowEmpty nor the configured limits are checked here; call Validate first when
         ' the value comes from the user.
         Dim x As Integer
+        Dim parsed As Double
         If (TypeOf value Is Integer OrElse TypeOf value Is Short) Then
             x = CType(value, Integer)
         ElseIf (TypeOf value Is Single OrElse TypeOf value Is Double) Then
@@ -699,8 +700,10 @@ Public Class IntegerSimVar
                 ' An empty string stores -32767, the value the constructor starts with; Nothing is
                 ' not a String and is rejected in the last branch.
                 x = -32767
-            ElseIf (Double.TryParse(CType(value, String), x) = False) Then
+            ElseIf (Double.TryParse(CType(value, String), parsed) = False OrElse Not (Math.Abs(parsed - Math.Floor(parsed)) < Double.Epsilon)) Then
                 Return False
+            Else
+                x = CInt(parsed)
             End If
         Else
             Return False
