@@ -52,9 +52,10 @@ Partial Public Class SimpleResistanceValveModel
         Dim massflow As Double = 0
         Dim dp As Double = inletP - outletP
         ' The diameter of the pipe connected at the valve's start point is passed on to the inner
-        ' overload.
-        Dim pipeD = TryCast(srcValve.GetConnectionObjectByPosition(ConnectionPosition.AtStartPoint), Pipe).InternalDiameter.Value
+        ' overload, or -32767 when no pipe is connected there.
         If dp > 0 Then
+            Dim startPipe As Pipe = TryCast(srcValve.GetConnectionObjectByPosition(ConnectionPosition.AtStartPoint), Pipe)
+            Dim pipeD As Double = If(startPipe Is Nothing, -32767.0, startPipe.InternalDiameter.Value)
             massflow = CalculateMassflow(myStream, myPPP, temp, inletP, outletP, pipeD)
         End If
         Return massflow
