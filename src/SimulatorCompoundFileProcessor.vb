@@ -125,13 +125,14 @@ Public Class SimulatorCompoundFileProcessor
     End Function
 
     ''' <summary>
-    ''' Returns Nothing whether or not the part was created, and any exception is swallowed.
+    ''' Returns Nothing whether or not the part was created, and any exception is passed to the caller.
     ''' </summary>
     Private Shared Function Package_CreatePartWithSpecifiedUri(ByVal absPartUriInCompfile As String, ByVal actualPathToFileOnDisk As String, ByVal contentType As String, ByVal isRequired As Boolean)
         Package_CreatePartWithSpecifiedUri = Nothing
         Try
             aspenPackage?.CreatePartWithSpecifiedUri(absPartUriInCompfile, actualPathToFileOnDisk, contentType, isRequired)
         Catch ex As Exception
+            Throw
         End Try
     End Function
 
@@ -148,6 +149,7 @@ Public Class SimulatorCompoundFileProcessor
         Try
 
             aspenPackage?.CreateRootPartWithSpecifiedUri(absPartUriInCompfile, actualPathToFileOnDisk, contentType)
+            Package_CreateRootPartWithSpecifiedUri = True
         Catch ex As Exception
         End Try
     End Function
@@ -231,8 +233,8 @@ Public Class SimulatorCompoundFileProcessor
         If CreateSubFolder(archivefile, sDir) Then
 
             Try
-                Package_Open(archivefile, FileMode.Open)
-                Package_SaveToDirectory(sDir)
+                If Not Package_Open(archivefile, FileMode.Open) Then OpenCompoundFile = False
+                If OpenCompoundFile AndAlso Not Package_SaveToDirectory(sDir) Then OpenCompoundFile = False
                 mRootFile = Package_RootUri()
                 Package_Close()
             Catch ex As Exception
@@ -242,6 +244,11 @@ Public Class SimulatorCompoundFileProcessor
 
         ' Releasing after every open means each call works on a fresh package.
         ReleaseCompositeDoc()
+
+        If mRootFile Is Nothing Then
+            mRootFile = String.Empty
+            OpenCompoundFile = False
+        End If
 
         ' Keeps only the text after the last backslash. If there is none, LastIndexOf gives -1 and
         ' the whole string is kept. Example: "\case.hsc" with sDir "C:\Temp\<sub>" gives
@@ -284,7 +291,7 @@ Public Class SimulatorCompoundFileProcessor
     ''' </summary>
     Public Shared Sub DelTempCompoundDir()
         If Not String.IsNullOrEmpty(sTempCompoundDir) Then
-            Directory.SetCurrentDirectory(sTempCompoundDir)
+            Directory.SetCurrentDirectory(Path.GetDirectoryName(sTempCompoundDir))
             Dim dirInfo As DirectoryInfo = New DirectoryInfo(sTempCompoundDir)
             If dirInfo.Exists Then
                 Try
@@ -373,15 +380,19 @@ Public Class SimulatorCompoundFileProcessor
     End Function
     ''' <summary>
     ''' Adds the .hch and .xml siblings of the temporary root file and the given .mdb file. Each
-    ''' missing file is skipped, and the result is always True.
+    ''' missing file is skipped, and the result is False only if adding a file fails.
     ''' </summary>
     Private Shared Function LoadAssociatedFile(ByVal rootfile As String, ByVal temprootfile As String, ByVal mdbfilename As String) As Boolean
-        AssociatedFileList(rootfile, temprootfile, ".hch")
+        Try
+            AssociatedFileList(rootfile, temprootfile, ".hch")
 
-        AssociatedFileList(rootfile, mdbfilename, ".mdb")
+            AssociatedFileList(rootfile, mdbfilename, ".mdb")
 
-        ' Save model.xml (bug 12814)
-        AssociatedFileList(rootfile, temprootfile, ".xml")
+            ' Save model.xml (bug 12814)
+            AssociatedFileList(rootfile, temprootfile, ".xml")
+        Catch
+            Return False
+        End Try
 
         Return True
     End Function
@@ -406,6 +417,7 @@ Public Class SimulatorCompoundFileProcessor
                                                    "",
                                                    True)
             Catch
+                Throw
             End Try
         End If
     End Sub
