@@ -1264,12 +1264,14 @@ Partial Public Class Solver
     ''' <summary>
     ''' Returns True when the property source already matches or the switch succeeded. Returns False
     ''' when the engine does not support Aspen Properties or when any exception occurs. Exceptions
-    ''' other than InvalidCastException are swallowed with no message.
+    ''' other than InvalidCastException are logged, and the previous property source is restored.
     ''' </summary>
     Public Function SwitchPropertySystem(ByVal propsource As Common.en_PropertySource) As Boolean
         Dim Flarenet As FlarenetCase = FlarenetApplication.Instance.CurrentCase
         Dim bFail As Boolean = False
+        Dim prevSource As Common.en_PropertySource
         Try
+            prevSource = Flarenet.PropertySource
             If Flarenet.PropertySource <> propsource Then 'property system is changed
                 If propsource = Common.en_PropertySource.AspenProperties Then
                     ' CType throws InvalidCastException when the engine does not implement
@@ -1314,6 +1316,10 @@ Partial Public Class Solver
 
             Return False
         Catch ex As Exception
+            If Flarenet IsNot Nothing Then
+                If Flarenet.PropertySource <> prevSource Then Flarenet.PropertySource = prevSource
+                Flarenet.ErrorMessageManager.AddErrorMessage(New ErrorMessage(en_ErrorType.Error, ex.Message, ex))
+            End If
             Return False
         End Try
     End Function
