@@ -16,7 +16,7 @@ Public Class SolverWrapper
 		Return New String() {"AmbientTemperature", "AtmosphericPressure", "CalculationMode", "CheckchokedFlow", _
 		                     "Elements", "EnableHeatTransfer", "EnthalpyMethod", "InitialPressure", _
 		                     "KineticEnergyBasis", "LengthMultiplier", "LoopIterationLimit", "LoopTolerance", _
-		                     "ScenarioMode", "PropertyIteration", "PropertyIterationLimit", "PressureDropMethod", _
+		                     "PropertyIteration", "PropertyIterationLimit", "PressureDropMethod", _
 		                     "PropertyTolerance", "ScenarioMode", "UnitOperationTolerance", "UseKineticEnergy", _
 		                     "UseRatedFlow", "VLEMethod", "Windspeed","DoAIVScreening", "AIVScreeningSelection", _
 		                     "AIVFixedLimit", "PublishedAIVCurve", "AIVMixedPhaseOption", "AIVVaporFractionOption"}
