@@ -256,6 +256,9 @@ Public MustInherit Class SourceBase
         ' instead of a pressure drop.
         If (liquidTemperature = -32767 Or Pressure = -32767) Then
             RetValue.Value = -32767
+            If InitFlag Then
+                PPkgUtil.PropertyPackageTerminate(PPkgObj, FStream)
+            End If
             Return RetValue
         Else
             ' The flash works on a clone, so FStream keeps the state set above.
@@ -272,6 +275,9 @@ Public MustInherit Class SourceBase
             ' A zero or negative length gives no pipe to simulate and returns the -32767 marker.
             If TubeLength <= 0 Then
                 RetValue.Value = -32767
+                If InitFlag Then
+                    PPkgUtil.PropertyPackageTerminate(PPkgObj, FStream)
+                End If
                 Return RetValue
             End If
 
@@ -370,6 +376,7 @@ Public MustInherit Class SourceBase
                             solver_Renamed.AccelerationMethod = PipeSegmentSS.en_AccelerationMethod.Homogeneous
                         Case Solver.en_OptionsInclinedPres.BeggsAndBrill_NoAcc
                             solverdata_Renamed.Value = 11 'BeggsAndBrill;
+                            solver_Renamed.AccelerationMethod = PipeSegmentSS.en_AccelerationMethod.NoAcceleration
                         Case Solver.en_OptionsInclinedPres.LockhartMartinelli
                             solverdata_Renamed.Value = 9 'LockhartMartinelli;
                         Case Solver.en_OptionsInclinedPres.Dukler
