@@ -157,10 +157,15 @@ Public MustInherit Class SourceBaseWrapper(Of T As SourceBase)
 
                     ' Incoming values are taken as mole fractions whatever basis is currently
                     ' selected. The original basis is restored after the loop.
+                    Dim newValues((CType(value, Array)).Length - 1) As Double
+                    For i As Integer = 0 To newValues.Length - 1
+                        newValues(i) = CDbl(CType(value, Array).GetValue(i))
+                    Next
+
                     srcData.Composition.Basis.Value = Common.en_Basis.MoleFractions
 
-                    For i As Integer = 0 To (CType(value, Array)).Length - 1
-                        srcData.Composition.Item(i) = CDbl(CType(value, Array).GetValue(i))
+                    For i As Integer = 0 To newValues.Length - 1
+                        srcData.Composition.Item(i) = newValues(i)
                     Next
 
                     srcData.Composition.Basis.Value = currentBasis
