@@ -1617,8 +1617,11 @@ Public Class SourceData
         Catch ex As Exception
             ourCase.SetCurrentUnit(oldUnit)
             ' The unit set is restored first. The exception is then rethrown with the same message
-            ' and the original as its inner exception. PropertyPackageTerminate is not reached on
-            ' this path.
+            ' and the original as its inner exception. When InitFlag is True the package and
+            ' stream initialised here are terminated on this path as well.
+            If InitFlag AndAlso propPkg IsNot Nothing Then
+                PPkgUtil.PropertyPackageTerminate(propPkg, strm)
+            End If
             Throw New Exception(ex.Message, ex)
         End Try
 
@@ -1789,6 +1792,7 @@ Public Class SourceData
             Next
             ' one HAS to explicity do composition
             Composition.CopyFrom(s.Composition)
+            Return True
         End If
     End Function
     Public Overrides Function Clone() As Object
