@@ -358,7 +358,7 @@ Public Class VariableHistory
     If TypeOf obj Is VariableHistory Then
 
       Dim oV As VariableHistory = TryCast(obj, VariableHistory)
-      If oV.VariableReference.Equals(VariableReference) Then
+      If Object.Equals(oV.VariableReference, VariableReference) Then
         Return True
       Else
         Return False
