@@ -419,6 +419,7 @@ Partial Public Class VerticalSeparator
         Dim vsepFrom As VerticalSeparator = CType(bo, VerticalSeparator)
 
         m_NoVaporComposition = CType(vsepFrom.NoVaporComposition.Clone(), Composition)
+        AddHandler CType(m_NoVaporComposition, BaseObject).PropertyChanged, AddressOf CompositionPropertyChanged
 
         Return True
     End Function
