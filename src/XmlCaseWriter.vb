@@ -12,17 +12,29 @@ Public Class XmlCaseWriter
         Dim bkupFilePath As String = Path.Combine(strRoot, bkupFile)
 
         ' The existing file is moved to "bkup_" plus its name in the same folder and deleted
-        ' only after the new archive is written; if saving throws, the backup remains.
+        ' only after the new archive is written; if saving throws, it is moved back.
+        Dim movedToBackup As Boolean = False
         If File.Exists(filePath) Then
+            If File.Exists(bkupFilePath) Then File.Delete(bkupFilePath)
             File.Move(filePath, bkupFilePath)
+            movedToBackup = True
         End If
 
         ' The archive entry must be named FnetCase.xml because XmlCaseReader extracts only
         ' that name; the temp path is the same for every save.
         Dim tmpFilePath As String = Path.Combine(Path.GetTempPath, ZippedXmlContentFileName)
-        ExportXml(fnetCase, tmpFilePath)
-        QuickZip.Zip(filePath, True, False, False, tmpFilePath)
-        File.Delete(tmpFilePath)
+        Try
+            ExportXml(fnetCase, tmpFilePath)
+            QuickZip.Zip(filePath, True, False, False, tmpFilePath)
+        Catch
+            If movedToBackup Then
+                If File.Exists(filePath) Then File.Delete(filePath)
+                File.Move(bkupFilePath, filePath)
+            End If
+            Throw
+        Finally
+            File.Delete(tmpFilePath)
+        End Try
         File.Delete(bkupFilePath)
     End Sub
 
