@@ -179,6 +179,9 @@ Public Class XmlUtility
             Return Nothing
         End If
         Dim itemNavigator As XPathNavigator = LabelNavigator.SelectSingleNode("LabelList/Label")
+        If itemNavigator Is Nothing Then
+            Return labelList
+        End If
 
         Do
             Dim thisLabel As New CustomerLabel()
@@ -652,7 +655,8 @@ Public Class XmlUtility
             'Save the newly created file.
             doc.Save(configPath)
         Catch ex As Exception
-
+            If File.Exists(configPath) AndAlso New FileInfo(configPath).Length = 0 Then File.Delete(configPath)
+            Throw
         End Try
 
     End Sub
@@ -684,6 +688,8 @@ Public Class XmlUtility
         Try
             doc.Save(configPath)
         Catch ex As Exception
+            If File.Exists(configPath) AndAlso New FileInfo(configPath).Length = 0 Then File.Delete(configPath)
+            Throw
         End Try
     End Sub
 
@@ -1127,7 +1133,7 @@ Public Class XmlUtility
                 ' a bit of formatting
                 temp2 = Format(num2, "")
                 temp1 = Mid(inpstr, startPos, endPos - startPos + 1)
-                inpstr = Replace(inpstr, temp1, temp2)
+                inpstr = inpstr.Substring(0, startPos - 1) & temp2 & Mid(inpstr, endPos + 1)
                 symp = XMLGetSymbol(inpstr, sym)
             End While
             XMLDoMaths = inpstr
