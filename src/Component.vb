@@ -1313,7 +1313,7 @@ error_handler:
         Dim _c As Component = CType(bo, Component)
         'COPY them.
         Me.Hypo = _c.Hypo
-
+        Return True
 
     End Function
 

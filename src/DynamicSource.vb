@@ -212,6 +212,7 @@ Imports AspenTech.Hydraulics.PropertyUtilities
         ' Read through the property so a source whose composition is Nothing still yields an
         ' empty copy.
         m_CurrentComposition = CType(desBc.CurrentComposition.Clone, Composition)
+        Return True
 
     End Function
 
@@ -344,6 +345,7 @@ End Class
         For Each point As DynamicSourceCurvePoints In desCur.Points
             Points.Add(CType(point.Clone, DynamicSourceCurvePoints))
         Next
+        Return True
     End Function
 
     Public Overrides Function Clone() As Object
@@ -447,6 +449,7 @@ End Class
         Dim desCur As DynamicSourceCurvePoints = CType(bo, DynamicSourceCurvePoints)
         ' Copying the type makes Value resolve to the same sim var as in the source.
         m_Type = desCur.m_Type
+        Return True
 
     End Function
 

@@ -913,7 +913,7 @@ Public Class DynamicTankModel : Inherits BaseObject
     ''' </summary>
     Public Overrides Function CopyFrom(bo As BaseObject) As Boolean
 
-        Dim retVal As Boolean
+        Dim retVal As Boolean = True
         For Each spv As SimVarBase In Me.SimVars
             spv.CopyValue(bo(spv.PropertyName).InternalValueAsObject, Common.en_Units.SI)
         Next

@@ -492,6 +492,7 @@ Public Class PVTTable
         AssociatedSourceName = inData.AssociatedSourceName
         Me.VLEMethod = inData.VLEMethod
         Me.CompositionSource = inData.CompositionSource
+        Return True
 
     End Function
 #End Region

@@ -96,6 +96,7 @@ Partial Public Class SimpleResistanceValveModel
             ' must expose every name this object has.
             sv.CopyValue(bo.Item(sv.PropertyName).InternalValueAsObject, Common.en_Units.SI)
         Next
+        Return True
     End Function
     ''' <summary>
     ''' Only sim var values reach the new object, since copying goes through CopyFrom.
