@@ -74,9 +74,9 @@ Public Class Vsep
                         .Idx = br.ReadLong()
                     End With
                 Next
-                ' Unlike connection names, only leading '#' is removed here. The location keeps
+                ' As with connection names, '#' is removed from both ends. The location keeps
                 ' its leading spaces.
-                mName = New String(br.ReadChars(30)).TrimStart(CChar("#")).Trim()
+                mName = New String(br.ReadChars(30)).Trim(CChar("#")).Trim()
                 mLocation = New String(br.ReadChars(30)).TrimEnd()
                 mIgnore = br.ReadInteger()
                 mDiameter = br.ReadDouble()
@@ -304,9 +304,8 @@ Public Class Tip
                         .Idx = br.ReadLong()
                     End With
                 Next
-                ' In version 1 only leading '#' is trimmed from the name; later versions trim both
-                ' ends.
-                mName = New String(br.ReadChars(30)).TrimStart(CChar("#")).Trim()
+                ' '#' is trimmed from both ends of the name, as in later versions.
+                mName = New String(br.ReadChars(30)).Trim(CChar("#")).Trim()
                 mLocation = New String(br.ReadChars(30)).TrimEnd()
                 mIgnore = br.ReadInteger()
                 mChokeMethod = br.ReadLong()

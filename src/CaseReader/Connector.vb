@@ -60,9 +60,9 @@ Namespace CaseReader
                             .Idx = br.ReadLong
                         End With
                     Next
-                    ' Only leading '#' characters are stripped from the name before the spaces are
+                    ' '#' characters are stripped from both ends of the name before the spaces are
                     ' trimmed.
-                    mName = New String(br.ReadChars(30)).TrimStart(CChar("#")).Trim
+                    mName = New String(br.ReadChars(30)).Trim(CChar("#")).Trim
                     mLocation = New String(br.ReadChars(30)).TrimEnd()
                     mIgnore = br.ReadInteger
                     Dim Angle As Double = br.ReadDouble

@@ -289,7 +289,7 @@ Namespace CaseReader
 
             Select Case mVersion
                 Case 1 To 7
-                    mName = New String(br.ReadChars(30)).TrimStart("#".ToCharArray).Trim
+                    mName = New String(br.ReadChars(30)).Trim("#".ToCharArray).Trim
                     BackgroundWorkerMessageTransmitter.SendMessage(New String() {FnetResources.Resources.Status_Loading, "Pipe", mName})
                     mAmbientTemperature = br.ReadDouble
                     mDamperProperties = br.ReadDouble

@@ -52,9 +52,8 @@ Public Class FlowBleed
                         .Idx = br.ReadLong
                     End With
                 Next
-                ' Only leading '#' characters are stripped from the name, while connection names
-                ' are stripped at both ends.
-                mName = New String(br.ReadChars(30)).TrimStart(CChar("#")).Trim
+                ' '#' characters are stripped from both ends of the name, as for connection names.
+                mName = New String(br.ReadChars(30)).Trim(CChar("#")).Trim
                 mLocation = New String(br.ReadChars(30)).TrimEnd()
                 mIgnore = br.ReadInteger
                 mFlowMultiplier = br.ReadDouble

@@ -80,7 +80,7 @@ Namespace CaseReader
                             .Idx = br.ReadLong
                         End With
                     Next
-                    mName = New String(br.ReadChars(30)).TrimStart(CChar("#")).Trim
+                    mName = New String(br.ReadChars(30)).Trim(CChar("#")).Trim
                     mLocation = New String(br.ReadChars(30)).TrimEnd()
                     mIgnore = br.ReadInteger
                     mDiameter = br.ReadDouble

@@ -71,12 +71,12 @@ Namespace CaseReader
                     With br
                         For i = 0 To mConnections.Length - 1
                             ' Each text field is a fixed 30-character block. Connection names lose
-                            ' '#' at both ends and then whitespace. The name loses only leading
-                            ' '#'. The location loses only trailing whitespace.
+                            ' '#' at both ends and then whitespace, and so does the name. The
+                            ' location loses only trailing whitespace.
                             mConnections(i).TempName = New String(.ReadChars(30)).Trim("#".ToCharArray).Trim
                             mConnections(i).Idx = br.ReadLong
                         Next
-                        mName = New String(.ReadChars(30)).TrimStart("#".ToCharArray).Trim
+                        mName = New String(.ReadChars(30)).Trim("#".ToCharArray).Trim
                         mLocation = New String(.ReadChars(30)).TrimEnd()
                         mIgnore = .ReadInteger
                         mDiameter = .ReadDouble

@@ -89,7 +89,7 @@ Namespace CaseReader
                             mConnections(i).TempName = New String(.ReadChars(30)).Trim("#".ToCharArray).Trim
                             mConnections(i).Idx = br.ReadLong
                         Next
-                        mName = New String(.ReadChars(30)).TrimStart("#".ToCharArray).Trim
+                        mName = New String(.ReadChars(30)).Trim("#".ToCharArray).Trim
                         mLocation = New String(.ReadChars(30)).TrimEnd()
                         mMAWP = .ReadDouble
                         mDiameter = .ReadDouble
