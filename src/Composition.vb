@@ -1016,7 +1016,7 @@ Public Class Composition
             ' -32767 means the column has no matching component. The import then stops, leaving
             ' the fractions partly filled.
             If i <> -32767 Then   'matched
-              Dim value As Double = Double.Parse(el.Attribute("Value").Value)
+              Dim value As Double = If(String.IsNullOrEmpty(el.Attribute("Value").Value), -32767, Double.Parse(el.Attribute("Value").Value))
               m_Fractions(i) = value
             Else
               Throw New Exception(ResourcesMessage.Message_Composition_Mismatch)
