@@ -598,6 +598,8 @@ Public Class XmlUtility
         Try
             doc.Save(configPath)
         Catch ex As Exception
+            If File.Exists(configPath) AndAlso New FileInfo(configPath).Length = 0 Then File.Delete(configPath)
+            Throw
         End Try
     End Sub
 
@@ -1131,7 +1133,7 @@ Public Class XmlUtility
                     Case 47 : num2 = num1 / num2
                 End Select
                 ' a bit of formatting
-                temp2 = Format(num2, "")
+                temp2 = num2.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 temp1 = Mid(inpstr, startPos, endPos - startPos + 1)
                 inpstr = inpstr.Substring(0, startPos - 1) & temp2 & Mid(inpstr, endPos + 1)
                 symp = XMLGetSymbol(inpstr, sym)
