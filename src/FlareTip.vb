@@ -343,8 +343,8 @@ Public Class FlareTip
                 Next
                 ' Only the first and last points are compared, so points must be in ascending
                 ' mass-flow order. For example, points at 1000, 5000 and 20000 warn for a flow of
-                ' 25000 but not for 3000. First and Last throw if a curve has no points.
-                If mFlows.First > mFlow Or mFlows.Last < mFlow Then
+                ' 25000 but not for 3000. A curve with no points is skipped.
+                If mFlows.Count > 0 AndAlso (mFlows.First > mFlow Or mFlows.Last < mFlow) Then
                     flowExtrapolationMsg = String.Format("Flare Tip: '{0}' fluid flow is outside the bounds of the supplied curves, 'Flow Extrapolation' is not checked, the pressure drop is calculated using the corresponding bounding flow.", Name)
                 End If
             End If
