@@ -464,6 +464,7 @@ Partial Public Class Pipe
                   AndAlso currentScenario.ResultIDs.Contains(Me.UID)) Then
         Return currentScenario.GetResult(Me.UID)
       Else
+        If currentScenario Is Nothing Then Return Nothing
         Return FlarenetApplication.Instance.CurrentCase(currentScenario.Name, Me.Name)
       End If
     End Get
