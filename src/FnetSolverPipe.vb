@@ -199,15 +199,17 @@ Public Class FnetSolverPipe
     ' name is.
     EngineUnitOp.PreGetResultInitialize("Default Scenario")
     ' Without a result, or with a MassFlow of -32767, the stored result is removed while its
-    ' estimates are kept. This path returns before PostGetResultCleanUp.
+    ' estimates are kept.
     If Not EngineUnitOp.hasResult Then
       sim.DeleteResultWithoutEstimates(pipe.UID)
+      EngineUnitOp.PostGetResultCleanUp()
       Exit Sub
     End If
 
     Dim engResult As FnetEngine.tPipeResult = EngineUnitOp.PipeResult
     If engResult.MassFlow = -32767 Then
       sim.DeleteResultWithoutEstimates(pipe.UID)
+      EngineUnitOp.PostGetResultCleanUp()
       Exit Sub
     End If
     ' A Result is created only on the first read; later reads overwrite the same object in
@@ -380,12 +382,14 @@ Public Class FnetSolverPipe
     EngineUnitOp.PreGetResultInitialize("Default Scenario")
     If Not EngineUnitOp.hasResult Then
       sim.DeleteResultWithoutEstimates(pipe.UID)
+      EngineUnitOp.PostGetResultCleanUp()
       Exit Sub
     End If
 
     Dim engResult As FnetEngine.tPipeResultForDesign = EngineUnitOp.PipeResultForDesign
     If engResult.MassFlow = -32767 Then
       sim.DeleteResultWithoutEstimates(pipe.UID)
+      EngineUnitOp.PostGetResultCleanUp()
       Exit Sub
     End If
     If pipe.HasResult = False Then
