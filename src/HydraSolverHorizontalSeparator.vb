@@ -20,7 +20,7 @@ Public Class HydraSolverHorizontalSeparator
             .LiquidLevel.Value = refSeparator.LiquidLevel.Value
         End With
         Dim CaseContainer As FlarenetCase = FlarenetApplication.Instance.CurrentCase
-        CaseContainer.CompManager.FindLightestComp(CaseContainer.PropertySource)
+        Dim RefComp As Component = CaseContainer.CompManager.FindLightestComp(CaseContainer.PropertySource)
         ' Get Starting Stream
         Dim sttStream As IFlowStream = CType(CaseContainer.CurrentSolver.Engine, HydraSolverEngine).InitStream
         Dim phase As IPhase = sttStream.GetPhaseByID(PhaseID.LV) 'Check: Is it always phase ID '0'???
@@ -32,7 +32,7 @@ Public Class HydraSolverHorizontalSeparator
             .MissingVapourPhase.RemoveAllComponents()
             For i As Integer = 0 To phase.NumberOfCompounds - 1
                 .MissingVapourPhase.AddComponent(sttStream.GetPhaseByID(PhaseID.LV).GetComponent(i))
-                If i = 0 Then refSep.SetMissingVapMoleFraction(phase.GetComponent(i), 1) Else refSep.SetMissingVapMoleFraction(phase.GetComponent(i), 0)
+                If phase.GetComponent(i).ID = RefComp.UniqueID Then refSep.SetMissingVapMoleFraction(phase.GetComponent(i), 1) Else refSep.SetMissingVapMoleFraction(phase.GetComponent(i), 0)
             Next
         End With
     End Sub
