@@ -294,7 +294,7 @@ Inherits ImportAspenPlusBase
             For Each singleBlock In theBlocks
                 ' Hierarchy blocks hold sub-flowsheets. Their names are chained onto the parent's,
                 ' as in "Main.H1", and their Data node is read the same way.
-                If singleBlock.AttributeValue(1) = "Hierarchy" Then
+                If singleBlock.AttributeValue(CType(6, Aspentech.AspenPlus.Happ.HAPAttributeNumber)).Trim() = "Hierarchy" Then
                     hierarchyString = CStr(sheetName & "." & singleBlock.Name)
                     nextElement = singleBlock.Elements("Data")
                     Me.ReadFlowsheet(nextElement, hierarchyString)

@@ -19,18 +19,16 @@
 '
 ' ValueForUnit(row, column) gives the value in the unit of that cell of the stand-in's unit table:
 ' (22,1) K, (22,4) C, (20,5) bar, (10,3) kg/hr, (9,3) kg/hr, (11,3) kmol/hr, (17,7) mm; any other cell
-' gives the value as the file holds it. AttributeValue answers the record type for attribute numbers 1
-' and 6 (the importers ask for it under both).
+' gives the value as the file holds it. AttributeValue answers the record type for attribute number 6.
 Imports System.Runtime.InteropServices
 
 Namespace Aspentech.AspenPlus.Happ
 
     ''' <summary>
-    ''' Attribute numbers passed to a node's AttributeValue. The importers compare the attribute
-    ''' with "Hierarchy" to find hierarchy blocks, once as 1 and once as 6.
+    ''' Attribute numbers passed to a node's AttributeValue. The importers compare attribute 6
+    ''' with "Hierarchy" to find hierarchy blocks.
     ''' </summary>
     Public Enum HAPAttributeNumber
-        Attribute1 = 1
         Attribute6 = 6
     End Enum
 
@@ -154,7 +152,7 @@ Namespace Aspentech.AspenPlus.Happ
         End Function
 
         Public Function AttributeValue(ByVal attributeNumber As Integer) As Object
-            If attributeNumber = 1 OrElse attributeNumber = 6 Then Return If(CStr(m_El.Attribute("recordtype")), String.Empty)
+            If attributeNumber = 6 Then Return If(CStr(m_El.Attribute("recordtype")), String.Empty)
             Return Nothing
         End Function
 
