@@ -220,7 +220,7 @@ Inherits ImportAspenPlusBase
             Next
         Else
             NPRB = PRBsDictionary.Count
-            ' With no relief blocks, the name table is not rebuilt.
+            ' With no relief blocks, the name table is cleared.
             If NPRB > 0 Then
                 PrbNameDictionary = New Dictionary(Of Integer, ImportSourcesBase.SrcTextData)
                 iSrc = 0
@@ -238,6 +238,8 @@ Inherits ImportAspenPlusBase
                     PrbNameDictionary.Add(iSrc, srcTextData)
                     iSrc = iSrc + 1
                 Next
+            Else
+                PrbNameDictionary = Nothing
             End If
         End If
     End Sub
