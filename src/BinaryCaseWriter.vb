@@ -21,6 +21,7 @@ Public Class BinaryCaseWriter
         backup_file_path = IO.Path.Combine(case_directory, backup_file_name)
         Dim backupMade As Boolean = False
         If File.Exists(filePath) Then
+            If File.Exists(backup_file_path) Then File.Delete(backup_file_path)
             File.Move(filePath, backup_file_path)
             backupMade = True
         End If
