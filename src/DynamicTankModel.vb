@@ -792,7 +792,8 @@ Public Class DynamicTankModel : Inherits BaseObject
         valveInStream = vesselHoldup.SetValveInput(tempStream, pPkg)
 
         'Calculate Valve mass flow rate, note different valve model may different
-        Dim pipeID As Double = TryCast(srcValve.GetConnectionObjectByPosition(ConnectionPosition.AtStartPoint), Pipe).InternalDiameter.Value
+        Dim startPipe As Pipe = TryCast(srcValve.GetConnectionObjectByPosition(ConnectionPosition.AtStartPoint), Pipe)
+        Dim pipeID As Double = If(startPipe Is Nothing, -32767.0, startPipe.InternalDiameter.Value)
 
         ' Flow is computed from tankT and tankPres as they were at the start of the step, before
         ' DoBalance changes them. It is then passed to DoBalance together with stepsize. Moving
