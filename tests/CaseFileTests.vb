@@ -63,6 +63,9 @@ Public Class CaseFileTests
         Assert.All(app.GetUnitOps(), Sub(uo) Assert.NotNull(uo.solverUO))
         Assert.Equal("<Workspace/>", app.CurrentCase.WorkspaceXaml)
         Assert.Equal("PFD", app.CurrentCase.ActiveTab)
+        ' A timed backup written beside the case does not stop the next save.
+        app.GetPreferences().WorkDir = Folder & Path.DirectorySeparatorChar
+        app.BackupNow(Nothing, Nothing)
         app.SaveToFile(file)
         Assert.False(IO.File.Exists(Path.Combine(Folder, "bkup_plant.fnwx")))
     End Sub
@@ -107,9 +110,12 @@ Public Class CaseFileTests
     Public Sub CreateOldXMLWritesTheOpenCase()
         Dim app = NewFilledCase()
         app.GetPreferences().WorkDir = Folder
+        CType(app.CurrentCase.UnitOpManager.GetUnitOperationByName("Pipe3"), Pipe).StaticHeadContribution = Common.en_HeadTerm.Ignore
         Dim file = Path.Combine(Folder, "legacy.xml")
         app.CreateOldXML(file)
         Dim root = XDocument.Load(file).Root
+        Dim header = root.Element("Pipes").Elements("Pipe").Single(Function(p) p.Element("Name").Attribute("Value").Value = "Pipe3")
+        Assert.Equal(CInt(Common.en_HeadTerm.Ignore).ToString(), header.Element("IgnoreHeadRecovery").Attribute("Value").Value)
         Assert.Equal("Flarenet_Data", root.Name.LocalName)
         Assert.Equal({"Methane", "Ethane"}, root.Element("Components").Elements("Component").Select(Function(c) c.Element("Name").Attribute("Value").Value))
         Assert.Equal(7, root.Element("PFDLayout").Elements("PFDItem").Count())
@@ -246,7 +252,7 @@ Public Class CaseFileTests
         Assert.Equal({"Base", "Fire"}, app.GetScenarios().Select(Function(s) s.Name))
         Assert.Equal("Fire", app.GetCurrentScenario().Name)
         Assert.Equal("Old_Plant", app.GetDocumentationDescriptions().Project)
-        If Not compressed Then Assert.Equal("Müller", app.GetDocumentationDescriptions().UserName)
+        Assert.Equal("Müller", app.GetDocumentationDescriptions().UserName)
     End Sub
 
 End Class

@@ -8,14 +8,16 @@ Public Class ExportImportTests
     Private Shared ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ExportImportTests")
 
     ''' <summary>
-    ''' A case with the test network, a flare-tip curve, two components, two scenarios with their
-    ''' own loads and a result set by hand.
+    ''' A case with the test network, a second inlet pipe on valve 1, a flare-tip curve, two
+    ''' components, two scenarios with their own loads and a result set by hand.
     ''' </summary>
     Private Shared Function NewFilledCase() As FlarenetApplication
         Directory.CreateDirectory(Folder)
         Dim app = StartWithNewCase()
         Dim n = BuildTestNetwork(app)
         n.Header.Length.Value = 42.5
+        n.Valve1.AddInletPipe(New InletPipe())
+        n.Valve1.GetInletPipe(1).Length.Value = 3.5
         For Each name In {"Methane", "Ethane"}
             app.CreateNewComponent(New Component With {.Name = name, .MolWt = If(name = "Methane", 16.04, 30.07)})
         Next
@@ -107,6 +109,8 @@ Public Class ExportImportTests
         Assert.Equal(30.07, app.GetComponents()(1).MolWt, 6)
         Assert.Equal({"Default Scenario", "Second"}, app.GetScenarios().Select(Function(s) s.Name))
         Dim valve1 = app.CurrentCase.UnitOpManager.GetUnitOperationByName(valveName)
+        ' The XML definitions do not mark inlet pipes as contained, so an XML import keeps one.
+        If ext <> ".xml" Then Assert.Equal(3.5, CType(valve1, ReliefValve).GetInletPipe(1).Length.Value, 6)
         Assert.Equal(1000.0, app.GetScenarios()(0).GetSourceData(valve1.UID).MassFlow.Value, 6)
         Dim sd = app.GetScenarios()(1).GetSourceData(valve1.UID)
         Assert.Equal(2500.0, sd.MassFlow.Value, 6)

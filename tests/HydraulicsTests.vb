@@ -58,6 +58,7 @@ Public Class HydraulicsTests
         Assert.Equal(40000, r.MassFlow.Value, 3)
         Assert.InRange(r.FrictionFactor, 0.005, 0.05)
         Assert.True(r.Reynolds.Value > 100000.0 AndAlso r.dp_F.Value > 0 AndAlso r.Equivlength.Value >= 100)
+        Assert.InRange(r.VelVapNonRated(0).Value / r.Velocity(0).Value, 0.99, 1.01)
         app.CreateNewCase()
         Assert.IsType(Of ReliefValve)(app.CreateNewUnitOperationObject(Nothing, GetType(ReliefValve)))
     End Sub
@@ -123,6 +124,8 @@ Public Class HydraulicsTests
         app.SolverOption = Common.en_SolverOption.HYDRACALC
         app.GetSolver().CheckSolverEngine()
         Dim dyn = app.GetSolver().Dynamic
+        dyn.PVT.MinimumPressure.InternalValue = 50
+        dyn.PVT.MaximumPressure.InternalValue = 40000
 
         app.GetCurrentScenario().CollectDetailedResults = True
         app.GetSolver().RunRating()
@@ -156,6 +159,8 @@ Public Class HydraulicsTests
         Next
         ' The back pressure settles in the first step; from then on the flow falls with the vessel.
         Assert.True(flow(3) < flow(2) AndAlso flow(2) < flow(1), String.Join(";", flow))
+        ' Bounds of 50 and 40000 kPa spread the property table's pressures as the fixed grid does.
+        Assert.Equal({100000.0, 37500000.0, 40000000.0}, {1, 38, 39}.Select(Function(k) Math.Round(dyn.PVT.Pressures(k))))
     End Sub
 
     ''' <summary>

@@ -114,6 +114,9 @@ Public Class ResultTests
                        New With {.N = 6, .T = CObj(rd.GetDetailedCompositions(False, n.Header))}}
             Assert.Equal(c.N, rows(c.T))
         Next
+        Dim summary = rd.GetScenarioSummaryTable(n.Valve1.Name).Rows.Cast(Of DataRow)().ToDictionary(Function(r) CStr(r(0)), Function(r) CStr(r(1)))
+        Assert.NotEmpty(summary("Volume Flow"))
+        Assert.NotEmpty(summary("Tailpipe Pressure Drop"))
         Assert.Equal(1.0, CDbl(rd.GetPhysicalPropertiesDataTable().Rows(1)("Fraction In")))
         Assert.Equal(1.0, CDbl(rd.GetMoleFractionsDataTable().Rows(0)("Methane")))
         Dim t = rd.GetResultDataTable()
