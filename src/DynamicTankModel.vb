@@ -422,7 +422,7 @@ Public Class DynamicTankModel : Inherits BaseObject
         ' The -32767 default marks the initial liquid height as not given.
         Me.m_InitLiqHeight = Me.CreateSimVar(Of Double)(New FlagPackage(True, True, True, True, False, "InitLighHeight"), "InitLighHeight", -32767.0, Common.en_UnitEnum.Length)
         Me.m_IsInitLiqHeightSpecified = Me.CreateSimVar(Of Boolean)(New FlagPackage(True, True, True, True, False, "IsLiqHeightSpecified"), "IsLiqHeightSpecified", False)
-        Me.m_OverallU = Me.CreateSimVar(Of Double)(New FlagPackage(True, True, True, True, False, "OverallU"), "OverallU", 0, Common.en_UnitEnum.HTC)
+        Me.m_OverallU = Me.CreateSimVar(Of Double)(New FlagPackage(True, True, True, True, False, "OverallU"), "OverallU", -32767.0, Common.en_UnitEnum.HTC)
         Me.m_AmbTemp = Me.CreateSimVar(Of Double)(New FlagPackage(True, True, True, True, False, "AmbTemp"), "AmbTemp", 25, Common.en_UnitEnum.Temperature)
         Me.m_MetalThk = Me.CreateSimVar(Of Double)(New FlagPackage(True, True, True, True, False, "MetalThk"), "MetalThk", -32767.0, Common.en_UnitEnum.SmallLength)
         Me.m_InsulationThk = Me.CreateSimVar(Of Double)(New FlagPackage(True, True, True, True, False, "InsulationThk"), "InsulationThk", 0.03, Common.en_UnitEnum.SmallLength)
@@ -792,7 +792,8 @@ Public Class DynamicTankModel : Inherits BaseObject
         valveInStream = vesselHoldup.SetValveInput(tempStream, pPkg)
 
         'Calculate Valve mass flow rate, note different valve model may different
-        Dim pipeID As Double = TryCast(srcValve.GetConnectionObjectByPosition(ConnectionPosition.AtStartPoint), Pipe).InternalDiameter.Value
+        Dim startPipe As Pipe = TryCast(srcValve.GetConnectionObjectByPosition(ConnectionPosition.AtStartPoint), Pipe)
+        Dim pipeID As Double = If(startPipe Is Nothing, -32767.0, startPipe.InternalDiameter.Value)
 
         ' Flow is computed from tankT and tankPres as they were at the start of the step, before
         ' DoBalance changes them. It is then passed to DoBalance together with stepsize. Moving
@@ -913,7 +914,7 @@ Public Class DynamicTankModel : Inherits BaseObject
     ''' </summary>
     Public Overrides Function CopyFrom(bo As BaseObject) As Boolean
 
-        Dim retVal As Boolean
+        Dim retVal As Boolean = True
         For Each spv As SimVarBase In Me.SimVars
             spv.CopyValue(bo(spv.PropertyName).InternalValueAsObject, Common.en_Units.SI)
         Next

@@ -256,6 +256,7 @@ Public Class FlareTip
                     Return scene.GetResult(UID)
                 End If
             End If
+            If scene Is Nothing Then Return Nothing
             Return FlarenetApplication.Instance.CurrentCase(scene.Name, Name)
         End Get
     End Property
@@ -342,15 +343,15 @@ Public Class FlareTip
                 Next
                 ' Only the first and last points are compared, so points must be in ascending
                 ' mass-flow order. For example, points at 1000, 5000 and 20000 warn for a flow of
-                ' 25000 but not for 3000. First and Last throw if a curve has no points.
-                If mFlows.First > mFlow Or mFlows.Last < mFlow Then
+                ' 25000 but not for 3000. A curve with no points is skipped.
+                If mFlows.Count > 0 AndAlso (mFlows.First > mFlow Or mFlows.Last < mFlow) Then
                     flowExtrapolationMsg = String.Format("Flare Tip: '{0}' fluid flow is outside the bounds of the supplied curves, 'Flow Extrapolation' is not checked, the pressure drop is calculated using the corresponding bounding flow.", Name)
                 End If
             End If
         Next
         ' The bounds are the first and last curves in list order, so curves must be sorted by
-        ' molecular weight. First throws when there are no curves.
-        If mWts.First > mWt Or mWts.Last < mWt Then
+        ' molecular weight. The check is skipped when there are no curves.
+        If mWts.Count > 0 AndAlso (mWts.First > mWt Or mWts.Last < mWt) Then
             mWtsExtrapolationMsg = String.Format("Flare Tip '{0}' fluid molecular weight is outside the bounds of the supplied curves, 'Mol.Wt. Extrapolation' is not checked, the pressure drop is calculated using the corresponding bounding molecular weight.", Name)
         End If
         ' Both messages are always built, but each is posted only when its extrapolation option is
@@ -487,6 +488,7 @@ Public Class FlareTip
                 TransferValuesFromOldToNew(m, pi)
             End If
         Next
+        Return True
     End Function
 
     ''' <summary>

@@ -199,15 +199,17 @@ Public Class FnetSolverPipe
     ' name is.
     EngineUnitOp.PreGetResultInitialize("Default Scenario")
     ' Without a result, or with a MassFlow of -32767, the stored result is removed while its
-    ' estimates are kept. This path returns before PostGetResultCleanUp.
+    ' estimates are kept.
     If Not EngineUnitOp.hasResult Then
       sim.DeleteResultWithoutEstimates(pipe.UID)
+      EngineUnitOp.PostGetResultCleanUp()
       Exit Sub
     End If
 
     Dim engResult As FnetEngine.tPipeResult = EngineUnitOp.PipeResult
     If engResult.MassFlow = -32767 Then
       sim.DeleteResultWithoutEstimates(pipe.UID)
+      EngineUnitOp.PostGetResultCleanUp()
       Exit Sub
     End If
     ' A Result is created only on the first read; later reads overwrite the same object in
@@ -264,7 +266,6 @@ Public Class FnetSolverPipe
         Else
           .FlowRegime(i) = String.Empty
         End If
-        .FlowRegime(i) = engResult.EndResults(i).FlowRegime
         .Temperature(i).Value = engResult.EndResults(i).Temperature
         .PresProp(i).Value = engResult.EndResults(i).PresStatic
         .Density(i).Value = engResult.EndResults(i).DensityOverAll
@@ -381,12 +382,14 @@ Public Class FnetSolverPipe
     EngineUnitOp.PreGetResultInitialize("Default Scenario")
     If Not EngineUnitOp.hasResult Then
       sim.DeleteResultWithoutEstimates(pipe.UID)
+      EngineUnitOp.PostGetResultCleanUp()
       Exit Sub
     End If
 
     Dim engResult As FnetEngine.tPipeResultForDesign = EngineUnitOp.PipeResultForDesign
     If engResult.MassFlow = -32767 Then
       sim.DeleteResultWithoutEstimates(pipe.UID)
+      EngineUnitOp.PostGetResultCleanUp()
       Exit Sub
     End If
     If pipe.HasResult = False Then
@@ -413,7 +416,6 @@ Public Class FnetSolverPipe
         Else
           .FlowRegime(i) = String.Empty
         End If
-        .FlowRegime(i) = engResult.EndResults(i).FlowRegime
         .Temperature(i).Value = engResult.EndResults(i).Temperature
         .PresProp(i).Value = engResult.EndResults(i).PresStatic
         .Density(i).Value = engResult.EndResults(i).DensityOverAll

@@ -106,6 +106,8 @@ Inherits ImportAspenPlusBase
                 Dim compName As String
                 For idx = 0 To src.NumComp - 1
                     compName = src.CompNames(CInt(idx))
+                    density = 0.0
+                    molWt = 0.0
 
                     'determine component density
                     For iName = 0 To m_Ncomp - 1
@@ -131,6 +133,8 @@ Inherits ImportAspenPlusBase
                         End If
 
                         numericTot += dictIndexNum(CInt(idx))
+                    Else
+                        dictIndexNum.Add(CInt(idx), 0.0)
                     End If
                 Next
 
@@ -216,7 +220,7 @@ Inherits ImportAspenPlusBase
             Next
         Else
             NPRB = PRBsDictionary.Count
-            ' With no relief blocks, the name table is not rebuilt.
+            ' With no relief blocks, the name table is cleared.
             If NPRB > 0 Then
                 PrbNameDictionary = New Dictionary(Of Integer, ImportSourcesBase.SrcTextData)
                 iSrc = 0
@@ -234,6 +238,8 @@ Inherits ImportAspenPlusBase
                     PrbNameDictionary.Add(iSrc, srcTextData)
                     iSrc = iSrc + 1
                 Next
+            Else
+                PrbNameDictionary = Nothing
             End If
         End If
     End Sub
@@ -290,7 +296,7 @@ Inherits ImportAspenPlusBase
             For Each singleBlock In theBlocks
                 ' Hierarchy blocks hold sub-flowsheets. Their names are chained onto the parent's,
                 ' as in "Main.H1", and their Data node is read the same way.
-                If singleBlock.AttributeValue(1) = "Hierarchy" Then
+                If singleBlock.AttributeValue(CType(6, Aspentech.AspenPlus.Happ.HAPAttributeNumber)).Trim() = "Hierarchy" Then
                     hierarchyString = CStr(sheetName & "." & singleBlock.Name)
                     nextElement = singleBlock.Elements("Data")
                     Me.ReadFlowsheet(nextElement, hierarchyString)
