@@ -2,7 +2,7 @@ Imports Xunit
 Imports FlarenetFramework
 
 ''' <summary>
-''' Jobs 18-23: components from the database, hypotheticals, combining, kij, property system, source flash.
+''' Components from the database, hypotheticals, combining, kij, property system, source flash.
 ''' </summary>
 Public Class ComponentTests
 

@@ -82,7 +82,7 @@ Public Class ExportImportTests
     End Function
 
     ''' <summary>
-    ''' Jobs 46 and 43: the case exported with the shipped definition imports back into a new case
+    ''' The case exported with the shipped definition imports back into a new case
     ''' with the same items and values.
     ''' </summary>
     <Theory>
@@ -131,7 +131,7 @@ Public Class ExportImportTests
     End Sub
 
     ''' <summary>
-    ''' Job 47: a definition made by GetDefXML and named in the preferences drives an export of the
+    ''' A definition made by GetDefXML and named in the preferences drives an export of the
     ''' network and its results, two-ended results as an upstream and a downstream value.
     ''' </summary>
     <Fact>
@@ -152,7 +152,7 @@ Public Class ExportImportTests
     End Sub
 
     ''' <summary>
-    ''' Job 46: definitions made by GetDefXML(False) export the Preferences and Documentation blocks,
+    ''' Definitions made by GetDefXML(False) export the Preferences and Documentation blocks,
     ''' which import back; an XML export with Clear = False adds its blocks to those in the file.
     ''' </summary>
     <Fact>

@@ -2,7 +2,7 @@ Imports Xunit
 Imports FlarenetFramework
 
 ''' <summary>
-''' Jobs 1, 2 and 10-17: the session, notifications and building and editing the network.
+''' The session, notifications and building and editing the network.
 ''' </summary>
 Public Class NetworkTests
 

@@ -3,7 +3,7 @@ Imports FlarenetFramework
 Imports FlarenetFramework.Common
 
 ''' <summary>
-''' Jobs 47 and 49-52: preferences, unit sets, database connections, the per-user configuration
+''' Preferences, unit sets, database connections, the per-user configuration
 ''' files, the application configuration and the import/export definitions.
 ''' </summary>
 Public Class PreferenceTests

@@ -4,7 +4,7 @@ Imports Xunit
 Imports FlarenetFramework
 
 ''' <summary>
-''' Job 45: relief valves and their scenario loads imported from a simulator's safety analysis. The
+''' Relief valves and their scenario loads imported from a simulator's safety analysis. The
 ''' safety-analysis database (case.mdb beside the case file) and the simulator case are written by the
 ''' test in the plain forms their stand-ins read (see stubs/EquipmentAnalysis and the simulator stubs).
 ''' </summary>

@@ -5,7 +5,7 @@ Imports FlarenetFramework.NetworkSolver
 
 ''' <summary>
 ''' Relief valve re-rating, outlet temperatures back to the sources, separator rating and AIV
-''' screening (jobs 35, 36 and the parts of 30 that use them). Values in the Metric set.
+''' screening, and the parts of the rating that use them. Values in the Metric set.
 ''' </summary>
 Public Class ReliefValveTests
 

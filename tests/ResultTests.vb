@@ -4,7 +4,7 @@ Imports FlarenetFramework
 
 ''' <summary>
 ''' After a rating: results and violation flags per item, the report tables, and the messages of
-''' the run (jobs 40 to 42).
+''' the run.
 ''' </summary>
 Public Class ResultTests
 

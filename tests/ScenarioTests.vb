@@ -2,7 +2,7 @@ Imports Xunit
 Imports FlarenetFramework
 
 ''' <summary>
-''' Jobs 24-26: scenarios, single-source scenarios, scenario conditions and source loads.
+''' Scenarios, single-source scenarios, scenario conditions and source loads.
 ''' </summary>
 Public Class ScenarioTests
 

@@ -3,7 +3,7 @@ Imports Xunit
 Imports FlarenetFramework
 
 ''' <summary>
-''' Job 44: relief sources imported from a text file, HYSYS streams and depressuring utilities, Aspen Plus
+''' Relief sources imported from a text file, HYSYS streams and depressuring utilities, Aspen Plus
 ''' streams and relief blocks, and an Aspen Dynamics snapshot. Each simulator file is written by the test
 ''' in the plain form its stand-in reads (see the stub files).
 ''' </summary>
