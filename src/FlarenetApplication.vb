@@ -1,701 +1,688 @@
-Imports FnetResources
-Imports AspenTech.EquipmentAnalysis.Models.Performancedb
-Imports SizingCorrelation
+Imports System.IO
+Imports System.Timers
+Imports FnetEngine
+Imports FnetUtilities.FnetMath
+Imports FlarenetFramework.CaseReader
+Imports System.Xml.Linq
+Imports Xceed.FileSystem
+Imports Xceed.Zip
+Imports Xceed.Compression
 
-'' Summary:
-''   presentation interface to interact btw UI and core objects
-<Serializable()>
-Partial Public Class FlarenetCase
-    Implements Runtime.Serialization.ISerializable, Runtime.Serialization.IDeserializationCallback
+''' <summary>
+''' Single application object. Only Initialize creates it, callers reach it through Instance, and it
+''' holds at most one open case at a time.
+''' </summary>
+Public NotInheritable Class FlarenetApplication
+
+	''' <summary>
+	''' Shared, so Initialize can call Init(0) on it before any instance exists.
+	''' </summary>
+	Public Shared InitApp As Initialisation.IInitApplication = New Initialisation.InitApplication
+	Public Event NodeAdded(ByVal sender As Object, ByVal node As UnitOperationBase)
+	Public Event NodeDeleted(ByVal sender As Object, ByVal node As UnitOperationBase)
+	Public Event NodeUpdated(ByVal sender As Object, ByVal nodes As List(Of UnitOperationBase))
+	Public Event InitialAndShowPFD()
+
+	Public CurrentCase As FlarenetCase = Nothing
+
+	''' <summary>
+	''' Nothing until Initialize succeeds, and Nothing again after Terminate.
+	''' </summary>
+	Public Shared ReadOnly Property Instance() As FlarenetApplication
+		Get
+			Return m_Instance
+		End Get
+	End Property
+
+	Public ReadOnly Property DocumentationDescriptions() As Documentation
+		Get
+			' Needs an open case; with none, reading through CurrentCase throws
+			' NullReferenceException.
+			Return CurrentCase.DocumentationDescriptions
+		End Get
+	End Property
+
+	Public Sub SubmitNodeChanges(ByVal sender As Object, ByVal node As UnitOperationBase)
+		' A single node is wrapped in a list so NodeUpdated keeps one signature for single and
+		' batch updates.
+		Dim nodes As New List(Of UnitOperationBase)
+		nodes.Add(node)
+		RaiseEvent NodeUpdated(sender, nodes)
+	End Sub
+
+	Public Sub SubmitShowPFD()
+		RaiseEvent InitialAndShowPFD()
+	End Sub
+	''' <summary>
+	''' Creates a new case.  This will erase the current case.
+	''' </summary>
+    Public Sub CreateNewCase(Optional ByVal skipScenarioCreation As Boolean = False)
+        ' Warning!!! Garbage collected 
+        CurrentCase = New FlarenetCase(True)
+        ' CurrentCase must be assigned first, because CreateNewScenario reads the scenarios from
+        ' it. Passing skipScenarioCreation leaves the case with no scenario and no current
+        ' scenario.
+        If Not skipScenarioCreation Then
+            CreateNewScenario()
+        End If
+
+        ' We load the preferences without applying the HOME preferences.
 
 
-#Region "Members"
+		CurrentCase.Preferences.LoadSettings()
 
-Public UnitOpManager As UnitOperationManager
-Public CompManager As ComponentManager
-Public ScenManager As ScenarioManager
-Public ErrorMessageManager As New ErrorMessageManager
 
-    Private m_IsDynamicMode As Boolean
+		' Preferences are loaded before this line because the unit system is taken from them.
+		CurrentCase.SetCurrentUnit(CurrentCase.Preferences.Units)
+		CurrentCase.LoadPipeSizes()
+		' A new case has no file yet, so it starts out as unsaved.
+		CurrentCase.IsDirty = True
 
-    Private m_HoldMode As Boolean
-    <NonSerialized()>
-    Public CaseFileName As String = Nothing
+		CreateBackupTimer()
+	End Sub
+	''' <summary>
+	''' Opens an Aspen Flare System Analyzer file (fnwx file).
+	''' <param name="filePath">Full path of the file to be opened.</param>
+	''' </summary>
+	Public Sub OpenFile(ByVal filePath As String)
+        ' Warning!!! Garbage collected 
+		Instance.CloseFile()
 
-    Public Messages As Message = New Message()
+		Dim fileReader As ICaseReader
 
-    Public AnnoManager As AnnotationManager
+		' The previous case is already closed here, so Unknown, CompressedBinary and CompressedXml
+		' throw NotSupportedException and leave no case open.
+		Select Case CaseFileUtility.GetFileFormat(filePath)
+			Case FileFormatOption.Old
+                fileReader = New FlarenetFramework.CaseReader.OldCaseReader
+            Case FileFormatOption.Binary
+                fileReader = New BinaryCaseReader
+			Case FileFormatOption.Xml
+                fileReader = New XmlCaseReader
+			Case Else
+				Throw New NotSupportedException()
 
-    Public listOpeningForms As List(Of String)
-    Public ActiveTab As String
-    Public Zooming As List(Of Single)
+		End Select
 
-    Public PipeSizes As PipeSizeList
+		' A reader may return Nothing; then no case is open and no backup timer is created.
+		Instance.CurrentCase = fileReader.OpenFile(filePath)
+		If Not Instance.CurrentCase Is Nothing Then
+			CurrentCase.CaseFileName = filePath
+			CurrentCase.IsDirty = False
+			CurrentCase.FixupInconsistentModelOptions()
+			CreateBackupTimer()
+		End If
 
-    Public Preferences As Preference
-    Public DocumentationDescriptions As Documentation
+	End Sub
 
-    Private m_CurrentSolver As Solver
-    ''' <summary>
-    ''' Returned for pipe segments without a result; created on first use and reused.
+	Private m_BackupTimer As Timers.Timer
+	Public Sub CreateBackupTimer()
+		' And evaluates every operand, which works without a case because GetPreferences then
+		' returns the default preferences. No timer is made when BackupTime holds -32767 or Backup
+		' is anything but 1.
+		If IsCaseExists And GetPreferences().BackupTime.Value <> -32767 And GetPreferences().Backup = 1 Then
+			' BackupTime is in minutes: 5 gives 5 * 60000 = 300000 ms. A zero or negative value
+			' makes the Timer constructor throw ArgumentException.
+			m_BackupTimer = New Timers.Timer(GetPreferences().BackupTime.Value * 60000)
+			m_BackupTimer.AutoReset = True
+			m_BackupTimer.Enabled = True
+
+			' No SynchronizingObject is set, so Elapsed runs BackupNow on a thread pool thread,
+			' not the UI thread.
+			AddHandler m_BackupTimer.Elapsed, AddressOf BackupNow
+		End If
+	End Sub
+
+	Public Sub CloseBackupTimer()
+		If Not m_BackupTimer Is Nothing Then
+            RemoveHandler m_BackupTimer.Elapsed, AddressOf BackupNow
+            m_BackupTimer.Stop()
+            m_BackupTimer.Dispose()
+            m_BackupTimer = Nothing
+        End If
+	End Sub
+
+	''' <summary>
+	''' Rebuilds the timer so a changed BackupTime or Backup setting takes effect.
+	''' </summary>
+	Public Sub RefreshBackupTimer()
+		CloseBackupTimer()
+		CreateBackupTimer()
+	End Sub
+
+    Private Shared m_Instance As FlarenetApplication
+	''' <summary>
+	''' Creates an old XML file
     ''' </summary>
-    Private m_EmptyResult As Result
+    ''' <param name="fileName">Full path of the file.</param>
+	Public Sub CreateOldXML(ByVal fileName As String)
+        ' Warning!!! Garbage collected 
+        If IsCaseExists Then
 
-#End Region
-
-#Region "Operational Functions"
-
-
-
-#Region "Property Accessor Functions"
-    Public Property CurrentScenario() As Scenario
-        Get
-            Return ScenManager.CurrentScenario
-        End Get
-        Set(ByVal value As Scenario)
-            ' Reassigning the same scenario instance does nothing.
-            If Not ScenManager.CurrentScenario Is value Then
-                ScenManager.CurrentScenario = value
-            End If
-        End Set
-    End Property
-
-    Public Property CurrentSolver() As Solver
-        Get
-            Return m_CurrentSolver
-        End Get
-        Set(ByVal value As Solver)
-            ' Nothing is rejected; CloseCase clears m_CurrentSolver directly instead.
-            If value Is Nothing Then
-                Throw New NotSupportedException("Should call CloseCase method instead.")
-            End If
-            m_CurrentSolver = value
-            ' Lets solver variable changes mark the case or its scenarios dirty.
-            AddHandler (m_CurrentSolver).PropertyChanged, AddressOf Solver_PropertyChanged
-        End Set
-    End Property
-
-    Default ReadOnly Property EmptyResult(ByVal scenName As String, _
-                                   ByVal segName As String) _
-                                   As Result
-        Get
-            ' One shared Result is reused for every call, and each call overwrites its names.
-            ' A reference kept from an earlier call changes too, so callers must not hold it.
-            If m_EmptyResult Is Nothing Then
-                m_EmptyResult = New Result(String.Empty, String.Empty)
-            End If
-            m_EmptyResult.ScenarioName = scenName
-            m_EmptyResult.SegmentName = segName
-
-            Return m_EmptyResult
-        End Get
-    End Property
-
-    Public Property IsDynamicMode() As Boolean
-        Get
-            Return m_IsDynamicMode
-        End Get
-        Set(ByVal value As Boolean)
-            m_IsDynamicMode = value
-        End Set
-    End Property
-
-    Public Property HoldMode() As Boolean
-        Get
-            Return m_HoldMode
-        End Get
-        Set(ByVal value As Boolean)
-            m_HoldMode = value
-        End Set
-    End Property
-
-
-#End Region
-
-#Region "Forms synchronization "
-
-    Public Event CurrentScenarioChanged()
-
-    Public Sub SubmitCurrentScenarioChanges(ByVal sender As Object)
-        RaiseEvent CurrentScenarioChanged()
-    End Sub
-
-#End Region
-
-    Public Sub CloseCase()
-        Me.UnitOpManager.Clear()
-        ' Components are kept per property source, so both lists are cleared.
-        Me.CompManager.Clear(Common.en_PropertySource.AspenProperties)
-        Me.CompManager.Clear(Common.en_PropertySource.Native)
-        Me.ScenManager.Clear()
-        Me.ErrorMessageManager.Clear()
-
-        If (Not Me.CurrentSolver Is Nothing) Then
-            Me.CurrentSolver.ClearEngine()
-            ' The handler is detached before the solver reference is dropped.
-            RemoveHandler (Me.CurrentSolver).PropertyChanged, AddressOf Solver_PropertyChanged
+            ' Does nothing when no case is open.
+            Dim xmlExporter As New CaseReader.OldXMLExporter()
+            xmlExporter.ExportXML(fileName)
         End If
 
-        Me.m_CurrentSolver = Nothing
-        Me.CurrentScenario = Nothing
-        Me.CaseFileName = Nothing
-
-        ' clear preference
-        Me.Preferences = Nothing
-        ' Restores the global unit dimension from saved settings, only when a "Units" setting
-        ' exists.
-        If (Not FnetResources.Properties.Settings.Default.Properties("Units") Is Nothing) Then
-            XmlUtility.CurrentUnitDimenstion = CType(FnetResources.Properties.Settings.Default("Units"), Common.en_Units)
-        End If
-
-
     End Sub
+	''' <summary>
+	''' Saves the current case to an Aspen Flare System Analyzer file (.FNwx file).
+    ''' </summary>
+    ''' <param name="filePath">Full path of the file.</param>
+	Public Sub SaveToFile(ByVal filePath As String)
+        Dim filewriter As ICaseWriter
 
-    Public Function IsNewCase() As Boolean
-        ' An empty file name also counts as a new case.
-        Return String.IsNullOrEmpty(Me.CaseFileName)
+        ' Only Binary and Xml can be written. Old and compressed formats throw here, before the
+        ' Try, so the exception reaches the caller.
+        Select Case CaseFileUtility.GetFileFormat(filePath)
+            Case FileFormatOption.Binary
+                filewriter = New BinaryCaseWriter
 
-    End Function
+            Case FileFormatOption.Xml
+                filewriter = New XmlCaseWriter
 
-    Public Function GetUnitOperationByUID(ByVal id As Guid) As UnitOperationBase
-        Return Me.UnitOpManager.GetUnitOperationByUID(id)
-    End Function
+            Case Else
+                Throw New NotSupportedException()
 
-    Public Function GetUnitOperations(Of T As UnitOperationBase)() As IEnumerable(Of T)
-        Dim uos As List(Of UnitOperationBase) = Me.GetUnitOps()
-        ' Lazy query over the live list; it is filtered again each time it is enumerated.
-        Dim result As IEnumerable(Of T) = uos.Where(Function(uo As UnitOperationBase) TypeOf uo Is T).Cast(Of T)()
+        End Select
 
-        Return result
-    End Function
+		' Write errors are shown and swallowed. CaseFileName and IsDirty then stay unchanged, so
+		' the case still counts as unsaved.
+		Try
+			filewriter.SaveFile(CurrentCase, filePath)
+		Catch ex As Exception
+			MessageBox.Show(ex.Message, "Aspen Flare System Analyzer V12", MessageBoxButtons.OK, MessageBoxIcon.Error)
+			Exit Sub
+		End Try
 
-    Public Function GetUnitOps() As List(Of UnitOperationBase)
-        Return Me.UnitOpManager.UnitOpertionObjects
-    End Function
+		CurrentCase.CaseFileName = filePath
+		CurrentCase.IsDirty = False
+	End Sub
+	''' <summary>
+	''' Backups the current case to a Binary file (.fnwx file). The backup file will be create in the same folder as the current file being worked on.
+	''' File name will be bkup_xxxx.fnwx.  
+	''' </summary>
+	Public Sub BackupNow(ByVal source As Object, ByVal e As ElapsedEventArgs)
+        ' Warning!!! Garbage collected 
+        If IsCaseExists Then
+            Dim path As String
+            Dim fileName As String
+            Dim caseFullPath As String
 
-    Public Function GetComponents() As List(Of Component)
-        ' Returns only the components of the current PropertySource.
-        Return Me.CompManager.Components(PropertySource)
-    End Function
+            ' The folder is the directory part of WorkDir; when that is null or empty, the user's
+            ' temp folder is used instead.
+            path = Io.Path.GetDirectoryName(GetPreferences.WorkDir)
+            If String.IsNullOrEmpty(path) Then
+                path = Io.Path.GetTempPath()
+            End If
 
-    Public Function GetBIP() As BIP
-        Return Me.CompManager.BIP
-    End Function
+            caseFullPath = CurrentCase.CaseFileName
 
-    Public Function GetScenarios() As IList(Of Scenario)
-        Return Me.ScenManager.Scenarios
-    End Function
-
-    Public Function GetCurrentSolver() As Solver
-        Return Me.CurrentSolver
-    End Function
-
-    Public Function GetAnnotations() As AnnotationManager
-        Return Me.AnnoManager
-    End Function
-
-    Public Function GetCurrentUnit() As Common.en_Units
-        Return m_CurrentUnit
-    End Function
-
-    Public Sub SetCurrentUnit(ByVal aUnit As Common.en_Units)
-        m_CurrentUnit = aUnit
-        ' Also updates the global XmlUtility unit dimension.
-        XmlUtility.CurrentUnitDimenstion = m_CurrentUnit
-    End Sub
-
-    Public Sub UpdateRatedFlowForAllSourcesAllScenarios(ByVal Diagnostics As Boolean, Optional ByVal Must As Boolean = True)
-        '' this function also handle diagnostics when switch from steady state to dynamic mode
-        Dim Report As Sizing.UONameDelegate = Nothing
-        ' Report stays Nothing when Diagnostics is False.
-        If Diagnostics Then
-            ' Without a UI context the report runs on the calling thread. Otherwise it is
-            ' posted through uiContext to the UI thread.
-            If Me.m_CurrentSolver.uiContext Is Nothing Then
-                Report = Sub(uoName As String) Me.m_CurrentSolver.Update(New List(Of String) From {DiagnosticsLevel.Infrastructure, FnetResources.Resources.Status_Edit, uoName, String.Empty, String.Empty, String.Empty})
+            ' Example: a case at C:\Cases\Plant.fnw is backed up as bkup_Plant.fnwx; an unsaved
+            ' case is backed up as bkup_case1.fnwx.
+            If String.IsNullOrEmpty(caseFullPath) Then
+                fileName = "case1.fnwx"
             Else
-                Report = Sub(uoName As String) Me.m_CurrentSolver.uiContext.Post(AddressOf m_CurrentSolver.Update, New List(Of String) From {DiagnosticsLevel.Infrastructure, FnetResources.Resources.Status_Edit, uoName, String.Empty, String.Empty, String.Empty})
+                fileName = Io.Path.GetFileNameWithoutExtension(caseFullPath) & ".fnwx"
             End If
-        End If
-        '' this function is called from Sizing Dialog and will work on all scenarios. So ignore silentMode option
-        Sizing.RateAllReliefValvesForAllScenarios(Must, Report)
-    End Sub
-    Public Sub UpdateSrcOutTempForAllSourcesAllScenarios()
-        'Updates source outlet temperature for all scenarios after molecular weight update
-        Me.ScenManager.DisableDirty()
-        For Each uo As SourceBase In Me.GetUnitOps.OfType(Of SourceBase)()
-            UpdateSourceOutTemp(uo)
-        Next
-        Me.ScenManager.EnableDirty()
-        ' In SolveScenario enthalpy mode every scenario is marked dirty explicitly once the
-        ' copy is finished.
-        If (Me.CurrentSolver.Enthalpy = EnthalpyCalculationMode.SolveScenario) Then
-            For Each s In Me.GetScenarios()
-                s.Dirty = True
-            Next
-        End If
-    End Sub
 
-    Private Sub UpdateSourceOutTemp(ByVal uo As SourceBase)
-        For Each s In Me.GetScenarios()
-            Dim SD As SourceData = s.GetSourceData(uo.UID)
-            Dim P As Pipe = CType(uo.GetConnectionObjectByPosition(ConnectionPosition.AtStartPoint), Pipe)
-            If Not (P Is Nothing) Then
-                ' Uses index 0, the pipe's start result, when the source connects at the pipe
-                ' start; otherwise index 1, the end.
-                Dim i As Integer = If(P.GetPositionByConnectionObject(uo) = ConnectionPosition.AtStartPoint, 0, 1)
-                Dim R As Result = s.GetResult(P.UID)
-                If Not (R Is Nothing) Then
-                    ' A result of -32767 is skipped, so the stored outlet temperature is kept.
-                    If R.Temperature(i).Value <> -32767 Then
-                        SD.OutletTemperature.Value = R.Temperature(i).Value
-                    End If
-                End If
-            End If
-        Next
-    End Sub
+            fileName = Io.Path.Combine(path, "bkup_" & fileName)
+            Dim filewriter As New BinaryCaseWriter
+            ' Backups are always binary, whatever format the case was opened from, and they change
+            ' neither CaseFileName nor IsDirty.
+            filewriter.SaveFile(CurrentCase, fileName)
 
-    Public Sub ProcessUpdateDialogResults()
-
-        ' These flags are set through the public properties and are not saved with the case.
-        If (Me.m_UpdateAPIRatingCode) Then
-            'Update rating code
-            Call Sizing.RefreshAllRatingMethods(Me.m_UpdateAPILiquidMethod)
-        End If
-
-        If (Me.m_RecalculateSources) Then
-            'Recalculate sources
-            Me.ScenManager.DisableDirty()
-            ' Called with diagnostics off and Must False. Dirty tracking is disabled around
-            ' it, so recalculation does not dirty scenarios.
-            Me.UpdateRatedFlowForAllSourcesAllScenarios(False, False)
-            Me.ScenManager.EnableDirty()
-        End If
-
-        If (Me.m_UpdateComponentDB) Then
-            'Update ComponentDB
-            Me.ScenManager.DisableDirty()
-            ' Dirty tracking is disabled so replacing the component database does not dirty
-            ' scenarios.
-            Me.Preferences.DatabaseComponents = FnetResources.ResourceHelper.ComponentDatabase
-            Me.ScenManager.EnableDirty()
         End If
 
     End Sub
 
-#End Region
+	''' <summary>
+	''' Closes the current case.  A dispose function will be call when closing.
+	''' </summary>
+	Public Sub CloseFile()
+        ' Warning!!! Garbage collected 
+        If Not CurrentCase Is Nothing Then
+            ' The case is closed before its reference is dropped. The timer is closed too, so no
+            ' backup fires for a case that is gone.
+            CurrentCase.CloseCase()
+            CloseBackupTimer()
 
-#Region "Data"
 
-    Private m_CurrentUnit As Common.en_Units
+			CurrentCase = Nothing
+			' Forces a full collection so the memory held by the closed case is reclaimed now, not
+			' at the next collection.
+			GC.Collect()
+		End If
+	End Sub
 
-    <NonSerialized()>
-    Private m_IsDirty As Boolean
-    Private m_PropertySource As Common.en_PropertySource
-    Public Property IsDirty() As Boolean
-        Get
-            Return m_IsDirty
-        End Get
-        Set(ByVal value As Boolean)
-            m_IsDirty = value
-        End Set
-    End Property
 
-    Public Property PropertySource() As Common.en_PropertySource
-        Get
-            Return m_PropertySource
-        End Get
-        Set(ByVal value As Common.en_PropertySource)
-            m_PropertySource = value
-        End Set
-    End Property
+	Public Function GetPreferences() As Preference
+		Dim pref As Preference
 
-    Private m_WorkspaceXaml As String
-    Public Property WorkspaceXaml() As String
-        Get
-            Return m_WorkspaceXaml
-        End Get
-        Set(ByVal value As String)
-            m_WorkspaceXaml = value
-        End Set
-    End Property
+		' With no case open, the lazily loaded default preferences are returned.
+		If IsCaseExists() Then
+			pref = CurrentCase.Preferences
+		Else
+			pref = DefaultPreferences
+		End If
 
-    Private m_OldVersion As FlareSystemVersion
-    Public Property OldVersion() As FlareSystemVersion
-        Get
-            Return m_OldVersion
-        End Get
-        Set(ByVal value As FlareSystemVersion)
-            m_OldVersion = value
-        End Set
-    End Property
+		Return pref
 
-    <NonSerialized()>
-    Private m_AskUpdateAPIRatingCode As Boolean
+	End Function
 
-    Public Property AskUpdateAPIRatingCode() As Boolean
-        Get
-            Return m_AskUpdateAPIRatingCode
-        End Get
-        Set(ByVal value As Boolean)
-            m_AskUpdateAPIRatingCode = value
-        End Set
-    End Property
+	''' <summary>
+	'''  A methods that sets the current units to metric.  
+	''' 
+	''' </summary>
+	''' <remarks>
+	''' This is often needed in the solving process.
+	''' Make sure to call SetCurrentUnitToDefault to return the current units back to the  unit system
+	''' that was last selected before this call was made.</remarks>
+	Public Sub SetCurrentUnitsToMetric()
+		CurrentCase.SetCurrentUnit(Common.en_Units.Metric)
+	End Sub
 
-    Public ReadOnly Property AskRecalculateSources() As Boolean
-        Get
-            ' Same condition as AskRecalculateNetwork: an old case that has at least one
-            ' source.
-            Return CaseFileUtility.IsOldCase(Me) AndAlso Me.GetUnitOperations(Of SourceBase).Count() > 0
-        End Get
-    End Property
+	''' <summary>
+	''' Sets the current case units back to those that were set in the preferences.
+	'''  
+	''' </summary>
+	''' <remarks> SetCurrentUnitsToMetric causes the variables to be changed to metric units.
+	''' In some cases, after Solving a case, return all the variables back to the unit 
+	''' system that was last selected. This function causes all variables that are of the  
+	''' type Scalar Variant (ScalarVariantType - defined in FnetUtilities) to be changed 
+	''' back to the system of the user. </remarks>
+	Public Sub SetCurrentUnitsToBack()
+		CurrentCase.SetCurrentUnit(CurrentCase.Preferences.Units)
 
-    Public ReadOnly Property AskUpdateComponentDB() As Boolean
-        Get
-            Return Not Preferences.DBSupportForHeatOfCombustion
-        End Get
-    End Property
+	End Sub
 
-    Public ReadOnly Property AskRecalculateNetwork() As Boolean
-        Get
-            Return CaseFileUtility.IsOldCase(Me) AndAlso Me.GetUnitOperations(Of SourceBase).Count() > 0
-        End Get
-    End Property
+	''' <summary>
+	''' Updates the format file from the preference.
+	''' </summary>
+	Public Sub UpdateFormatFile()
+		XmlUtility.UpdateVariableFormatFile(CurrentCase.Preferences)
+	End Sub
 
-    <NonSerialized()>
-    Private m_UpdateAPIRatingCode As Boolean = False
+	''' <summary>
+	''' Updates the label config file from the preference
+	''' </summary>
+	Public Sub UpdateLabelConfigFile()
+		XmlUtility.UpdateLabelConfigFile(CurrentCase.Preferences)
+	End Sub
 
-    Public Property UpdateAPIRatingCode() As Boolean
-        Get
-            Return m_UpdateAPIRatingCode
-        End Get
-        Set(ByVal Value As Boolean)
-            Me.m_UpdateAPIRatingCode = Value
-        End Set
-    End Property
-
-    <NonSerialized()>
-    Private m_UpdateAPILiquidMethod As Boolean = False
-
-    Public Property UpdateAPILiquidMethod() As Boolean
-        Get
-            Return m_UpdateAPILiquidMethod
-        End Get
-        Set(ByVal Value As Boolean)
-            Me.m_UpdateAPILiquidMethod = Value
-        End Set
-    End Property
-
-    <NonSerialized()>
-    Private m_RecalculateSources As Boolean = False
-
-    Public Property RecalculateSources() As Boolean
-        Get
-            Return m_RecalculateSources
-        End Get
-        Set(ByVal Value As Boolean)
-            Me.m_RecalculateSources = Value
-        End Set
-    End Property
-
-    <NonSerialized()>
-    Private m_UpdateComponentDB As Boolean = False
-
-    Public Property UpdateComponentDB() As Boolean
-        Get
-            Return m_UpdateComponentDB
-        End Get
-        Set(ByVal Value As Boolean)
-            Me.m_UpdateComponentDB = Value
-        End Set
-    End Property
-
-    <NonSerialized()>
-    Private m_RecalculateNetwork As Boolean = False
-
-    Public Property RecalculateNetwork() As Boolean
-        Get
-            Return m_RecalculateNetwork
-        End Get
-        Set(ByVal Value As Boolean)
-            Me.m_RecalculateNetwork = Value
-        End Set
-    End Property
-
-    Public ReadOnly Property ShowUpdatePrompt() As Boolean
-        Get
-            ' OrElse stops at the first True, so later checks do not run once a prompt is
-            ' needed.
-            Return AskUpdateAPIRatingCode OrElse AskRecalculateSources OrElse AskRecalculateNetwork OrElse AskUpdateComponentDB
-        End Get
-    End Property
-
-#End Region
-
-    Public Sub New(Optional ByVal createSolver As Boolean = True)
-        Me.PropertySource = Common.en_PropertySource.Native
-        Me.UnitOpManager = New UnitOperationManager()
-        Me.CompManager = New ComponentManager()
-        Me.ScenManager = New ScenarioManager()
-        Me.Preferences = New Preference()
-        Me.DocumentationDescriptions = New Documentation()
-        Me.AnnoManager = New AnnotationManager()
-        Me.Messages = New Message()
-        If createSolver Then
-            ' With createSolver False, CurrentSolver stays Nothing until a solver is assigned.
-            Me.CurrentSolver = objFactory.CreateSolver(Nothing)
-        End If
-
-        ' A new case counts as unsaved until it is written.
-        m_IsDirty = True
-    End Sub
-#Region "serialization operations"
-
-    Private Sub Solver_PropertyChanged(ByVal sender As Object, ByVal e As System.ComponentModel.PropertyChangedEventArgs)
-        ' The changed property name selects the solver variable. Case dirtiness and scenario
-        ' dirtiness are decided separately by its flags. PropertyByName is named because the
-        ' solver's own default property is MinTemp.
-        Dim p As SimVarBase = m_CurrentSolver.PropertyByName(e.PropertyName)
-        If (p.ShouldDirtyCase) Then
-            IsDirty = True
-        End If
-        If (p.ShouldDirtyScenario) Then
-            ScenManager.SetDirtyStatus(True)
-        End If
-    End Sub
-
-    Public Sub LoadPipeSizes()
-        Dim oldUnits As Common.en_Units = Me.GetCurrentUnit()
-        ' PipeSizeList is built while the Metric unit dimension is active; the caller's unit
-        ' is restored afterwards.
-        Me.SetCurrentUnit(Common.en_Units.Metric)
-        Me.PipeSizes = New PipeSizeList()
-        Me.SetCurrentUnit(oldUnits)
-    End Sub
-
-    Public Sub GetObjectData(ByVal info As System.Runtime.Serialization.SerializationInfo, _
-        ByVal context As System.Runtime.Serialization.StreamingContext) _
-        Implements System.Runtime.Serialization.ISerializable.GetObjectData
-        info.AddValue("propertysource", Me.PropertySource)
-        info.AddValue("descriptions", Me.DocumentationDescriptions)
-        info.AddValue("preferences", Me.Preferences)
-        info.AddValue("components", Me.CompManager)
-        info.AddValue("annotations", Me.AnnoManager)
-        info.AddValue("pipesizes", Me.PipeSizes)
-        info.AddValue("unitoperations", Me.UnitOpManager)
-        info.AddValue("currentsolver", Me.CurrentSolver)
-        info.AddValue("scenarios", Me.ScenManager)
-        info.AddValue("zooming", Me.Zooming)
-        info.AddValue("openingforms", Me.listOpeningForms)
-        info.AddValue("activetab", Me.ActiveTab)
-        info.AddValue("workspaceXaml", Me.WorkspaceXaml)
-        info.AddValue("messages", Messages)
-        ' Always stamps the running build's version, never OldVersion, so a resaved old case
-        ' is read back as current.
-        info.AddValue("version", New FlareSystemVersion) ''this line must be last line in GetObjectData()
-    End Sub
-
-    ''' <summary>
-    ''' Members are read in two passes because the enumeration order of SerializationInfo is not
-    ''' fixed, and "version" must be known before "pipesizes" is handled. Fields not set here
-    ''' keep their defaults, so a loaded case starts with IsDirty False and CaseFileName
-    ''' Nothing.
+	''' <summary>
+	''' Updates the Quick Access Result List (QAT) from the GUI.
     ''' </summary>
-    Private Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, _
-        ByVal context As System.Runtime.Serialization.StreamingContext)
+    ''' <param name="QATList">New QAT List</param>
+	Public Sub UpdateQATConfigFile(ByVal QATList As List(Of String))
+		XmlUtility.UpdateQATConfigFile(QATList)
+	End Sub
 
-        Dim ver As FlareSystemVersion = Nothing
+	''' <summary>
+	''' Gets the current Quick Access Result List.
+	''' </summary>
+	''' <returns>Current QATList</returns>
+	Public Function GetQATList() As List(Of String)
+		Return XmlUtility.GetQATList()
+	End Function
 
-        ' Deserializes the other class members
-        Dim en As System.Runtime.Serialization.SerializationInfoEnumerator = info.GetEnumerator()
-        en.Reset()
-        While en.MoveNext()
-            If en.Name = "version" Then
-                ver = CType(en.Value, FlareSystemVersion)
-            End If
-        End While
-        ' A case from a newer major version is refused. Returning here leaves every member
-        ' except ErrorMessageManager and Messages as Nothing, so callers must not use the
-        ' object as a normal case.
-        If (CaseFileUtility.CaseInNewerVersion(ver, New FlareSystemVersion())) Then
-            MessageBox.Show(Resources.Case_Saved_In_Newer_Version)
-            Return
-        End If
+	''' <summary>
+	''' Gets the print options list.
+	''' </summary>
+	''' <returns>Print options list</returns>
+	Public Function GetPrintOptions() As List(Of String)
+		Return XmlUtility.GetPrintOptions()
+	End Function
 
-        en.Reset()
-        While en.MoveNext()
-            Select Case (en.Name)
-                Case "propertysource"
-                    Me.PropertySource = CType(en.Value, Common.en_PropertySource)
-                Case "unitoperations"
-                    Me.UnitOpManager = DirectCast(en.Value, UnitOperationManager)
-                Case "components"
-                    BackgroundWorkerMessageTransmitter.SendMessage(New String() {Resources.Status_Loading, "Components"})
-                    Me.CompManager = DirectCast(en.Value, ComponentManager)
-                Case "scenarios"
-                    Me.ScenManager = DirectCast(en.Value, ScenarioManager)
-                Case "annotations"
-                    BackgroundWorkerMessageTransmitter.SendMessage(New String() {Resources.Status_Loading, "Annotations"})
-                    Me.AnnoManager = DirectCast(en.Value, AnnotationManager)
-                Case "currentsolver"
-                    BackgroundWorkerMessageTransmitter.SendMessage(New String() {Resources.Status_Loading, "Engine"})
-                    ' Assigned through the property so Solver_PropertyChanged is attached to
-                    ' the loaded solver.
-                    Me.CurrentSolver = DirectCast(en.Value, Solver)
-                Case "preferences"
-                    BackgroundWorkerMessageTransmitter.SendMessage(New String() {Resources.Status_Loading, "Preferences"})
-                    Me.Preferences = DirectCast(en.Value, Preference)
+	''' <summary>
+	''' Updates the print options.
+	''' </summary>
+	''' <param name="options">New values for the print options.</param>
+	Public Sub UpdatePrintOptions(ByVal options As List(Of String))
+		XmlUtility.UpdatePrintOption(options)
+	End Sub
 
-                    ' Sets the global XmlUtility unit dimension during load, before other
-                    ' members that may read it are processed.
-                    Me.SetCurrentUnit(Me.Preferences.Units)
+	''' <summary>
+	''' Gets the documentation file. The documentation file is a text file that describes all
+	''' variables names.
+	''' </summary>
+	Public Function GetDocumentationDescriptions() As Documentation
+		Return DocumentationDescriptions
+	End Function
+
+	''' <summary>
+	''' Gets the known type that is used for serialization.
+	''' </summary>
+	Public Function GetKnownTypeList() As List(Of Type)
+		' A new list is built on every call, so a caller can change it without affecting others.
+		Return New List(Of Type)() From {
+			GetType(FlarenetFramework.Connector),
+			GetType(ControlValve),
+			GetType(FlareTip),
+			GetType(FlowBleed),
+			GetType(HorizontalSeparator),
+			GetType(OrificePlate),
+			GetType(Pipe),
+			GetType(ReliefValve),
+			GetType(Tee),
+			GetType(VerticalSeparator),
+			GetType(ConnectionPosition),
+			GetType(Drawing.PointF),
+			GetType(Preference),
+			GetType(Documentation),
+			GetType(UnitOperationManager),
+			GetType(ComponentManager),
+			GetType(ScenarioManager),
+			GetType(AnnotationManager),
+			GetType(Scenario),
+			GetType(Solver),
+			GetType(Result),
+			GetType(FlarenetCase),
+			GetType(List(Of String))
+		}
+
+	End Function
+
+	''' <summary>
+	''' Creates a new Unit Operation.
+	''' </summary>
+	''' <param name="sender">Is needed to avoid recursive calls.  Simply pass (me)</param>
+	''' <param name="nodeType">The type of Unit operation to be created.</param>
+	''' <returns>A reference to the Unit Operation</returns>
+	Public Function CreateNewUnitOperationObject(ByVal sender As Object, ByVal nodeType As Type, Optional ByVal isRaiseEvent As Boolean = True, Optional ByVal isSetDirty As Boolean = True) As UnitOperationBase
+		' Needs an open case; nodeType selects the unit operation class the manager creates.
+		Dim uo As UnitOperationBase = CurrentCase.UnitOpManager.CreateNewUnitOperationObject(nodeType, Nothing)
+
+		If isSetDirty Then
+
+			' This marks the scenarios dirty; it does not set the case IsDirty flag.
+			CurrentCase.ScenManager.SetDirtyStatus(True)
+		End If
+
+		If isRaiseEvent Then
+			RaiseEvent NodeAdded(sender, uo)
+		End If
+
+		Return uo
+	End Function
+
+	Public Sub RaiseNodeAddedEvent(ByVal sender As Object, ByVal operation As UnitOperationBase)
+		RaiseEvent NodeAdded(sender, operation)
+	End Sub
+	''' <summary>
+	''' Removes a Unit Operation from the current case.
+	''' </summary>
+    ''' <param name="sender">Is needed to avoid recursive calls.  Simply pass (me)</param>
+    ''' <param name="uo">Unit Operation to be removed</param>
+	Public Sub RemoveUnitOperationObject(ByVal sender As Object, ByVal uo As UnitOperationBase, Optional ByVal suppressSetDirty As Boolean = False, Optional ByVal suppressRaiseNodeDeleted As Boolean = False)
 
 
-                Case "openingforms"
-                    Me.listOpeningForms = DirectCast(en.Value, List(Of String))
-                Case "activetab"
-                    Me.ActiveTab = CType(en.Value, String)
-                Case "zooming"
-                    Me.Zooming = CType(en.Value, List(Of Single))
-                Case "workspaceXaml"
-                    Me.WorkspaceXaml = CType(en.Value, String)
-                Case "descriptions"
-                    BackgroundWorkerMessageTransmitter.SendMessage(New String() {Resources.Status_Loading, "Documentation"})
-                    Me.DocumentationDescriptions = DirectCast(en.Value, Documentation)
-                Case "pipesizes"
-                    BackgroundWorkerMessageTransmitter.SendMessage(New String() {Resources.Status_Loading, "Pipe Class"})
-                    Me.PipeSizes = DirectCast(en.Value, PipeSizeList)
-                    ' ver is Nothing when the stream had no "version" entry; only then are the
-                    ' stored sizes rebuilt from the Metric pipe list.
-                    If ver Is Nothing Then
-                        'In case of invalid version or 3.7.0 version, pipe sizes need to be reloaded to exclude sizes not contained in METRICpipering.xml 
-                        LoadPipeSizes()
-                    End If
-                Case "messages"
-                    BackgroundWorkerMessageTransmitter.SendMessage(New String() {Resources.Status_Loading, "Messages"})
-                    Me.Messages = DirectCast(en.Value, Message)
-                Case "version"
-                    Me.m_OldVersion = DirectCast(en.Value, FlareSystemVersion)
-            End Select
-        End While
-    End Sub
+		' The dirty flag and the event happen only when the manager reports a removal, so an
+		' unknown operation changes nothing.
+		If CurrentCase.UnitOpManager.RemoveUnitOperationObject(uo) Then
+			If suppressSetDirty Then
+				' Do nothing
+			Else
+				CurrentCase.ScenManager.SetDirtyStatus(True)
+			End If
 
-#End Region
+			If suppressRaiseNodeDeleted Then
+				' Do nothing
+			Else
+				RaiseEvent NodeDeleted(sender, uo)
+			End If
+		End If
+	End Sub
+	''' <summary>
+	''' Gets a list of all Unit Operations in the current case.
+	''' </summary>
+	''' <returns>A list of the unit operations.</returns>
+	Public Function GetUnitOps() As List(Of UnitOperationBase)
+		Return CurrentCase.UnitOpManager.UnitOpertionObjects()
+	End Function
+	''' <summary>
+	''' Creates a new component.
+	''' </summary>
+	''' <param name="comp">Component to be added.</param>
+	''' <remarks> The scenario is the current scenario</remarks>
+	Public Sub CreateNewComponent(ByVal comp As Component)
+		' Components are kept per PropertySource, so components added under one source are not
+		' listed under another.
+		CurrentCase.CompManager.AddComponent(CurrentCase.PropertySource, comp)
+	End Sub
 
-    Public Sub OnDeserialization(ByVal sender As Object) _
-    Implements Runtime.Serialization.IDeserializationCallback.OnDeserialization
+	''' <summary>
+	''' Removes a component.
+	''' </summary>
+	''' <remarks> The scenario is the current scenario</remarks>
+	Public Sub RemoveComponent(ByVal comp As Component)
+		CurrentCase.CompManager.Components(CurrentCase.PropertySource).Remove(comp)
+	End Sub
 
-        ' m_CurrentUnit is not written by GetObjectData, so it is taken from the loaded
-        ' preferences.
-        Me.m_CurrentUnit = Me.Preferences.Units
+	''' <summary>
+	''' Gets a list of all components.
+	''' </summary>
+	''' <returns>A list  of all components for the current scenario.</returns>
+	Public Function GetComponents() As List(Of Component)
+		Return CurrentCase.CompManager.Components(CurrentCase.PropertySource)
+	End Function
 
-    End Sub
-    ''' <summary>
-    '''The order of serialization doesn't seem to be constant, so the model option fix-ups
-    '''are invoked through a public member method once the unit operations are available.
-    '''</summary>
-    ''' <remarks></remarks>
-    Public Sub FixupInconsistentModelOptions()
-        ' VLE method fix-ups run before pressure drop fix-ups.
-        FixUpInconsistentVLEMEthod(True)
-        FixUpInconsistentPresDropMEthod()
-    End Sub
-    Friend Sub FixUpInconsistentVLEMEthod(onrecall As Boolean)
-        ' Acts on the unit operations reached through FlarenetApplication.Instance, not on Me.
-        For Each p As Pipe In FlarenetApplication.Instance.GetUnitOps().OfType(Of Pipe)()
-            p.FixUpInconsistentVLEMEthod(onrecall)
-        Next
-        ''Hydrocarbon/Water vapor Kvle should be handled the same way as liquid Kvle
-        'Added to handle JT pipe model
-        For Each uo As SourceBase In FlarenetApplication.Instance.GetUnitOps().OfType(Of SourceBase)
-            uo.FixUpInconsistentVLEMEthod(onrecall)
-        Next
-    End Sub
+	''' <summary>
+	''' Clears all components.
+	''' </summary>
+	Public Sub ClearComponents()
+		CurrentCase.CompManager.Clear(CurrentCase.PropertySource)
+	End Sub
 
-    Friend Sub FixUpInconsistentPresDropMEthod()
-        ' Like FixUpInconsistentVLEMEthod, this uses FlarenetApplication.Instance rather than
-        ' Me.
-        For Each p As Pipe In FlarenetApplication.Instance.GetUnitOps().OfType(Of Pipe)()
-            p.FixupInconsistentPresDropMEthod()
-        Next
-    End Sub
-End Class
+	''' <summary>
+	''' Creates a new scenario.
+	''' </summary>
+	Public Function CreateNewScenario() As Scenario
 
-<Serializable()>
-Public Class FlareSystemVersion
-    Private m_Version1 As Integer 'Major revision
-    Private m_Version2 As Integer 'Minor Revision
-    Private m_Version3 As Integer
-    Private m_Version4 As Integer
-    Private Const mHeader As String = "AFSAVERSION"
+		Dim scen As Scenario
+		' The first scenario is named Default Scenario and becomes current.
+		If GetScenarios().Count = 0 Then
+			scen = CurrentCase.ScenManager.CreateScenario("Default Scenario", False)
+			CurrentCase.ScenManager.AddScenario(scen)
+			CurrentCase.CurrentScenario = scen
+		Else
+			' Passing Nothing as the name leaves the naming to the manager; the current scenario
+			' stays as it was.
+			scen = CurrentCase.ScenManager.CreateScenario(Nothing, False)
+			CurrentCase.ScenManager.AddScenario(scen)
+		End If
 
-    Public Sub New()
-        ' Yields major 38, minor 0, then 0 and 380 in the two remaining fields.
-        Dim Ver() As String = "38.0.0.380".Split(CChar("."))
-        m_Version1 = Integer.Parse(Ver(0))
-        m_Version2 = Integer.Parse(Ver(1))
-        m_Version3 = Integer.Parse(Ver(2))
-        m_Version4 = Integer.Parse(Ver(3))
-    End Sub
-    Public Sub New(ByVal assemblyversion As String)
-        ' The string needs at least four dot-separated integers. Fewer parts throw
-        ' IndexOutOfRangeException, and non-numeric parts throw FormatException.
-        Dim ver() As String = assemblyversion.Split(CChar("."))
-        m_Version1 = Integer.Parse(ver(0))
-        m_Version2 = Integer.Parse(ver(1))
-        m_Version3 = Integer.Parse(ver(2))
-        m_Version4 = Integer.Parse(ver(3))
-    End Sub
-    Friend Sub New(ByVal MajorRevision As Integer)
-        m_Version1 = MajorRevision
-        m_Version2 = 0
-        m_Version3 = 0
-        m_Version4 = 0
-    End Sub
+		Return scen
 
-    Public Shared Operator >(ByVal ver1 As FlareSystemVersion, ByVal ver2 As FlareSystemVersion) As Boolean
-        If ver1.m_Version1 <= ver2.m_Version1 Then
-            Return False
-        Else
-            Return True
-        End If
-    End Operator
-    ''' <summary>
-    ''' Same major-only rule as operator &gt;.
-    ''' </summary>
-    Public Shared Operator <(ByVal ver1 As FlareSystemVersion, ByVal ver2 As FlareSystemVersion) As Boolean
-        If ver1.m_Version1 >= ver2.m_Version1 Then
-            Return False
-        Else
-            Return True
-        End If
-    End Operator
+	End Function
 
-    Public Sub ReadFromFile(ByVal fs As IO.FileStream)
-        ' The reader is not disposed, so fs stays open and positioned just after the version
-        ' block.
-        Dim br As New IO.BinaryReader(fs)
-        ' Layout matches WriteToFile: the header characters, then four Int32 values in order.
-        ' With the default UTF-8 encoding that is 11 + 4 * 4 = 27 bytes. The header text is
-        ' read and not compared.
-        Dim header As String = New String(br.ReadChars(mHeader.Length))
-        m_Version1 = br.ReadInt32
-        m_Version2 = br.ReadInt32
-        m_Version3 = br.ReadInt32
-        m_Version4 = br.ReadInt32
-    End Sub
 
-    Public Sub WriteToFile(ByVal fs As IO.FileStream)
-        ' Not disposed, so fs stays open for the caller to keep writing.
-        Dim bw As New IO.BinaryWriter(fs)
+	Public Sub CreateAllPossibleSingleSourceScenarios(Optional ByVal currentscenario As Boolean = False)
 
-        bw.Write(mHeader.ToCharArray())
-        bw.Write(m_Version1)
-        bw.Write(m_Version2)
-        bw.Write(m_Version3)
-        bw.Write(m_Version4)
+		' Example: with sources A and B, and one scenario where only A is active, only a "B Only"
+		' scenario is created.
+		For Each uo As SourceBase In Instance.GetUnitOps().OfType(Of SourceBase)()
+			If Not HasAddSingleSourceScenario(uo) Then
+				CreateNewSingleSourceScenario(uo)
+			End If
+		Next
 
-    End Sub
+	End Sub
 
+	Private Function HasAddSingleSourceScenario(ByVal uo As UnitOperationBase) As Boolean
+
+		For Each scen As Scenario In CurrentCase.ScenManager.Scenarios
+			' A scenario counts only if this source is active in it and every other source in it
+			' is ignored.
+			If Not scen.GetSourceData(uo.UID).Ignored Then
+				Dim srcList As New List(Of SourceData)
+				srcList.Add(scen.GetSourceData(uo.UID))
+				' Except drops this source's own entry, so what remains is the other sources.
+				If scen.SourceData.Except(srcList).Where(Function(src) Not src.Ignored).Count = 0 Then
+					Return True
+				Else
+					HasAddSingleSourceScenario = False
+				End If
+			End If
+		Next
+
+	End Function
+
+	Private Sub CreateNewSingleSourceScenario(ByVal uo As UnitOperationBase)
+
+		' Example: a source named PSV-1 gives a scenario named "PSV-1 Only".
+		Dim name As String = uo.Name & " Only"
+		Dim scen As Scenario
+		scen = CurrentCase.ScenManager.CreateScenario(name, False)
+		' Needs a current scenario. The copy is taken first so the ignore flags set below apply on
+		' top of it.
+		scen.CopyFrom(CurrentCase.CurrentScenario, False)
+		For Each srcData In scen.SourceData
+			srcData.ScenarioName = scen.Name
+			srcData.Ignored = True
+		Next
+		' After every source is ignored, only this one is switched back on.
+		scen.GetSourceData(uo.UID).Ignored = False
+		CurrentCase.ScenManager.AddScenario(scen)
+
+	End Sub
+	''' <summary>
+	'''  Removes a scenario.
+	''' </summary>
+	Public Sub RemoveScenario(ByVal scen As Scenario)
+		CurrentCase.ScenManager.RemoveScenario(scen)
+	End Sub
+
+	''' <summary>
+	''' Gets a list of all scenario.
+	''' </summary>
+	''' <returns>A list of all scenario.</returns>
+	Public Function GetScenarios() As IList(Of Scenario)
+		Return CurrentCase.ScenManager.Scenarios
+	End Function
+	''' <summary>
+	''' Gets the current scenario.  The current scenario is the one being dealt with at the moment.
+	''' </summary>
+	''' <returns>Current scenario</returns>
+	Public Function GetCurrentScenario() As Scenario
+		Return CurrentCase.CurrentScenario
+	End Function
+
+	''' <summary>
+	''' Tests if a case exists
+	''' </summary>
+	''' <returns>Returns True if a case exists</returns>
+	Public ReadOnly Property IsCaseExists() As Boolean
+		Get
+			Return Not Me.CurrentCase Is Nothing
+		End Get
+	End Property
+
+	''' <summary>
+	''' Tests if the case was fresh new case.
+	''' </summary>
+	Public ReadOnly Property IsNewCase() As Boolean
+		Get
+			Return String.IsNullOrEmpty(CurrentCase.CaseFileName)
+		End Get
+	End Property
+
+	''' <summary>
+	''' Get the case fullpath
+	''' </summary>
+	''' <returns>The case full file path name.</returns>
+	Public ReadOnly Property GetCaseName As String
+		Get
+			Return CurrentCase.CaseFileName
+		End Get
+	End Property
+
+	Private m_SolverOption As Common.en_SolverOption
+
+	''' <summary>
+	''' Gets the solver
+	''' </summary>
+	''' <returns>The solver for the current scenario.</returns>
+	Public Function GetSolver() As Solver
+		If Not (CurrentCase Is Nothing) Then
+			Return CurrentCase.CurrentSolver
+		Else
+			Return Nothing
+		End If
+
+	End Function
+
+	Public Property SolverOption() As Common.en_SolverOption
+		Get
+			' Reports Fnet when no case or solver exists.
+			Dim v As Common.en_SolverOption = Common.en_SolverOption.Fnet
+			If GetSolver() IsNot Nothing Then
+				v = GetSolver.SolverEngine
+			End If
+			Return v
+		End Get
+		Set(value As Common.en_SolverOption)
+			' Without a solver the value is only kept in the field.
+			m_SolverOption = value
+			If GetSolver() IsNot Nothing Then
+				GetSolver.SolverEngine = value
+			End If
+		End Set
+	End Property
+
+	Private _defaultPreferences As Preference
+	Public ReadOnly Property DefaultPreferences As Preference
+		Get
+			' Loaded once, on first use, then reused.
+			If _defaultPreferences Is Nothing Then
+				_defaultPreferences = New Preference
+				_defaultPreferences.LoadSettings()
+			End If
+			Return _defaultPreferences
+		End Get
+	End Property
+
+	Public Shared Function Initialize() As Boolean
+
+		' Returns False when already initialized or when Init fails, and creates no instance in
+		' either case.
+		If m_Instance IsNot Nothing Then Return False
+		If Not InitApp.Init(0) Then Return False
+
+
+		m_Instance = New FlarenetApplication
+
+		Return True
+	End Function
+
+	Public Shared Function Terminate(Optional ByVal ForceQuit As Boolean = True) As Boolean
+		' InitApp.Terminate runs through Close before the instance is cleared.
+		Close()
+
+		m_Instance = Nothing
+
+		Return True
+	End Function
+
+	''' <summary>
+	''' Closes the client server connection and any other clean up needs
+	''' </summary>
+	Public Shared Function Close() As Boolean
+
+		InitApp.Terminate()
+
+		Return True
+	End Function
+
+	''' <summary>
+	''' Private, so only Initialize can create the instance.
+	''' </summary>
+	Private Sub New()
+		' The keys are set once, when the single instance is created, before any case read or
+		' write reaches the Xceed libraries.
+		Xceed.Compression.Licenser.LicenseKey = "YOUR-XCEED-LICENSE-KEY"
+		Xceed.FileSystem.Licenser.LicenseKey = "YOUR-XCEED-LICENSE-KEY"
+		Xceed.Zip.Licenser.LicenseKey = "YOUR-XCEED-LICENSE-KEY"
+	End Sub
 
 End Class
