@@ -78,13 +78,7 @@ Public Class ImportAspenDynamics
 
             ' A COM failure leaves aspenApp as Nothing, which then raises strUnload below.
             aspenApp = Nothing
-            If aspenHapp IsNot Nothing Then
-                Try
-                    aspenHapp.Close()
-                Catch closeEx As COMException
-                End Try
-                Marshal.ReleaseComObject(aspenHapp)
-            End If
+            If aspenHapp IsNot Nothing Then ReleaseArchive(aspenHapp)
 
         End Try
         If aspenApp Is Nothing Then

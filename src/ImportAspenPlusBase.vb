@@ -23,6 +23,17 @@ Public Class ImportAspenPlusBase
     Protected aspenApp As IHapp
 
     ''' <summary>
+    ''' Closes and releases an archive whose file failed to load, so that no server is left running.
+    ''' </summary>
+    Protected Shared Sub ReleaseArchive(ByVal archive As IHapp)
+        Try
+            archive.Close()
+        Catch closeEx As COMException
+        End Try
+        Marshal.ReleaseComObject(archive)
+    End Sub
+
+    ''' <summary>
     ''' This reuses an already loaded model. The file is opened only while aspenApp is Nothing,
     ''' so a different ModelFileName takes effect only after Clear.
     ''' </summary>
@@ -38,14 +49,7 @@ Public Class ImportAspenPlusBase
                 aspenApp = aspenArchive.Application
             End If
         Catch ex As COMException
-            If Not aspenArchive Is Nothing Then
-                Try
-                    aspenArchive.Close()
-                Catch closeEx As COMException
-                End Try
-                Marshal.ReleaseComObject(aspenArchive)
-                aspenArchive = Nothing
-            End If
+            If Not aspenArchive Is Nothing Then ReleaseArchive(aspenArchive)
             aspenApp = Nothing
         End Try
 
