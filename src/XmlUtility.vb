@@ -1134,7 +1134,6 @@ Public Class XmlUtility
                 End Select
                 ' a bit of formatting
                 temp2 = num2.ToString(System.Globalization.CultureInfo.InvariantCulture)
-                temp1 = Mid(inpstr, startPos, endPos - startPos + 1)
                 inpstr = inpstr.Substring(0, startPos - 1) & temp2 & Mid(inpstr, endPos + 1)
                 symp = XMLGetSymbol(inpstr, sym)
             End While
