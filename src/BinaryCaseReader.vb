@@ -58,6 +58,7 @@ Friend Class BinaryCaseReader
             Using s As New FileStream(caseFilePath, FileMode.Open, FileAccess.Read)
                 ' Create a formatter
                 Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
+                formatter.Binder = New CaseTypeBinder()
 
                 ' Read in the case using the formatter above
                 currentCase = TryCast(formatter.Deserialize(s), FlarenetCase)
@@ -144,4 +145,30 @@ Friend Class BinaryCaseReader
         End If
 
     End Sub
+
+    ''' <summary>
+    ''' Lets the formatter build only the types a saved case is made of: the framework's own types,
+    ''' enums, primitives, the generic collections that hold them, and the strings, identifiers,
+    ''' points and type names the case writes. Any other type in the file stops the read, so a file
+    ''' from elsewhere cannot have other code run while it is read.
+    ''' </summary>
+    Private Class CaseTypeBinder
+        Inherits Runtime.Serialization.SerializationBinder
+
+        Private Shared ReadOnly CaseValueTypes As Type() = {GetType(String), GetType(Guid), GetType(Drawing.Point), GetType(Drawing.PointF),
+                                                            Type.GetType("System.UnitySerializationHolder")}
+
+        Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+            Dim t As Type = Type.GetType(typeName & ", " & assemblyName, False)
+            If t Is Nothing OrElse Not IsCaseType(t) Then Throw New Runtime.Serialization.SerializationException(typeName)
+            Return t
+        End Function
+
+        Private Shared Function IsCaseType(ByVal t As Type) As Boolean
+            If t.IsArray Then Return IsCaseType(t.GetElementType())
+            If t.IsGenericType AndAlso Not t.GetGenericArguments().All(AddressOf IsCaseType) Then Return False
+            Return t.IsEnum OrElse t.IsPrimitive OrElse t.Assembly Is GetType(FlarenetCase).Assembly OrElse CaseValueTypes.Contains(t) OrElse
+                (t.IsGenericType AndAlso (t.Namespace = "System.Collections.Generic" OrElse t.Namespace = "System.Collections.ObjectModel"))
+        End Function
+    End Class
 End Class
