@@ -276,7 +276,7 @@ Public Class BIP
         If Me.m_KijPR.GetLength(0) <> nc Then Throw New Exception("Wrong Kij Size")
         If Me.m_KijSRK.GetLength(0) <> nc Then Throw New Exception("Wrong Kij Size")
 
-        If idx < nc - 1 Then
+        If idx < nc Then
             For i = 0 To nc - 1
                 If i > idx Then
                     For j = 0 To nc - 1
@@ -462,9 +462,14 @@ Public Class BIP
                 Else
                     kij = 0.48
                 End If
-            ElseIf (((c1.Type = Common.en_FluidType.HC) AndAlso (c2.UniqueID = 54)) OrElse ((c2.Type = Common.en_FluidType.HC) AndAlso (c1.UniqueID = 54)) OrElse ((c2.Type = Common.en_FluidType.HC) AndAlso (c1.UniqueID = 735)) OrElse ((c2.Type = Common.en_FluidType.HC) AndAlso (c1.UniqueID = 735)) OrElse ((c2.Type = Common.en_FluidType.HC) AndAlso (c1.UniqueID = 736)) OrElse ((c2.Type = Common.en_FluidType.HC) AndAlso (c1.UniqueID = 736)) OrElse ((c2.Type = Common.en_FluidType.HC) AndAlso (c1.UniqueID = 761)) OrElse ((c2.Type = Common.en_FluidType.HC) AndAlso (c1.UniqueID = 761))) Then
-                'the method below is based on the boiling point and density of fluids
-                kij = skij(CInt(c1.UniqueID), c2.StdDensity.InternalValue, c2.NBP.InternalValue)
+            ElseIf (((c1.Type = Common.en_FluidType.HC) AndAlso (c2.UniqueID = 54)) OrElse ((c2.Type = Common.en_FluidType.HC) AndAlso (c1.UniqueID = 54)) OrElse ((c1.Type = Common.en_FluidType.HC) AndAlso (c2.UniqueID = 735)) OrElse ((c2.Type = Common.en_FluidType.HC) AndAlso (c1.UniqueID = 735)) OrElse ((c1.Type = Common.en_FluidType.HC) AndAlso (c2.UniqueID = 736)) OrElse ((c2.Type = Common.en_FluidType.HC) AndAlso (c1.UniqueID = 736)) OrElse ((c1.Type = Common.en_FluidType.HC) AndAlso (c2.UniqueID = 761)) OrElse ((c2.Type = Common.en_FluidType.HC) AndAlso (c1.UniqueID = 761))) Then
+                'the method below is based on the boiling point and density of fluids: the other
+                'component's ID with the hydrocarbon's density and boiling point
+                If c1.Type = Common.en_FluidType.HC AndAlso c2.Type <> Common.en_FluidType.HC Then
+                    kij = skij(CInt(c2.UniqueID), c1.StdDensity.InternalValue, c1.NBP.InternalValue)
+                Else
+                    kij = skij(CInt(c1.UniqueID), c2.StdDensity.InternalValue, c2.NBP.InternalValue)
+                End If
             ElseIf (((c1.Type = Common.en_FluidType.HC) AndAlso (c2.Type = Common.en_FluidType.HC))) Then
                 'the method below is for HC pairs
                 Dim num As Double = (2 * Math.Pow((c1.Vc.InternalValue * c2.Vc.InternalValue), 0.16667))
