@@ -495,6 +495,8 @@ Public Class Common
             End If
          End If
       Next
+      ' Digits at the end of the string make the last index.
+      If Not String.IsNullOrEmpty(strNumber) Then indices.Add(CInt(strNumber))
 
       Return indices
    End Function
