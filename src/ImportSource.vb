@@ -496,7 +496,7 @@ Public Class ImportSource
         Dim sessionManager As FlarenetCase = FlarenetApplication.Instance.CurrentCase
         Dim currentUnit As en_Units = sessionManager.GetCurrentUnit()
         ' The case is switched to Metric so the internal-to-current conversions below return
-        ' metric values. The caller's unit set is restored in the Catch and after the Try.
+        ' metric values. The caller's unit set is restored in the Finally, whichever way the Try ends.
         sessionManager.SetCurrentUnit(en_Units.Metric)
         Try
             m_SrcName = aUtility.name
@@ -523,11 +523,11 @@ Public Class ImportSource
                 m_Fracs.Add(i, outValues(i + 5))
             Next
         Catch ex As Exception
-            sessionManager.SetCurrentUnit(currentUnit)
             retVal = False
             Return retVal
+        Finally
+            sessionManager.SetCurrentUnit(currentUnit)
         End Try
-        sessionManager.SetCurrentUnit(currentUnit)
         retVal = True
         Return retVal
 
@@ -576,11 +576,11 @@ Public Class ImportSource
                 m_Fracs.Add(i, ExtraData(i, 0))
             Next
         Catch ex As Exception
-            sessionManager.SetCurrentUnit(currentUnit)
             retVal = False
             Return retVal
+        Finally
+            sessionManager.SetCurrentUnit(currentUnit)
         End Try
-        sessionManager.SetCurrentUnit(currentUnit)
         retVal = True
         Return retVal
 
@@ -631,7 +631,7 @@ Public Class ImportSource
     Public Function IsPRB() As Boolean
         If StrComp(m_SourceType, "PSV", CompareMethod.Text) = 0 Then
             Return True
-        ElseIf StrComp(m_SourceType, "PSV-PRB", CompareMethod.Text) = 0 Then
+        ElseIf StrComp(m_SourceType, "PSV-PSD", CompareMethod.Text) = 0 Then
             Return True
         ElseIf StrComp(m_SourceType, "PSD", CompareMethod.Text) = 0 Then
             Return True
@@ -642,7 +642,7 @@ Public Class ImportSource
         End If
     End Function
     Public Function IsBlowDown() As Boolean
-        If StrComp(m_SourceType, "HYBLODN", CompareMethod.Text) <> 0 Then
+        If StrComp(m_SourceType, "HYBLODN", CompareMethod.Text) = 0 Then
             Return True
         Else
             Return False
@@ -653,7 +653,7 @@ Public Class ImportSource
             DirectCast(srcOb, ControlValve).InternalDiameter.Value = ExitDiameter
         ElseIf srcOb.GetType().Equals(GetType(ReliefValve)) Then
             With DirectCast(srcOb, ReliefValve)
-                .InternalDiameter.Value = ExitDiameter
+                .FlangeDiameter.Value = ExitDiameter
                 .ValveArea.Value = ThroatArea
                 .InternalDiameter.Value = InletDiameter
             End With
