@@ -429,7 +429,7 @@ Public Class PVTTable
                 Dim temperature As Double = armSource.DynamicBoundary.DynTank.VesselTemperature.Value
                 ' The stream is flashed at the vessel pressure and temperature to find out whether
                 ' a liquid phase forms there.
-                hydraPropertyPkg.FlashStream(hydraStream, FlashType.HP, pressure, temperature)
+                hydraPropertyPkg.FlashStream(hydraStream, FlashType.TP, pressure, temperature)
 
                 Dim liquidPhase As IPhase = hydraStream.GetPhaseByType(PhaseType.Liquid)
 
