@@ -644,6 +644,7 @@ Public Class PsvComposition
                 'We need comp names in order
                 If Not frompkg.Any(Function(str) str.Equals(WS.Name)) Then frompkg.Add(WS.Name)
             Next WS
+            m_NComp = frompkg.Count
             'Transfer the data
             If frompkg.Count <> molefractions.Count Then
                 ' On a count mismatch m_Fracs stays unfilled, but the stream, PSV and fluid
@@ -680,8 +681,6 @@ Public Class PsvComposition
 
             Try
                 compFracs = refStrmNode.Elements("Output").Elements("MOLEFLOW").Elements("MIXED").Elements()
-                ' m_NComp is set only by this Aspen load. After a Hysys load it stays zero, so the
-                ' check in LoadFireComposition passes only while the composition is empty.
                 m_NComp = compFracs.Count
                 For i As Integer = 0 To m_NComp - 1
                     Dim compName As String = compFracs.Item(i).Name
@@ -701,8 +700,10 @@ Public Class PsvComposition
                     If Not aCMList.Any(Function(str) str.Equals(newName)) Then aCMList.Add(newName)
                 Next i
             Catch ex As Exception
-                ' The fallback takes the mapped names in the dictionary's enumeration order. Their
-                ' count must still equal the length of molefractions for the load to succeed.
+                ' The fallback takes the mapped names in the dictionary's enumeration order, in place
+                ' of any names the loop above added. Their count must still equal the length of
+                ' molefractions for the load to succeed.
+                aCMList.Clear()
                 For Each compName As String In compMap.Keys
                     aCMList.Add(compMap(compName))
                 Next
