@@ -319,9 +319,9 @@ Imports FlarenetFramework.Common
     Public Overrides Sub GetObjectData(info As SerializationInfo, context As StreamingContext)
         MyBase.GetObjectData(info, context)
 
-        ' Segment end and phase type are not written. A deserialized phase therefore always
-        ' reports Feed and Upstream, as set in the constructor below.
         info.AddValue("Composition", m_Composition, GetType(Composition))
+        info.AddValue("SegmentEnd", m_SegmentEnd, GetType(en_SegmentEnd))
+        info.AddValue("PhaseType", m_PhaseType, GetType(en_Phase))
 
     End Sub
 
@@ -331,6 +331,12 @@ Imports FlarenetFramework.Common
         m_SegmentEnd = en_SegmentEnd.Upstream
         ' The key "Composition" must match the one written in GetObjectData.
         m_Composition = DirectCast(info.GetValue("Composition", GetType(Composition)), Composition)
+        ' A phase saved without its segment end and phase type keeps Feed and Upstream.
+        Try
+            m_SegmentEnd = CType(info.GetValue("SegmentEnd", GetType(en_SegmentEnd)), en_SegmentEnd)
+            m_PhaseType = CType(info.GetValue("PhaseType", GetType(en_Phase)), en_Phase)
+        Catch ex As SerializationException
+        End Try
 
 
     End Sub
