@@ -20,13 +20,21 @@ Public Class ExportAccess
 	Public Sub New()
 	End Sub
 
+    ''' <summary>
+    ''' As in the XML export, values are written under the invariant culture, the one the import
+    ''' reads them in.
+    ''' </summary>
     Public Overrides Sub Save(bWizard As Boolean, version As String)
+        Dim oldCI As System.Globalization.CultureInfo = System.Threading.Thread.CurrentThread.CurrentCulture
+        System.Threading.Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.InvariantCulture
         Try
             GetDataAccessFromXML(bWizard)
             ExportImportAccess.PopulateTablesInAccess(mDataSet, FileName)
         Catch ex As UnauthorizedAccessException
             ' The exception is rethrown with a message naming the target file.
             Throw New UnauthorizedAccessException("Access to path " & FileName & " is denied")
+        Finally
+            System.Threading.Thread.CurrentThread.CurrentCulture = oldCI
         End Try
     End Sub
 
