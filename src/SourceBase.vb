@@ -402,10 +402,11 @@ Public MustInherit Class SourceBase
             'Solution accuracy is to be increased to 0.0001 bar from initial value of 0.001  
             'for finding an accurate estimate of combined pressure drop (jt_:1-JMUN7F)
             solver_Renamed.SetRequiredAccuracy(0.0001)
-            ' Solver exceptions are swallowed, so a failed solve still returns whatever partial
-            ' results the Finally block can read.
+            ' A solve that throws returns the -32767 marker, not the partial results.
+            Dim solved As Boolean = False
             Try
                 Call solver_Renamed.OutletPressureCalc(ChokeRep)
+                solved = True
             Catch ex As Exception
 
             Finally
@@ -426,7 +427,7 @@ Public MustInherit Class SourceBase
                 If Not CombDP Is Nothing Then
                     PresDrop = PresDrop + CombDP.Value
                 End If
-                RetValue.Value = PresDrop
+                RetValue.Value = If(solved, PresDrop, -32767)
             End Try
             If InitFlag Then
                 PPkgUtil.PropertyPackageTerminate(PPkgObj, FStream)
