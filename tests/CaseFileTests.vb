@@ -54,11 +54,15 @@ Public Class CaseFileTests
     Public Sub BinaryCaseSavesAndReopens()
         Dim app = NewFilledCase()
         Dim file = Path.Combine(Folder, "plant.fnwx")
+        app.CurrentCase.Preferences.ViewPhaseProperties = 1
+        Dim uid = app.CurrentCase.UnitOpManager.GetUnitOperationByName("Pipe3").UID
+        app.GetScenarios()(1).GetResult(uid).Phase(1, 1) = New Phase("Second", "Pipe3", Common.en_SegmentEnd.Downstream, Common.en_Phase.Vapour)
         app.SaveToFile(file)
         Assert.False(app.CurrentCase.IsDirty)
         app.OpenFile(file)
         Dim header = AssertFilledCase(app, file)
         Assert.Equal(7.25, app.GetScenarios()(1).GetResult(header.UID).MassFlow.Value)
+        Assert.Equal({"Downstream", "Vapour"}, {app.GetScenarios()(1).GetResult(header.UID).Phase(1, 1).SegmentEnd, app.GetScenarios()(1).GetResult(header.UID).Phase(1, 1).PhaseType})
         Assert.NotNull(app.GetSolver().Engine)
         Assert.All(app.GetUnitOps(), Sub(uo) Assert.NotNull(uo.solverUO))
         Assert.Equal("<Workspace/>", app.CurrentCase.WorkspaceXaml)

@@ -119,6 +119,13 @@ Public Class ComponentTests
         b.ZeroHCKIJs()
         Assert.Equal(0.0, b.KijSRK(1, 0))
         Assert.Equal(0.1, b.KijSRK(2, 0))              ' CO2 - methane is kept
+        ' H2S added after methane: its own rule on methane's density and boiling point. Removing
+        ' it, the last component, keeps the other pairs.
+        Dim methane = app.GetComponents()(0)
+        AddLibraryComponent(app, "Hydrogen Sulphide")
+        Assert.Equal(b.skij(54, methane.StdDensity.InternalValue, methane.NBP.InternalValue), b.KijPR(0, 3))
+        app.CurrentCase.CompManager.RemoveComponent(app.CurrentCase.PropertySource, app.GetComponents()(3))
+        Assert.Equal(0.1, b.KijSRK(2, 0))
     End Sub
 
     <Fact>

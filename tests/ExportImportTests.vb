@@ -16,6 +16,7 @@ Public Class ExportImportTests
         Dim app = StartWithNewCase()
         Dim n = BuildTestNetwork(app)
         n.Header.Length.Value = 42.5
+        n.Header.ExtendedProperties.Item(UnitOperationBase.PositionPropertyName) = New Drawing.PointF(10.5, 20.25)
         n.Valve1.AddInletPipe(New InletPipe())
         n.Valve1.GetInletPipe(1).Length.Value = 3.5
         For Each name In {"Methane", "Ethane"}
@@ -94,12 +95,20 @@ Public Class ExportImportTests
         Dim app = NewFilledCase()
         Dim file = Path.Combine(Folder, "plant" & ext)
         Dim valveName = app.GetUnitOps().OfType(Of ReliefValve)().First().Name
-        ExportCase(file, Defs(app, ext)(0))
+        ' Exported where the decimal separator is a comma.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            ExportCase(file, Defs(app, ext)(0))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
         Dim imp = ImportCase(file, Defs(app, ext)(1))
         Assert.False(imp.SkippedInCompleteData)
         Assert.Equal(7, app.GetUnitOps().Count)
         Dim header = CType(app.CurrentCase.UnitOpManager.GetUnitOperationByName("Pipe3"), Pipe)
         Assert.Equal(42.5, header.Length.Value, 6)
+        Assert.Equal(New Drawing.PointF(10.5, 20.25), header.ExtendedProperties.Item(UnitOperationBase.PositionPropertyName))
         Assert.IsType(Of Tee)(header.GetConnectionObjectByPosition(ConnectionPosition.AtStartPoint))
         Dim tip = Assert.IsType(Of FlareTip)(header.GetConnectionObjectByPosition(ConnectionPosition.AtEndPoint))
         Assert.Equal(20.0, tip.Curves.Single().MolWt, 6)

@@ -126,6 +126,8 @@ Public Class HydraulicsTests
         Dim dyn = app.GetSolver().Dynamic
         dyn.PVT.MinimumPressure.InternalValue = 50
         dyn.PVT.MaximumPressure.InternalValue = 40000
+        dyn.PVT.CompositionSource = Common.en_PVTTableCompositionSource.CopyFromTank
+        dyn.PVT.AssociatedSourceName = n.Valve1.Name
 
         app.GetCurrentScenario().CollectDetailedResults = True
         app.GetSolver().RunRating()
@@ -161,6 +163,9 @@ Public Class HydraulicsTests
         Assert.True(flow(3) < flow(2) AndAlso flow(2) < flow(1), String.Join(";", flow))
         ' Bounds of 50 and 40000 kPa spread the property table's pressures as the fixed grid does.
         Assert.Equal({100000.0, 37500000.0, 40000000.0}, {1, 38, 39}.Select(Function(k) Math.Round(dyn.PVT.Pressures(k))))
+        ' The table takes the tank's methane, all vapour at the vessel's pressure and temperature.
+        Dim tankLiquid = String.Format(Globalization.CultureInfo.InvariantCulture, FnetResources.Resources.Dynamics_PVTForTank, n.Valve1.Name)
+        Assert.DoesNotContain(app.CurrentCase.ErrorMessageManager.ErrorMessages, Function(m) m.Description = tankLiquid)
     End Sub
 
     ''' <summary>

@@ -159,6 +159,17 @@ Public Class SourceImportTests
                         Interop.Hysys.Application.GrantLicenceForNextStart()
                         Return New ImportHysysDDU With {.ModelFileName = files(i)}
                     End Function, "Methane", "Ethane")
+        ' Utilities with an empty peak temperature or two equipment entries are skipped, and the
+        ' case keeps its own unit set.
+        FlarenetApplication.Instance.CurrentCase.SetCurrentUnit(Common.en_Units.British)
+        Interop.Hysys.Application.GrantLicenceForNextStart()
+        Dim imp As New ImportHysysDDU With {.ModelFileName = WriteFile(".hsc", "<HysysCase><Flowsheet name='Main'>" & HysysPackage & "</Flowsheet>" &
+            "<Utility type='dynamicsdepressuring' name='DDU-1' VapPeakInfoName='t;T;P;x;m;Methane;Ethane' VapPeakInfoValue='0 -32767 500 0 0.3 0.9 0.1'/>" &
+            "<Utility type='blowdownutility' name='BD-1' TargetComponent='Methane;Ethane' MassFlow='2000 kg/h;3000 kg/h' Pressure='10 bar;11 bar' Temperature='80 C;90 C' ExtraData='0.5 0.5'/></HysysCase>")}
+        imp.ConstructTable(0)
+        imp.ReadData()
+        imp.Clear()
+        Assert.Equal(Common.en_Units.British, FlarenetApplication.Instance.CurrentCase.GetCurrentUnit())
     End Sub
 
 #End Region
@@ -204,7 +215,7 @@ Public Class SourceImportTests
                                                                                         tag, unit, If(unit = "C", "80", If(unit = "bar", "10", "2000")))
         Return WriteFile(".apw", "<Tree><Data>" & String.Format(AspenComponents, "METHANE", "74-82-8") &
             "<Streams>" & AspenStream("S1", "1", "1 bar", "1", x1) & "</Streams><Flowsheeting_Options name='Flowsheeting Options'><Pres-Relief>" &
-            "<PRB1><Input><SCENARIO value='FLOW-SPEC'/><DEVICE value='PSV'/><PSV_THROAT value='50 mm'/><PSV_OUT_DIAM value='150 mm'/><PSV_IN_DIAM value='100 mm'/>" &
+            "<PRB1><Input><SCENARIO value='FLOW-SPEC'/><DEVICE value='PSV-PSD'/><PSV_THROAT value='50 mm'/><PSV_OUT_DIAM value='150 mm'/><PSV_IN_DIAM value='100 mm'/>" &
             "<STRM_COMP value='STREAM'/><STREAM value='S1'/></Input><Output><B_TEMP4><n value='" & t & " C'/></B_TEMP4><B_PRES4><n value='" & p & "'/></B_PRES4>" &
             "<MAX_MOLEFLOW value='40 kmol/hr'/><MAX_MASSFLOW value='" & m & " kg/hr'/></Output></PRB1>" &
             "<PRB2><Input><SCENARIO value='FIRE'/><DEVICE value='PSD'/><PSD_DIAM value='200 mm'/></Input><Output>" & pts("VENT_FLOW", "kg/hr") & pts("B_TEMP2", "C") & pts("B_PRES2", "bar") &
@@ -218,6 +229,7 @@ Public Class SourceImportTests
         ImportTwice(Function(i) New ImportAspenPlus With {.ModelFileName = files(i), .StreamsOrPRBIndex = 1}, "Methane", "Ethane")
         Dim psv = FlarenetApplication.Instance.GetUnitOps().OfType(Of ReliefValve)().Single(Function(v) v.Name = "PSV-1")
         Assert.Equal(100, psv.InternalDiameter.Value, 6)
+        Assert.Equal(150, psv.FlangeDiameter.Value, 6)
         ' The 50 mm throat gives pi*5^2/4 cm2.
         Assert.Equal(Math.PI * 25 / 4, psv.ValveArea.Value, 6)
     End Sub
